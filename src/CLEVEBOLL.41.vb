@@ -22,7 +22,7 @@ Partial Public Class CLEVEBOLL
                                               , ByRef dtrSelord As DataRow _
                                               , ByVal bDocumentoU As Boolean _
                                               , ByVal lRifRigaT As Integer _
-                                              , ByVal bAumentoQta As Boolean _
+                                              , Optional ByVal bAumentoQta As Boolean = False _
                                               ) As Boolean
 
         ' The header table must hold at least one row.

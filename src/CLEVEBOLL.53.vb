@@ -13,8 +13,6 @@ Imports SytaVan.STRINGHE
 Partial Public Class CLEVEBOLL
     Inherits CLEMGDOCU
     '--------------------------------------------------------------------------------
-    'Dichiarazione DataClass
-    Public oCldBoll As CLDVEBOLL
 
 #If TargetDB <> "ORACLE" Then
     '--------------------------------------------------------------------------------

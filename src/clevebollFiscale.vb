@@ -169,7 +169,7 @@ Partial Public Class CLEVEBOLL
 
     End Function
 
-    Public Overridable Function IsDocumentoEmesso(ByVal strTipoDoc As String, ByVal bPercontrop As Boolean) As Boolean
+    Public Overridable Function IsDocumentoEmesso(ByVal strTipoDoc As String, Optional ByVal bPercontrop As Boolean = False) As Boolean
 
         Try
 
