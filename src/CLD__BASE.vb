@@ -1,3 +1,5 @@
+Imports Microsoft.Data.Sqlite
+
 ''' <summary>
 ''' Base data layer: the services every document data layer shares (code-table look-ups, options,
 ''' currency decimals and conversions). The entity reaches it through ocldBase / oCldDocu, and
@@ -5,11 +7,113 @@
 ''' </summary>
 Public Class CLD__BASE
 
+    Public oApp As CLE__APP
+    ''' <summary>The transaction of a save in progress: Esegui and OpenRecordset run inside it.</summary>
+    Protected oTrans As SqliteTransaction = Nothing
+
 #Region " Init "
     ''' <summary>Hands the data layer the application object (oCldBoll.Init(oApp)).</summary>
     Public Overridable Sub Init(ByRef oApp As CLE__APP)
-        Throw New NotImplementedException()
+        Me.oApp = oApp
     End Sub
+#End Region
+
+#Region " Accesso ai dati "
+    ''' <summary>Opens a connection to the database file of oApp.</summary>
+    Protected Overridable Function ApriConnessione() As SqliteConnection
+        Dim dbConn As New SqliteConnection("Data Source=" & oApp.strDbFile)
+        dbConn.Open()
+        Return dbConn
+    End Function
+
+    Private Function CreaComando(ByVal dbConn As SqliteConnection, ByVal strSQL As String, ByVal aValori() As Object) As SqliteCommand
+        Dim dbCmd As SqliteCommand = dbConn.CreateCommand()
+        dbCmd.CommandText = strSQL
+        dbCmd.Transaction = oTrans
+        For i As Integer = 0 To aValori.Length - 1
+            dbCmd.Parameters.AddWithValue("@p" & i.ToString, If(aValori(i) Is Nothing, DBNull.Value, aValori(i)))
+        Next
+        Return dbCmd
+    End Function
+
+    ''' <summary>
+    ''' Runs a query whose values are the parameters @p0, @p1, ... and returns its rows, with the
+    ''' .NET type that each column's declared type means: INTEGER Integer, DECIMAL Decimal,
+    ''' DATETIME Date, TEXT String (an expression column gets the type of its values).
+    ''' </summary>
+    Public Overridable Function OpenRecordset(ByVal strSQL As String, ParamArray aValori() As Object) As DataTable
+        Dim dttOut As New DataTable
+        Dim dbConn As SqliteConnection = If(oTrans Is Nothing, ApriConnessione(), oTrans.Connection)
+        Try
+            Using dbCmd As SqliteCommand = CreaComando(dbConn, strSQL, aValori)
+                Using dbRead As SqliteDataReader = dbCmd.ExecuteReader()
+                    For i As Integer = 0 To dbRead.FieldCount - 1
+                        dttOut.Columns.Add(dbRead.GetName(i), TipoColonna(dbRead.GetDataTypeName(i), dbRead.GetFieldType(i)))
+                    Next
+                    While dbRead.Read()
+                        Dim dtrNew As DataRow = dttOut.NewRow()
+                        For i As Integer = 0 To dbRead.FieldCount - 1
+                            If Not dbRead.IsDBNull(i) Then dtrNew(i) = ConvValore(dbRead.GetValue(i), dttOut.Columns(i).DataType)
+                        Next
+                        dttOut.Rows.Add(dtrNew)
+                    End While
+                End Using
+            End Using
+        Finally
+            If oTrans Is Nothing Then dbConn.Dispose()
+        End Try
+        dttOut.AcceptChanges()
+        Return dttOut
+    End Function
+
+    ''' <summary>Runs a statement whose values are the parameters @p0, @p1, ...; returns the rows it touched.</summary>
+    Public Overridable Function Esegui(ByVal strSQL As String, ParamArray aValori() As Object) As Integer
+        Dim dbConn As SqliteConnection = If(oTrans Is Nothing, ApriConnessione(), oTrans.Connection)
+        Try
+            Using dbCmd As SqliteCommand = CreaComando(dbConn, strSQL, aValori)
+                Return dbCmd.ExecuteNonQuery()
+            End Using
+        Finally
+            If oTrans Is Nothing Then dbConn.Dispose()
+        End Try
+    End Function
+
+    ''' <summary>Starts the transaction that the following statements run in.</summary>
+    Public Overridable Sub IniziaTransazione()
+        oTrans = ApriConnessione().BeginTransaction()
+    End Sub
+
+    ''' <summary>Commits (bConferma) or rolls back the transaction in progress and closes it.</summary>
+    Public Overridable Sub ChiudiTransazione(ByVal bConferma As Boolean)
+        If oTrans Is Nothing Then Return
+        Dim dbConn As SqliteConnection = oTrans.Connection
+        Try
+            If bConferma Then oTrans.Commit() Else oTrans.Rollback()
+        Finally
+            oTrans.Dispose()
+            oTrans = Nothing
+            dbConn.Dispose()
+        End Try
+    End Sub
+
+    Private Shared Function TipoColonna(ByVal strTipoDichiarato As String, ByVal tpValore As Type) As Type
+        Select Case strTipoDichiarato.ToUpperInvariant()
+            Case "INTEGER" : Return GetType(Integer)
+            Case "DECIMAL" : Return GetType(Decimal)
+            Case "DATETIME" : Return GetType(Date)
+            Case "TEXT" : Return GetType(String)
+        End Select
+        If tpValore Is GetType(Long) Then Return GetType(Integer)
+        If tpValore Is GetType(Double) Then Return GetType(Decimal)
+        Return GetType(String)
+    End Function
+
+    Private Shared Function ConvValore(ByVal oValore As Object, ByVal tpColonna As Type) As Object
+        If tpColonna Is GetType(Date) Then
+            If TypeOf oValore Is String Then Return Date.Parse(CStr(oValore), Globalization.CultureInfo.InvariantCulture)
+        End If
+        Return Convert.ChangeType(oValore, tpColonna, Globalization.CultureInfo.InvariantCulture)
+    End Function
 #End Region
 
 #Region " Code tables "

@@ -4,6 +4,15 @@
 ''' </summary>
 Public Class CLELBMENU
 
+    Public oApp As CLE__APP
+    ''' <summary>The data layer that these services read and write through.</summary>
+    Public ocldBase As New CLD__BASE
+
+    Public Sub New(ByVal App As CLE__APP)
+        oApp = App
+        ocldBase.Init(oApp)
+    End Sub
+
     ''' <summary>The totals of a document header as computed before it is saved.</summary>
     Public Class OutTestata
     End Class

@@ -1,0 +1,1 @@
+-- Schema of the SytaVan database (SQLite). One CREATE TABLE per table that a job reads or writes.
