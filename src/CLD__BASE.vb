@@ -127,12 +127,48 @@ Public Class CLD__BASE
     Public Overridable Function ValCodiceDb(ByVal strCodice As String, ByVal strDitta As String, ByVal strTabella As String, ByVal strTipoCodice As String,
                                             Optional ByRef strDescr As String = "", Optional ByRef dttOut As DataTable = Nothing,
                                             Optional ByVal strOpz1 As String = "", Optional ByVal strOpz2 As String = "", Optional ByVal strOpz3 As String = "") As Boolean
-        Throw New NotImplementedException()
+        ' The table is the one named (ANAGRACF: the customers and suppliers of ANAGRA; a short
+        ' name such as CAUM: TABCAUM); the code is its primary-key column other than codditt
+        ' (codditt itself when the company is the code, as in ANADITAC; the first other column
+        ' when it has none), and the company filter applies when the table has codditt. The
+        ' description is its first "des" column.
+        Dim strNomeTab As String = If(strTabella.ToUpper = "ANAGRACF", "ANAGRA", strTabella.ToUpper)
+        Dim dttColonne As DataTable = OpenRecordset("SELECT name, pk FROM pragma_table_info(@p0) ORDER BY cid", strNomeTab.ToLower)
+        If dttColonne.Rows.Count = 0 Then
+            strNomeTab = "TAB" & strNomeTab
+            dttColonne = OpenRecordset("SELECT name, pk FROM pragma_table_info(@p0) ORDER BY cid", strNomeTab.ToLower)
+        End If
+
+        Dim strChiave As String = ""
+        Dim strPrimaColonna As String = ""
+        Dim strCampoDescr As String = ""
+        Dim bDitta As Boolean = False
+        For Each dtrCol As DataRow In dttColonne.Rows
+            Dim strCol As String = dtrCol("name").ToString
+            If strCol = "codditt" Then bDitta = True
+            If strPrimaColonna = "" And strCol <> "codditt" Then strPrimaColonna = strCol
+            If CInt(dtrCol("pk")) > 0 And (strChiave = "" Or strChiave = "codditt") Then strChiave = strCol
+            If strCampoDescr = "" And strCol.Contains("_des") Then strCampoDescr = strCol
+        Next
+        If strChiave = "" Then strChiave = strPrimaColonna
+
+        Dim strSQL As String = "SELECT * FROM " & strNomeTab.ToLower & " WHERE " & strChiave & " = @p0"
+        If bDitta And strChiave <> "codditt" Then strSQL &= " AND codditt = @p1"
+        If strTabella.ToUpper = "ANAGRACF" Then strSQL &= " AND an_tipo IN ('C', 'F')"
+        Dim oCodice As Object = If(strTipoCodice = "N", CObj(CLN__STD.NTSCInt(strCodice)), CObj(strCodice))
+
+        dttOut = OpenRecordset(strSQL, oCodice, strDitta)
+        dttOut.TableName = strNomeTab
+        strDescr = ""
+        If dttOut.Rows.Count = 0 Then Return False
+        If strCampoDescr <> "" Then strDescr = CLN__STD.NTSCStr(dttOut.Rows(0)(strCampoDescr))
+        Return True
     End Function
 
     ''' <summary>Tells whether the barcode and the customer/supplier article-code tables are empty.</summary>
     Public Overridable Sub CheckBarcodeCodarfo(ByVal strDitta As String, ByRef bTableBarcodeEmpty As Boolean, ByRef bTableCodarfoEmpty As Boolean)
-        Throw New NotImplementedException()
+        bTableBarcodeEmpty = OpenRecordset("SELECT 1 FROM barcode WHERE codditt = @p0 LIMIT 1", strDitta).Rows.Count = 0
+        bTableCodarfoEmpty = OpenRecordset("SELECT 1 FROM codarfo WHERE codditt = @p0 LIMIT 1", strDitta).Rows.Count = 0
     End Sub
 
     ''' <summary>
@@ -140,7 +176,8 @@ Public Class CLD__BASE
     ''' (callers pass Nothing or an empty variable) gets its rows.
     ''' </summary>
     Public Overridable Sub EscompFromDate(ByVal strDitta As String, ByVal dtData As Date, ByRef lEscomp As Integer, ByRef dttSerie As DataTable)
-        Throw New NotImplementedException()
+        dttSerie = OpenRecordset("SELECT * FROM tabesco WHERE codditt = @p0 AND tb_dtineser <= @p1 AND tb_dtfieser >= @p1", strDitta, dtData.Date)
+        lEscomp = If(dttSerie.Rows.Count = 0, 0, CLN__STD.NTSCInt(dttSerie.Rows(0)("tb_codesco")))
     End Sub
 #End Region
 
@@ -152,19 +189,31 @@ Public Class CLD__BASE
     ''' </summary>
     Public Overridable Function GetSettingBus(ByVal strProgramma As String, ByVal strSezione As String, ByVal strSottoSezione As String, ByVal strNome As String,
                                               ByVal strDefault As String, Optional ByVal strTipoDoc As String = " ", Optional ByVal strDefaultGlobale As String = "") As String
-        Throw New NotImplementedException()
+        ' Options of every company are the REGISTRO rows with codditt ' '. Without a document type
+        ' (" " or ".") a missing option gives strDefault; with one, strDefaultGlobale.
+        Dim bPerTipo As Boolean = strTipoDoc.Trim <> "" And strTipoDoc <> "."
+        Dim dttOpz As DataTable = OpenRecordset("SELECT rg_valore FROM registro WHERE codditt = ' ' AND rg_programma = @p0 AND rg_sezione = @p1" &
+                                                " AND rg_sottosez = @p2 AND rg_nome = @p3 AND rg_tipodoc = @p4",
+                                                strProgramma, strSezione, strSottoSezione, strNome, If(bPerTipo, strTipoDoc, " "))
+        If dttOpz.Rows.Count = 0 Then Return If(bPerTipo, strDefaultGlobale, strDefault)
+        Return CLN__STD.NTSCStr(dttOpz.Rows(0)("rg_valore"))
     End Function
 #End Region
 
 #Region " Currencies "
     ''' <summary>Decimals of amounts in currency nValuta (0 = account currency).</summary>
     Public Overridable Function TrovaNdec(ByVal nValuta As Integer) As Integer
-        Throw New NotImplementedException()
+        ' A currency missing from TABVALU takes the decimals of the account currency (code 0).
+        Dim dttValu As DataTable = OpenRecordset("SELECT tb_ndec FROM tabvalu WHERE tb_codvalu IN (@p0, 0) ORDER BY tb_codvalu DESC", nValuta)
+        If dttValu.Rows.Count = 0 Then Return 0
+        Return CLN__STD.NTSCInt(dttValu.Rows(0)("tb_ndec"))
     End Function
 
     ''' <summary>Decimals of unit prices in currency nValuta (0 = account currency).</summary>
     Public Overridable Function TrovaNdecSuPrzUn(ByVal nValuta As Integer) As Integer
-        Throw New NotImplementedException()
+        Dim dttValu As DataTable = OpenRecordset("SELECT tb_ndecpu FROM tabvalu WHERE tb_codvalu IN (@p0, 0) ORDER BY tb_codvalu DESC", nValuta)
+        If dttValu.Rows.Count = 0 Then Return 0
+        Return CLN__STD.NTSCInt(dttValu.Rows(0)("tb_ndecpu"))
     End Function
 
     ''' <summary>
@@ -174,7 +223,11 @@ Public Class CLD__BASE
     ''' </summary>
     Public Overridable Function ConvImpEur(ByVal bArrotonda As Boolean, ByVal dImporto As Decimal, ByVal nValuta As Integer, ByVal dtData As Date,
                                            ByVal dCambio As Decimal, Optional ByVal bOpz As Boolean = False) As Decimal
-        Throw New NotImplementedException()
+        ' dCambio is the units of currency nValuta worth one unit of the account currency.
+        If nValuta = 0 Then Return dImporto
+        Dim dImpValuta As Decimal = dImporto * dCambio
+        If bArrotonda Then dImpValuta = CLN__STD.ArrDbl(dImpValuta, TrovaNdecSuPrzUn(nValuta))
+        Return dImpValuta
     End Function
 
     ''' <summary>
@@ -183,7 +236,10 @@ Public Class CLD__BASE
     ''' </summary>
     Public Overridable Function ConvImpValuta(ByVal strDitta As String, ByVal bArrotonda As Boolean, ByVal dImporto As Decimal, ByVal nValuta As Integer,
                                               ByVal dtData As Date, ByVal dCambio As Decimal, ByVal bOpz As Boolean) As Decimal
-        Throw New NotImplementedException()
+        If nValuta = 0 Or dCambio = 0 Then Return dImporto
+        Dim dImpConto As Decimal = dImporto / dCambio
+        If bArrotonda Then dImpConto = CLN__STD.ArrDbl(dImpConto, TrovaNdecSuPrzUn(0))
+        Return dImpConto
     End Function
 #End Region
 
