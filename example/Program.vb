@@ -46,7 +46,7 @@ Module Program
         oCleBoll.dttET.Rows(0)("et_conto") = CInt(args(2))
         For i As Integer = 3 To args.Length - 1
             Dim aArt() As String = args(i).Split(":"c)
-            oCleBoll.AggiungiRigaCorpo(False, aArt(0), 0, 0, 0, 0)
+            oCleBoll.AggiungiRigaCorpo(True, aArt(0), 0, 0, 0, 0)
             oCleBoll.dttEC.Rows(oCleBoll.dttEC.Rows.Count - 1)("ec_quant") = Decimal.Parse(aArt(1), CultureInfo.InvariantCulture)
             If Not oCleBoll.RecordSalva(oCleBoll.dttEC.Rows.Count - 1, False, Nothing) Then Return 1
         Next

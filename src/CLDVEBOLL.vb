@@ -376,8 +376,11 @@ Public Class CLDVEBOLL
                              " AND tb_flca2 = 'S'", strDitta, CLN__STD.NTSCDate(strDatdoc)).Rows.Count > 0
     End Function
 
+    ''' <summary>The current accounting year of strDitta (the one that covers today) in dttEser, with its start tb_dtineser; False when none does.</summary>
     Public Overridable Function DataInizioEsercizio(ByVal strDitta As String, ByRef dttEser As DataTable) As Boolean
-        Throw New NotImplementedException()
+        dttEser = OpenRecordset("SELECT tb_codesco, tb_dtineser FROM tabesco WHERE codditt = @p0 AND date(tb_dtineser) <= date(@p1) AND date(tb_dtfieser) >= date(@p1)",
+                                strDitta, Date.Today)
+        Return dttEser.Rows.Count > 0
     End Function
 #End Region
 
@@ -450,8 +453,10 @@ Public Class CLDVEBOLL
         Return dttFratelli.Rows.Count = 0
     End Function
 
+    ''' <summary>How many progress records of project tasks (proeseb) document strTipork/nAnno/strSerie/lNumdoc wrote, in column Records of dttPM.</summary>
     Public Overridable Sub CheckPM(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttPM As DataTable)
-        Throw New NotImplementedException()
+        dttPM = OpenRecordset("SELECT COUNT(*) AS Records FROM proeseb WHERE codditt = @p0 AND pe_tipork = @p1 AND pe_anno = @p2 AND pe_serie = @p3 AND pe_numdoc = @p4",
+                              strDitta, strTipork, nAnno, strSerie, lNumdoc)
     End Sub
 #End Region
 
@@ -476,8 +481,95 @@ Public Class CLDVEBOLL
         Return True
     End Function
 
+    ''' <summary>
+    ''' Balances of the goods on approval that account lConto (destination lCoddest) still holds in
+    ''' warehouse nMagaz: table SALDI of dsSaldi gets one row per document row that loaded nMagaz
+    ''' (its causale, or its second causale on mm_magaz2, with tb_esist 1) for that account, with
+    ''' the quantity (and the 24 size quantities) not yet taken by the rows that refer to it
+    ''' (mm_cv*). The rows of document strTipork/nAnno/strSerie/lNumdoc are not counted: the
+    ''' entity nets the ones it holds. strCodart "" takes every article, otherwise only strCodart
+    ''' in phase nFase. mm_quadaeva (and its 24 size columns) start at 0 and xx_selez at "N".
+    ''' </summary>
     Public Overridable Function CreaSaldiCtoVisione(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal nMagaz As Integer, ByVal lConto As Integer, ByVal lCoddest As Integer, ByVal strCodart As String, ByVal nFase As Integer, ByRef dsSaldi As DataSet) As Boolean
-        Throw New NotImplementedException()
+        Dim strTaglie As String = ""
+        Dim strTaglieEvase As String = ""
+        Dim strChiave As String
+        Dim nTaglia As Integer
+        Dim dttSaldi As DataTable
+        Dim dttEvasi As DataTable
+
+        For nTaglia = 1 To 24
+            strTaglie &= ", movmagtc.mm_quant" & nTaglia.ToString("00") & " AS mm_qtares_" & nTaglia.ToString("00")
+            strTaglieEvase &= ", movmagtc.mm_quant" & nTaglia.ToString("00")
+        Next
+
+        'righe che hanno caricato il magazzino del c/to visione per il cliente/destinazione
+        dttSaldi = OpenRecordset("SELECT movmag.mm_codart, movmag.mm_fase, movmag.mm_tipork AS mm_cvtipo, movmag.mm_anno AS mm_cvanno, movmag.mm_serie AS mm_cvserie," &
+            " movmag.mm_numdoc AS mm_cvnum, movmag.mm_riga AS mm_cvriga, movmag.mm_descr, movmag.mm_desint, movmag.mm_note, movmag.mm_lotto," &
+            " movmag.mm_commeca, movmag.mm_subcommeca, movmag.mm_quant AS mm_qtares" & strTaglie &
+            " FROM movmag INNER JOIN testmag ON testmag.codditt = movmag.codditt AND tm_tipork = movmag.mm_tipork AND tm_anno = movmag.mm_anno" &
+            " AND tm_serie = movmag.mm_serie AND tm_numdoc = movmag.mm_numdoc" &
+            " LEFT JOIN tabcaum c1 ON c1.tb_codcaum = movmag.mm_causale LEFT JOIN tabcaum c2 ON c2.tb_codcaum = movmag.mm_causale2" &
+            " LEFT JOIN movmagtc ON movmagtc.codditt = movmag.codditt AND movmagtc.mm_tipork = movmag.mm_tipork AND movmagtc.mm_anno = movmag.mm_anno" &
+            " AND movmagtc.mm_serie = movmag.mm_serie AND movmagtc.mm_numdoc = movmag.mm_numdoc AND movmagtc.mm_riga = movmag.mm_riga" &
+            " WHERE movmag.codditt = @p0 AND tm_conto = @p1 AND tm_coddest = @p2" &
+            " AND ((movmag.mm_magaz = @p3 AND c1.tb_esist = 1) OR (movmag.mm_magaz2 = @p3 AND c2.tb_esist = 1))" &
+            " AND (@p4 = '' OR (movmag.mm_codart = @p4 AND movmag.mm_fase = @p5))" &
+            " ORDER BY movmag.mm_codart, movmag.mm_fase, movmag.mm_anno, movmag.mm_serie, movmag.mm_numdoc, movmag.mm_riga",
+            strDitta, lConto, lCoddest, nMagaz, strCodart.Trim, nFase)
+
+        'quantità già scaricate da altri documenti che si riferiscono a quelle righe
+        dttEvasi = OpenRecordset("SELECT movmag.mm_cvtipo, movmag.mm_cvanno, movmag.mm_cvserie, movmag.mm_cvnum, movmag.mm_cvriga, movmag.mm_quant" & strTaglieEvase &
+            " FROM movmag INNER JOIN testmag ON testmag.codditt = movmag.codditt AND tm_tipork = movmag.mm_cvtipo AND tm_anno = movmag.mm_cvanno" &
+            " AND tm_serie = movmag.mm_cvserie AND tm_numdoc = movmag.mm_cvnum" &
+            " LEFT JOIN movmagtc ON movmagtc.codditt = movmag.codditt AND movmagtc.mm_tipork = movmag.mm_tipork AND movmagtc.mm_anno = movmag.mm_anno" &
+            " AND movmagtc.mm_serie = movmag.mm_serie AND movmagtc.mm_numdoc = movmag.mm_numdoc AND movmagtc.mm_riga = movmag.mm_riga" &
+            " WHERE movmag.codditt = @p0 AND movmag.mm_cvnum <> 0 AND tm_conto = @p1 AND tm_coddest = @p2" &
+            " AND NOT (movmag.mm_tipork = @p3 AND movmag.mm_anno = @p4 AND movmag.mm_serie = @p5 AND movmag.mm_numdoc = @p6)",
+            strDitta, lConto, lCoddest, strTipork, nAnno, strSerie, lNumdoc)
+
+        For Each dtrSaldo As DataRow In dttSaldi.Rows
+            For nTaglia = 1 To 24
+                dtrSaldo("mm_qtares_" & nTaglia.ToString("00")) = CLN__STD.NTSCDec(dtrSaldo("mm_qtares_" & nTaglia.ToString("00")))
+            Next
+        Next
+        For Each dtrEvaso As DataRow In dttEvasi.Rows
+            strChiave = "mm_cvtipo = " & CLN__STD.CStrSQL(dtrEvaso("mm_cvtipo")) & " AND mm_cvanno = " & CLN__STD.NTSCInt(dtrEvaso("mm_cvanno")).ToString &
+                        " AND mm_cvserie = " & CLN__STD.CStrSQL(dtrEvaso("mm_cvserie")) & " AND mm_cvnum = " & CLN__STD.NTSCInt(dtrEvaso("mm_cvnum")).ToString &
+                        " AND mm_cvriga = " & CLN__STD.NTSCInt(dtrEvaso("mm_cvriga")).ToString
+            For Each dtrSaldo As DataRow In dttSaldi.Select(strChiave)
+                dtrSaldo("mm_qtares") = CLN__STD.NTSCDec(dtrSaldo("mm_qtares")) - CLN__STD.NTSCDec(dtrEvaso("mm_quant"))
+                For nTaglia = 1 To 24
+                    dtrSaldo("mm_qtares_" & nTaglia.ToString("00")) = CLN__STD.NTSCDec(dtrSaldo("mm_qtares_" & nTaglia.ToString("00"))) -
+                                                                     CLN__STD.NTSCDec(dtrEvaso("mm_quant" & nTaglia.ToString("00")))
+                Next
+            Next
+        Next
+
+        'restano le righe con qualcosa ancora in c/to visione
+        For Each dtrSaldo As DataRow In dttSaldi.Select("mm_qtares <= 0")
+            dtrSaldo.Delete()
+        Next
+
+        dttSaldi.Columns.Add("mm_quadaeva", GetType(Decimal))
+        For nTaglia = 1 To 24
+            dttSaldi.Columns.Add("mm_quadaeva_" & nTaglia.ToString("00"), GetType(Decimal))
+        Next
+        dttSaldi.Columns.Add("xx_selez", GetType(String))
+        For Each dtrSaldo As DataRow In dttSaldi.Rows
+            If dtrSaldo.RowState = DataRowState.Deleted Then Continue For
+            dtrSaldo("mm_quadaeva") = 0D
+            For nTaglia = 1 To 24
+                dtrSaldo("mm_quadaeva_" & nTaglia.ToString("00")) = 0D
+            Next
+            dtrSaldo("xx_selez") = "N"
+        Next
+        dttSaldi.AcceptChanges()
+
+        dttSaldi.TableName = "SALDI"
+        dsSaldi = New DataSet
+        dsSaldi.Tables.Add(dttSaldi)
+        Return True
     End Function
 #End Region
 
@@ -556,8 +648,47 @@ Public Class CLDVEBOLL
         Throw New NotImplementedException()
     End Sub
 
+    ''' <summary>
+    ''' Reverses stored document strTipork/nAnno/strSerie/lNumdoc, so that the import/export can
+    ''' bring it in again: in one transaction what its rows evaded (order and picking-note rows) is
+    ''' given back and the document leaves every table it is stored in. A document dated on or
+    ''' before strDtIniMenoUno (the day before the current accounting year starts) belongs to a
+    ''' closed year and stays: strMsg says why and the result is False. bGestImpExp is the
+    ''' Import/Export module, off without a licence; nothing here depends on it.
+    ''' </summary>
     Public Overridable Function DocStornaImportExport(ByVal strDitta As String, ByVal bGestImpExp As Boolean, ByVal strDtIniMenoUno As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef strMsg As String) As Boolean
-        Throw New NotImplementedException()
+        ' Document tables and their key columns (type, year, series, number).
+        Dim aTabelle()() As String = {New String() {"testmag", "tm_tipork", "tm_anno", "tm_serie", "tm_numdoc"},
+                                      New String() {"testmagc", "tm_tipork", "tm_anno", "tm_serie", "tm_numdoc"},
+                                      New String() {"movmag", "mm_tipork", "mm_anno", "mm_serie", "mm_numdoc"},
+                                      New String() {"movmagtc", "mm_tipork", "mm_anno", "mm_serie", "mm_numdoc"},
+                                      New String() {"lavcent", "lce_tipork", "lce_anno", "lce_serie", "lce_numdoc"},
+                                      New String() {"movcla", "mc_outipo", "mc_ouanno", "mc_ouserie", "mc_ounum"},
+                                      New String() {"movmatr", "mma_tipork", "mma_anno", "mma_serie", "mma_numdoc"},
+                                      New String() {"movcona", "mma_tipork", "mma_anno", "mma_serie", "mma_numdoc"},
+                                      New String() {"schetrasp", "sct_tipork", "sct_anno", "sct_serie", "sct_numdoc"}}
+        Dim bOk As Boolean = False
+        Dim dtDatdoc As Date = CLN__STD.NTSCDate(OpenRecordset("SELECT tm_datdoc FROM testmag WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2" &
+                                                               " AND tm_serie = @p3 AND tm_numdoc = @p4", strDitta, strTipork, nAnno, strSerie, lNumdoc).Rows(0)("tm_datdoc"))
+
+        If dtDatdoc <= CLN__STD.NTSCDate(strDtIniMenoUno) Then
+            strMsg = oApp.Tr(Me, 0, "Il documento è del |" & dtDatdoc.ToShortDateString & "|, anteriore all'inizio dell'esercizio in corso." & vbCrLf &
+                                    "    Elaborazione non effettuata.")
+            Return False
+        End If
+
+        IniziaTransazione()
+        Try
+            SalvaDocumentoEvasioni(strDitta, strTipork, nAnno, strSerie, lNumdoc, -1)
+            For Each aTabella As String() In aTabelle
+                Esegui("DELETE FROM " & aTabella(0) & " WHERE codditt = @p0 AND " & aTabella(1) & " = @p1 AND " & aTabella(2) & " = @p2 AND " &
+                       aTabella(3) & " = @p3 AND " & aTabella(4) & " = @p4", strDitta, strTipork, nAnno, strSerie, lNumdoc)
+            Next
+            bOk = True
+        Finally
+            ChiudiTransazione(bOk)
+        End Try
+        Return True
     End Function
 #End Region
 
@@ -570,7 +701,10 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function GetMovmagRiga(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer, ByRef dttMovmag As DataTable) As Boolean
-        Throw New NotImplementedException()
+        ' Row lRiga of document strTipork/nAnno/strSerie/lNumdoc as stored (no row when it is not there).
+        dttMovmag = OpenRecordset("SELECT * FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4" &
+                                  " AND mm_riga = @p5", strDitta, strTipork, nAnno, strSerie, lNumdoc, lRiga)
+        Return True
     End Function
 
     Public Overridable Function GetMovmagPerAutoCarprod(ByVal strDitta As String, ByVal strTipoDoc As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal bTestEsist As Boolean, ByRef dttMMOut As DataTable, ByRef dttMatrOut As DataTable, ByRef dttTCOut As DataTable) As Boolean
@@ -667,9 +801,9 @@ Public Class CLDVEBOLL
         Throw New NotImplementedException()
     End Function
 
-    ''' <summary>Number and date of the cash-register receipt (tm_numsco, tm_datsco) of the taking oDoc.</summary>
+    ''' <summary>Number and date of the cash-register receipt (testmagc tm_numsco, tm_datsco) of the taking oDoc.</summary>
     Public Overridable Function EstremiCorrispettivo(ByVal oDoc As NTSDoc) As DataTable
-        Return OpenRecordset("SELECT tm_numsco, tm_datsco FROM testmag WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2" &
+        Return OpenRecordset("SELECT tm_numsco, tm_datsco FROM testmagc WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2" &
                              " AND tm_serie = @p3 AND tm_numdoc = @p4", oDoc.strDitta, oDoc.strTipork, oDoc.nAnno, oDoc.strSerie, oDoc.lNumdoc)
     End Function
 #End Region

@@ -148,7 +148,7 @@ Public Class CLELBMENU
         ' due dates (those settled by itself too); strMsg the reason of a refusal. strTipo: every
         ' caller passes "N"; bSilent: the callers show strMsg themselves.
         If lNumreg = 0 Then Return True
-        dttScad = ocldBase.OpenRecordset("SELECT * FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2 AND sc_flsaldato = 'S'", _
+        dttScad = ocldBase.OpenRecordset("SELECT * FROM scaden WHERE codditt = @p0 AND date(sc_datreg) = date(@p1) AND sc_numreg = @p2 AND sc_flsaldato = 'S'", _
                                          strDitta, CLN__STD.NTSCDate(strDatreg), lNumreg)
         For Each dtrScad As DataRow In dttScad.Rows
             If CLN__STD.NTSCDate(dtrScad("sc_dtsaldato")) <> CLN__STD.NTSCDate(strDatreg) Or CLN__STD.NTSCInt(dtrScad("sc_rgsaldato")) <> lNumreg Then
@@ -169,10 +169,10 @@ Public Class CLELBMENU
         Dim dtDatreg As Date = CLN__STD.NTSCDate(strDatreg)
         ocldBase.IniziaTransazione()
         Try
-            ocldBase.Esegui("DELETE FROM prinot WHERE codditt = @p0 AND pn_datreg = @p1 AND pn_numreg = @p2", strDitta, dtDatreg, lNumreg)
-            ocldBase.Esegui("DELETE FROM scaden WHERE codditt = @p0 AND sc_datreg = @p1 AND sc_numreg = @p2", strDitta, dtDatreg, lNumreg)
+            ocldBase.Esegui("DELETE FROM prinot WHERE codditt = @p0 AND date(pn_datreg) = date(@p1) AND pn_numreg = @p2", strDitta, dtDatreg, lNumreg)
+            ocldBase.Esegui("DELETE FROM scaden WHERE codditt = @p0 AND date(sc_datreg) = date(@p1) AND sc_numreg = @p2", strDitta, dtDatreg, lNumreg)
             ocldBase.Esegui("UPDATE scaden SET sc_flsaldato = 'N', sc_dtsaldato = NULL, sc_rgsaldato = 0" & _
-                            " WHERE codditt = @p0 AND sc_dtsaldato = @p1 AND sc_rgsaldato = @p2", strDitta, dtDatreg, lNumreg)
+                            " WHERE codditt = @p0 AND date(sc_dtsaldato) = date(@p1) AND sc_rgsaldato = @p2", strDitta, dtDatreg, lNumreg)
             ocldBase.ChiudiTransazione(True)
         Catch
             ocldBase.ChiudiTransazione(False)

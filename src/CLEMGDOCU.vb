@@ -459,6 +459,42 @@ Public Class CLEMGDOCU
             ocldBase.Init(oApp)
             oCldDocu = ocldBase
 
+            ' The warehouses and the contropartite that the rows' checks look up.
+            dsTabmaga = New DataSet
+            dsTabmaga.Tables.Add(ocldBase.OpenRecordset("SELECT * FROM tabmaga"))
+            dsTabmaga.Tables(0).TableName = "TABMAGA"
+            dsTabcove = New DataSet
+            dsTabcove.Tables.Add(ocldBase.OpenRecordset("SELECT * FROM tabcove"))
+            dsTabcove.Tables(0).TableName = "TABCOVE"
+
+            ' Sales (TABPEVE) and purchase (TABPEAC) settings: the VAT codes of the footer charges
+            ' by date band, the art. 15 code, the start time of new documents, the default document type.
+            With ocldBase.OpenRecordset("SELECT * FROM tabpeve WHERE tb_codpeve = 1").Rows(0)
+                nPeveIvaInc = NTSCInt(!tb_ivainc)
+                nPeveIvaInc2 = NTSCInt(!tb_ivainc2)
+                nPeveIvaInc3 = NTSCInt(!tb_ivainc3)
+                strPeveIvaInc2Fine = NTSCDate(!tb_dtfineinc2).ToShortDateString
+                strPeveIvaInc3Fine = NTSCDate(!tb_dtfineinc3).ToShortDateString
+                nPeveIva15 = NTSCInt(!tb_iva15)
+                strPeveDatora = NTSCStr(!tb_datora)
+                nGLOBPeveTipobf = NTSCInt(!tb_tipobf)
+            End With
+            With ocldBase.OpenRecordset("SELECT * FROM tabpeac WHERE tb_codpeac = 1").Rows(0)
+                nPeacIvainc = NTSCInt(!tb_ivainc)
+                nPeacIvaInc2 = NTSCInt(!tb_ivainc2)
+                nPeacIvaInc3 = NTSCInt(!tb_ivainc3)
+                strPeacIvaInc2Fine = NTSCDate(!tb_dtfineinc2).ToShortDateString
+                strPeacIvaInc3Fine = NTSCDate(!tb_dtfineinc3).ToShortDateString
+                nPeacIva15 = NTSCInt(!tb_iva15)
+                nPeacScapro = NTSCInt(!tb_scapro)
+                nGLOBPeacTipobf = NTSCInt(!tb_tipobf)
+            End With
+
+            ' Posting to accounting after a save: "S" issued documents, "P" received ones, "A"
+            ' both, "N" none.
+            strCallPnfa = ocldBase.GetSettingBus("OPZIONI", ".", ".", "CallPnfa", "N", " ", "N")
+            bCallPnfa = (strCallPnfa <> "N")
+
             ' Module masks of the licence. Only the bits that the code names are read: 131072
             ' project management, 33554432 RSM models. TCO, retail, GPV and contracts have no bit
             ' here, so bModTCO, bModRET, bModGPV and bModCCC stay off.
@@ -948,13 +984,16 @@ Public Class CLEMGDOCU
         End Try
     End Sub
     ''' <summary>
-    ''' Totals of the document from its rows: et_totmerce(v) is the rows' value; the VAT breakdown
-    ''' (et_codiva_n, et_imponib_n, et_imponibv_n, et_imposta_n, up to 8 codes in the order the
-    ''' rows use them) takes each row's value on its ec_codiva, transport, packing and collection
-    ''' charges on the charges' VAT code of the document date and stamps on the art. 15 code (the
-    ''' charges' code when none); et_totdoc(v) is taxable plus tax. Amounts are rounded to the
-    ''' decimals of their currency, the tax per code. With et_flscdb "S" the breakdown was typed
-    ''' by hand and stays as it is. oParamSalvaDocumento: no caller reads it back.
+    ''' Totals of the document from its rows, each valued again from its price (SettaValoriRiga):
+    ''' et_totmerce(v) is the rows' value; the VAT breakdown (et_codiva_n, et_imponib_n,
+    ''' et_imponibv_n, et_imposta_n, up to 8 codes in the order the rows use them) takes each
+    ''' row's value on its ec_codiva, transport, packing and collection charges on the charges' VAT
+    ''' code of the document date and stamps on the art. 15 code (the charges' code when none);
+    ''' et_totdoc(v) is taxable plus tax. Amounts are rounded to the decimals of their currency,
+    ''' the tax per code on its summed taxable. In a VAT-included document (et_scorpo "S") a code
+    ''' sums the rows' VAT-included values (xxo_valrigaic; the charges too with the option
+    ''' bSpesePiedeIvateDocScorporo) and the tax is taken out of that sum. With et_flscdb "S" the
+    ''' breakdown was typed by hand and stays as it is. oParamSalvaDocumento: no caller reads it.
     ''' </summary>
     Public Overridable Function CalcolaTotali(Optional ByRef oParamSalvaDocumento As CLELBMENU.OutTestata = Nothing) As Boolean
         Dim n As Integer
@@ -963,23 +1002,27 @@ Public Class CLEMGDOCU
         Dim dAliq As Decimal
         Dim dTotdoc As Decimal = 0
         Dim dTotdocv As Decimal = 0
+        Dim aLordo(8) As Decimal
         Dim dttCiva As DataTable = Nothing
         Try
             Dim dtrT As DataRow = dttET.Rows(0)
             Dim bManuale As Boolean = (NTSCStr(dtrT("et_flscdb")) = "S")
+            Dim bScorporo As Boolean = (NTSCStr(dtrT("et_scorpo")) = "S")
             Dim nDec As Integer = oCldDocu.TrovaNdec(0)
             Dim nDecV As Integer = oCldDocu.TrovaNdec(NTSCInt(dtrT("et_valuta")))
             Dim dtDatdoc As Date = NTSCDate(dtrT("et_datdoc"))
 
-            ' Adds an amount to the slot of its VAT code, taking the first free slot for a new code.
-            Dim AggiungiImponibile As Action(Of Integer, Decimal, Decimal) = _
-                Sub(nCodiva As Integer, dImp As Decimal, dImpv As Decimal)
-                    If bManuale Or nCodiva = 0 Or (dImp = 0 And dImpv = 0) Then Return
+            ' Adds an amount to the slot of its VAT code, taking the first free slot for a new code;
+            ' a VAT-included amount (dLordo) goes apart.
+            Dim AggiungiImponibile As Action(Of Integer, Decimal, Decimal, Decimal) = _
+                Sub(nCodiva As Integer, dImp As Decimal, dImpv As Decimal, dLordo As Decimal)
+                    If bManuale Or nCodiva = 0 Or (dImp = 0 And dImpv = 0 And dLordo = 0) Then Return
                     For nSlot As Integer = 1 To 8
                         If NTSCInt(dtrT("et_codiva_" & nSlot)) = 0 Then dtrT("et_codiva_" & nSlot) = nCodiva
                         If NTSCInt(dtrT("et_codiva_" & nSlot)) = nCodiva Then
                             dtrT("et_imponib_" & nSlot) = NTSCDec(dtrT("et_imponib_" & nSlot)) + dImp
                             dtrT("et_imponibv_" & nSlot) = NTSCDec(dtrT("et_imponibv_" & nSlot)) + dImpv
+                            aLordo(nSlot) += dLordo
                             Return
                         End If
                     Next
@@ -994,9 +1037,14 @@ Public Class CLEMGDOCU
             dtrT("et_totmerce") = 0 : dtrT("et_totmercev") = 0
             For Each dtrRiga As DataRow In dttEC.Rows
                 If dtrRiga.RowState = DataRowState.Deleted Then Continue For
+                SettaValoriRiga(dtrRiga)
                 dtrT("et_totmerce") = NTSCDec(dtrT("et_totmerce")) + NTSCDec(dtrRiga("ec_valore"))
                 dtrT("et_totmercev") = NTSCDec(dtrT("et_totmercev")) + NTSCDec(dtrRiga("ec_valorev"))
-                AggiungiImponibile(NTSCInt(dtrRiga("ec_codiva")), NTSCDec(dtrRiga("ec_valore")), NTSCDec(dtrRiga("ec_valorev")))
+                If bScorporo Then
+                    AggiungiImponibile(NTSCInt(dtrRiga("ec_codiva")), 0, NTSCDec(dtrRiga("ec_valorev")), NTSCDec(dtrRiga("xxo_valrigaic")))
+                Else
+                    AggiungiImponibile(NTSCInt(dtrRiga("ec_codiva")), NTSCDec(dtrRiga("ec_valore")), NTSCDec(dtrRiga("ec_valorev")), 0)
+                End If
             Next
             dtrT("et_totmerce") = ArrDbl(NTSCDec(dtrT("et_totmerce")), nDec)
             dtrT("et_totmercev") = ArrDbl(NTSCDec(dtrT("et_totmercev")), nDecV)
@@ -1010,9 +1058,10 @@ Public Class CLEMGDOCU
                 nCodivaBolli = nPeacIva15
             End If
             If nCodivaBolli = 0 Then nCodivaBolli = nCodivaSpese
-            AggiungiImponibile(nCodivaSpese, NTSCDec(dtrT("et_speacc")) + NTSCDec(dtrT("et_speimb")) + NTSCDec(dtrT("et_speinc")), _
-                               NTSCDec(dtrT("et_speaccv")) + NTSCDec(dtrT("et_speimbv")) + NTSCDec(dtrT("et_speincv")))
-            AggiungiImponibile(nCodivaBolli, NTSCDec(dtrT("et_bolli")), NTSCDec(dtrT("et_bolliv")))
+            Dim dSpese As Decimal = NTSCDec(dtrT("et_speacc")) + NTSCDec(dtrT("et_speimb")) + NTSCDec(dtrT("et_speinc"))
+            Dim bSpeseLorde As Boolean = bScorporo And oApp.oGvar.bSpesePiedeIvateDocScorporo
+            AggiungiImponibile(nCodivaSpese, If(bSpeseLorde, 0, dSpese), NTSCDec(dtrT("et_speaccv")) + NTSCDec(dtrT("et_speimbv")) + NTSCDec(dtrT("et_speincv")), If(bSpeseLorde, dSpese, 0))
+            AggiungiImponibile(nCodivaBolli, NTSCDec(dtrT("et_bolli")), NTSCDec(dtrT("et_bolliv")), 0)
 
             For n = 1 To 8
                 If NTSCInt(dtrT("et_codiva_" & n)) = 0 Then Exit For
@@ -1020,9 +1069,11 @@ Public Class CLEMGDOCU
                     Throw New NTSException(oApp.Tr(Me, 0, "Codice IVA |" & NTSCInt(dtrT("et_codiva_" & n)) & "| inesistente."))
                 End If
                 dAliq = NTSCDec(dttCiva.Rows(0)("tb_aliq"))
-                dtrT("et_imponib_" & n) = ArrDbl(NTSCDec(dtrT("et_imponib_" & n)), nDec)
+                Dim dImpostaLordo As Decimal = ArrDbl(aLordo(n) * dAliq / (100 + dAliq), nDec)
+                Dim dNetto As Decimal = ArrDbl(NTSCDec(dtrT("et_imponib_" & n)), nDec)
+                dtrT("et_imponib_" & n) = dNetto + aLordo(n) - dImpostaLordo
                 dtrT("et_imponibv_" & n) = ArrDbl(NTSCDec(dtrT("et_imponibv_" & n)), nDecV)
-                If Not bManuale Then dtrT("et_imposta_" & n) = ArrDbl(NTSCDec(dtrT("et_imponib_" & n)) * dAliq / 100, nDec)
+                If Not bManuale Then dtrT("et_imposta_" & n) = ArrDbl(dNetto * dAliq / 100, nDec) + dImpostaLordo
                 dTotdoc += NTSCDec(dtrT("et_imponib_" & n)) + NTSCDec(dtrT("et_imposta_" & n))
                 dTotdocv += NTSCDec(dtrT("et_imponibv_" & n)) + ArrDbl(NTSCDec(dtrT("et_imponibv_" & n)) * dAliq / 100, nDecV)
             Next
@@ -1464,8 +1515,13 @@ Public Class CLEMGDOCU
     Public Overridable Function Accconf_CheckBeforecolupdate(ByVal strTipo As String, ByVal nCodice As Integer) As Boolean
         Return True
     End Function
+    ''' <summary>
+    ''' Whether the user may save or (strOperazione "CANC") delete the document: a block comes
+    ''' from the access configuration that AccconfGetBlocchi reads into dttAccconf, and none is
+    ''' installed, so every document may be saved and deleted.
+    ''' </summary>
     Public Overridable Function Accconf_CheckSalvaCancella(ByVal strOperazione As String) As Boolean
-        Throw New NotImplementedException()
+        Return True
     End Function
     ''' <summary>
     ''' Whether the user may see the document just opened: a block comes from the access
@@ -1954,7 +2010,7 @@ Public Class CLEMGDOCU
                 "SELECT " & If(strTipoControllo = "U", "mm_valore * 1.0 / mm_quant", "TOTAL(mm_valore) / TOTAL(mm_quant)") & " AS costo" & _
                 " FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale JOIN testmag ON testmag.codditt = movmag.codditt AND tm_tipork = mm_tipork" & _
                 " AND tm_anno = mm_anno AND tm_serie = mm_serie AND tm_numdoc = mm_numdoc" & _
-                " WHERE movmag.codditt = @p0 AND mm_codart = @p1 AND mm_fase = @p2 AND tb_ultcos = 'S' AND mm_quant <> 0 AND tm_datdoc <= @p3" & _
+                " WHERE movmag.codditt = @p0 AND mm_codart = @p1 AND mm_fase = @p2 AND tb_ultcos = 'S' AND mm_quant <> 0 AND date(tm_datdoc) <= date(@p3)" & _
                 If(strTipoControllo = "U", " ORDER BY tm_datdoc DESC, mm_ultagg DESC LIMIT 1", ""), strDittaCorrente, strCodart, nFase, dtDatdoc)
             If dttCosto.Rows.Count = 0 Then Return True
             Dim nDec As Integer = oCldDocu.TrovaNdecSuPrzUn(0)
@@ -1968,7 +2024,7 @@ Public Class CLEMGDOCU
                     ThrowRemoteEvent(New NTSEventArgs("", strMsg & vbCrLf & oApp.Tr(Me, 0, "Impossibile salvare.")))
                     Return False
                 Case "A", "P"
-                    Dim oEvento As New NTSEventArgs(If(strControllo = "A", "MSG_NOYES", "MSG_PASSWORD"), strMsg & vbCrLf & _
+                    Dim oEvento As New NTSEventArgs(If(strControllo = "A", "MSG_NOYES", "INPUTPWD"), strMsg & vbCrLf & _
                                                     If(strControllo = "A", oApp.Tr(Me, 0, "Proseguire ugualmente?"), oApp.Tr(Me, 0, "Indicare la password per proseguire.")))
                     ThrowRemoteEvent(oEvento)
                     If strControllo = "A" Then Return oEvento.RetValue <> "NO"
@@ -2087,14 +2143,39 @@ Public Class CLEMGDOCU
             ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End Try
     End Sub
+    ''' <summary>The log of an operation in progress (LogStart .. LogStop).</summary>
+    Private swLog As System.IO.StreamWriter = Nothing
+
+    ''' <summary>
+    ''' Starts the log of operation strNomeLog: the file "entity_user.log" (CLEVEBOLL_name.log) in
+    ''' the server directory of oApp, emptied, with the operation's name on its first line;
+    ''' nCountLog counts its errors from 0. False when the file cannot be written.
+    ''' </summary>
     Public Overridable Function LogStart(ByVal strNomeLog As String) As Boolean
-        Throw New NotImplementedException()
+        Try
+            LogStop()
+            swLog = New System.IO.StreamWriter(System.IO.Path.Combine(oApp.ServerDir, Me.GetType.Name & "_" & oApp.User.Nome & ".log"), False)
+            swLog.WriteLine(strNomeLog)
+            swLog.Flush()
+            nCountLog = 0
+            Return True
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+            Return False
+        End Try
     End Function
+    ''' <summary>Writes strTesto in the log started by LogStart; bErrore counts it in nCountLog.</summary>
     Public Overridable Sub LogWrite(ByVal strTesto As String, ByVal bErrore As Boolean)
-        Throw New NotImplementedException()
+        swLog.WriteLine(strTesto)
+        swLog.Flush()
+        If bErrore Then nCountLog += 1
     End Sub
+    ''' <summary>Closes the log, if one is open.</summary>
     Public Overridable Sub LogStop()
-        Throw New NotImplementedException()
+        If swLog Is Nothing Then Return
+        swLog.Dispose()
+        swLog = Nothing
     End Sub
     ''' <summary>The module mask of company strDitta in the licence (oApp).</summary>
     Public Overridable Function ModuliDittaDitt(ByVal strDitta As String) As Integer

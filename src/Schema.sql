@@ -28,7 +28,7 @@ CREATE TABLE testmag (
     tm_aspetto TEXT DEFAULT ' ',
     tm_banc1 TEXT DEFAULT ' ',
     tm_banc2 TEXT DEFAULT ' ',
-    tm_blocco TEXT DEFAULT ' ',
+    tm_blocco TEXT DEFAULT 'N',
     tm_bolli DECIMAL DEFAULT 0,
     tm_bolliv DECIMAL DEFAULT 0,
     tm_cab INTEGER DEFAULT 0,
@@ -95,13 +95,13 @@ CREATE TABLE testmag (
     tm_datsca_8 DATETIME,
     tm_dtcomiva DATETIME,
     tm_dtiniz DATETIME,
-    tm_flbolli TEXT DEFAULT ' ',
-    tm_flcont TEXT DEFAULT ' ',
-    tm_flevas TEXT DEFAULT ' ',
-    tm_flfatt TEXT DEFAULT ' ',
-    tm_flprov TEXT DEFAULT ' ',
-    tm_flscdb TEXT DEFAULT ' ',
-    tm_flspinc TEXT DEFAULT ' ',
+    tm_flbolli TEXT DEFAULT 'N',
+    tm_flcont TEXT DEFAULT 'N',
+    tm_flevas TEXT DEFAULT 'N',
+    tm_flfatt TEXT DEFAULT 'N',
+    tm_flprov TEXT DEFAULT 'N',
+    tm_flscdb TEXT DEFAULT 'N',
+    tm_flspinc TEXT DEFAULT 'N',
     tm_idpick INTEGER DEFAULT 0,
     tm_imponib_1 DECIMAL DEFAULT 0,
     tm_imponib_2 DECIMAL DEFAULT 0,
@@ -144,8 +144,8 @@ CREATE TABLE testmag (
     tm_impscav_6 DECIMAL DEFAULT 0,
     tm_impscav_7 DECIMAL DEFAULT 0,
     tm_impscav_8 DECIMAL DEFAULT 0,
-    tm_intra TEXT DEFAULT ' ',
-    tm_intrarettif TEXT DEFAULT ' ',
+    tm_intra TEXT DEFAULT 'N',
+    tm_intrarettif TEXT DEFAULT 'N',
     tm_listino INTEGER DEFAULT 0,
     tm_magaz INTEGER DEFAULT 0,
     tm_magaz2 INTEGER DEFAULT 0,
@@ -169,17 +169,17 @@ CREATE TABLE testmag (
     tm_peso DECIMAL DEFAULT 0,
     tm_pesonetto DECIMAL DEFAULT 0,
     tm_porto TEXT DEFAULT ' ',
-    tm_proforma TEXT DEFAULT ' ',
+    tm_proforma TEXT DEFAULT 'N',
     tm_protrif INTEGER DEFAULT 0,
     tm_resto DECIMAL DEFAULT 0,
     tm_riferim TEXT DEFAULT ' ',
     tm_riferimpa TEXT DEFAULT ' ',
-    tm_salacceva TEXT DEFAULT ' ',
-    tm_salriemrf TEXT DEFAULT ' ',
+    tm_salacceva TEXT DEFAULT 'N',
+    tm_salriemrf TEXT DEFAULT 'N',
     tm_scont1 DECIMAL DEFAULT 0,
     tm_scont2 DECIMAL DEFAULT 0,
     tm_scopag DECIMAL DEFAULT 0,
-    tm_scorpo TEXT DEFAULT ' ',
+    tm_scorpo TEXT DEFAULT 'N',
     tm_sez3rif INTEGER DEFAULT 0,
     tm_sezdogrif INTEGER DEFAULT 0,
     tm_speacc DECIMAL DEFAULT 0,
@@ -217,7 +217,7 @@ CREATE TABLE testmag (
     tm_valuta INTEGER DEFAULT 0,
     tm_vettor INTEGER DEFAULT 0,
     tm_vettor2 INTEGER DEFAULT 0,
-    tm_vistato TEXT DEFAULT ' ',
+    tm_vistato TEXT DEFAULT 'N',
     PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
 );
 
@@ -306,7 +306,7 @@ CREATE TABLE testmagc (
     tm_pagato2v DECIMAL DEFAULT 0,
     tm_pagato2valu INTEGER DEFAULT 0,
     tm_progchiu INTEGER DEFAULT 0,
-    tm_retail TEXT DEFAULT ' ',
+    tm_retail TEXT DEFAULT 'N',
     tm_scostp DECIMAL DEFAULT 0,
     PRIMARY KEY (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc)
 );
@@ -371,19 +371,19 @@ CREATE TABLE movmag (
     mm_descr TEXT DEFAULT ' ',
     mm_desint TEXT DEFAULT ' ',
     mm_fase INTEGER DEFAULT 0,
-    mm_flcom TEXT DEFAULT ' ',
+    mm_flcom TEXT DEFAULT 'N',
     mm_flkit TEXT DEFAULT ' ',
-    mm_flprov1mod TEXT DEFAULT ' ',
-    mm_flprov2mod TEXT DEFAULT ' ',
-    mm_flprzmod TEXT DEFAULT ' ',
-    mm_flprznet TEXT DEFAULT ' ',
-    mm_flsc1mod TEXT DEFAULT ' ',
-    mm_flsc2mod TEXT DEFAULT ' ',
-    mm_flsc3mod TEXT DEFAULT ' ',
-    mm_flsc4mod TEXT DEFAULT ' ',
-    mm_flsc5mod TEXT DEFAULT ' ',
-    mm_flsc6mod TEXT DEFAULT ' ',
-    mm_flstat TEXT DEFAULT ' ',
+    mm_flprov1mod TEXT DEFAULT 'N',
+    mm_flprov2mod TEXT DEFAULT 'N',
+    mm_flprzmod TEXT DEFAULT 'N',
+    mm_flprznet TEXT DEFAULT 'N',
+    mm_flsc1mod TEXT DEFAULT 'N',
+    mm_flsc2mod TEXT DEFAULT 'N',
+    mm_flsc3mod TEXT DEFAULT 'N',
+    mm_flsc4mod TEXT DEFAULT 'N',
+    mm_flsc5mod TEXT DEFAULT 'N',
+    mm_flsc6mod TEXT DEFAULT 'N',
+    mm_flstat TEXT DEFAULT 'N',
     mm_ktriga INTEGER DEFAULT 0,
     mm_lotto INTEGER DEFAULT 0,
     mm_magaz INTEGER DEFAULT 0,
@@ -398,13 +398,13 @@ CREATE TABLE movmag (
     mm_npnum INTEGER DEFAULT 0,
     mm_npqtadis DECIMAL DEFAULT 0,
     mm_nprcoleva DECIMAL DEFAULT 0,
-    mm_nprflevas TEXT DEFAULT ' ',
+    mm_nprflevas TEXT DEFAULT 'C',
     mm_npriga INTEGER DEFAULT 0,
     mm_nprquae DECIMAL DEFAULT 0,
     mm_nprquaeva DECIMAL DEFAULT 0,
     mm_nprvalore DECIMAL DEFAULT 0,
     mm_nprvalorev DECIMAL DEFAULT 0,
-    mm_npsalcon TEXT DEFAULT ' ',
+    mm_npsalcon TEXT DEFAULT 'C',
     mm_npserie TEXT DEFAULT ' ',
     mm_nptipo TEXT DEFAULT ' ',
     mm_npvaldis DECIMAL DEFAULT 0,
@@ -418,9 +418,9 @@ CREATE TABLE movmag (
     mm_orserie TEXT DEFAULT ' ',
     mm_ortipo TEXT DEFAULT ' ',
     mm_percvst DECIMAL DEFAULT 0,
-    mm_perqta DECIMAL DEFAULT 0,
+    mm_perqta DECIMAL DEFAULT 1,
     mm_pmqtadis DECIMAL DEFAULT 0,
-    mm_pmsalcon TEXT DEFAULT ' ',
+    mm_pmsalcon TEXT DEFAULT 'C',
     mm_pmtaskid INTEGER DEFAULT 0,
     mm_pmvaldis DECIMAL DEFAULT 0,
     mm_pranno INTEGER DEFAULT 0,
@@ -441,7 +441,7 @@ CREATE TABLE movmag (
     mm_qtadis DECIMAL DEFAULT 0,
     mm_qtadisimp DECIMAL DEFAULT 0,
     mm_quant DECIMAL DEFAULT 0,
-    mm_salcon TEXT DEFAULT ' ',
+    mm_salcon TEXT DEFAULT 'C',
     mm_scont1 DECIMAL DEFAULT 0,
     mm_scont2 DECIMAL DEFAULT 0,
     mm_scont3 DECIMAL DEFAULT 0,
@@ -451,7 +451,7 @@ CREATE TABLE movmag (
     mm_scontp DECIMAL DEFAULT 0,
     mm_scontv DECIMAL DEFAULT 0,
     mm_scpercdiff DECIMAL DEFAULT 0,
-    mm_stasino TEXT DEFAULT ' ',
+    mm_stasino TEXT DEFAULT 'S',
     mm_subcommeca TEXT DEFAULT ' ',
     mm_tcindtagl INTEGER DEFAULT 0,
     mm_tctaglia TEXT DEFAULT ' ',
@@ -488,9 +488,9 @@ CREATE TABLE lavcent (
     lce_commeca INTEGER DEFAULT 0,
     lce_contocontr INTEGER DEFAULT 0,
     lce_controp INTEGER DEFAULT 0,
-    lce_flcom TEXT DEFAULT ' ',
-    lce_flelab TEXT DEFAULT ' ',
-    lce_flevas TEXT DEFAULT ' ',
+    lce_flcom TEXT DEFAULT 'N',
+    lce_flelab TEXT DEFAULT 'N',
+    lce_flevas TEXT DEFAULT 'C',
     lce_ganno INTEGER DEFAULT 0,
     lce_gnumdoc INTEGER DEFAULT 0,
     lce_griga INTEGER DEFAULT 0,
@@ -722,14 +722,38 @@ CREATE TABLE tabtpbf (
     tb_codtpbf INTEGER PRIMARY KEY,
     tb_destpbf TEXT DEFAULT ' ',
     tb_flacconto TEXT DEFAULT 'N', -- 'S' advance document, 'E' document that deducts advances
+    tb_tprofor TEXT DEFAULT 'N', -- 'S' return type: orders imported do not change it
+    tb_new506 TEXT DEFAULT 'N', -- 'S': evading a production commitment takes causale tb_tcauscap
+    tb_tcauscap INTEGER DEFAULT 0,
+    tb_flresocl TEXT DEFAULT ' ', -- 'S' invoice follows, 'F' invoice / fiscal receipt follows
     tb_prestserv TEXT DEFAULT 'N' -- 'S' supply of services
 );
 
 -- Sales options: one row, read by the fixed code 1.
 CREATE TABLE tabpeve (
-    tb_codpeve INTEGER PRIMARY KEY
+    tb_codpeve INTEGER PRIMARY KEY,
+    tb_ivainc INTEGER DEFAULT 0,
+    tb_ivainc2 INTEGER DEFAULT 0,
+    tb_ivainc3 INTEGER DEFAULT 0,
+    tb_dtfineinc2 DATETIME,
+    tb_dtfineinc3 DATETIME,
+    tb_iva15 INTEGER DEFAULT 0,
+    tb_tipobf INTEGER DEFAULT 0,
+    tb_datora TEXT DEFAULT 'N'
+);
+CREATE TABLE tabpeac (
+    tb_codpeac INTEGER PRIMARY KEY,
+    tb_ivainc INTEGER DEFAULT 0,
+    tb_ivainc2 INTEGER DEFAULT 0,
+    tb_ivainc3 INTEGER DEFAULT 0,
+    tb_dtfineinc2 DATETIME,
+    tb_dtfineinc3 DATETIME,
+    tb_iva15 INTEGER DEFAULT 0,
+    tb_tipobf INTEGER DEFAULT 0,
+    tb_scapro INTEGER DEFAULT 0
 );
 INSERT INTO tabpeve (tb_codpeve) VALUES (1);
+INSERT INTO tabpeac (tb_codpeac) VALUES (1);
 
 -- Currencies: code 0 is the account currency. tb_ndec: decimals of amounts; tb_ndecpu: of unit prices.
 CREATE TABLE tabvalu (
@@ -898,6 +922,15 @@ CREATE TABLE tabagco (
     tb_covagg INTEGER DEFAULT 0,
     PRIMARY KEY (tb_codagco, tb_codcove)
 );
+
+-- General-ledger options: one row, read by the fixed code 1. The effects account (tb_coneff, or
+-- the account of counterpart tb_contreff) settles the bills a deleted document gives back.
+CREATE TABLE tabpecg (
+    tb_codpecg INTEGER PRIMARY KEY,
+    tb_contreff INTEGER DEFAULT 0,
+    tb_coneff INTEGER DEFAULT 0
+);
+INSERT INTO tabpecg (tb_codpecg) VALUES (1);
 
 -- importord: orders (headers testord, rows movord, size quantities movordtc), the phases of
 -- production order rows (attivit) with the costs of their work (assolav), and the project tasks
@@ -1318,7 +1351,8 @@ CREATE TABLE movanal (
 -- account that requires the competence period: an_flrifboi / ac_flrifboi "S").
 CREATE TABLE tabcove (
     tb_codcove INTEGER PRIMARY KEY,
-    tb_concove INTEGER DEFAULT 0
+    tb_concove INTEGER DEFAULT 0,
+    tb_concovag INTEGER DEFAULT 0
 );
 
 CREATE TABLE anagca (
@@ -1419,7 +1453,8 @@ CREATE TABLE anacona (
 CREATE TABLE tabmaga (
     tb_codmaga INTEGER PRIMARY KEY,
     tb_desmaga TEXT DEFAULT ' ',
-    tb_flclavo TEXT DEFAULT ' '
+    tb_flclavo TEXT DEFAULT ' ',
+    tb_codstab INTEGER DEFAULT 0
 );
 
 -- Countries, with their ISO code.
@@ -1427,4 +1462,11 @@ CREATE TABLE tabstat (
     tb_codstat TEXT PRIMARY KEY,
     tb_desstat TEXT DEFAULT ' ',
     tb_siglaiso TEXT DEFAULT ' '
+);
+
+-- operazioni (issue 9): document-wide operations
+-- Price lists: tb_ivato 'S' when the list's prices include VAT.
+CREATE TABLE tablist (
+    tb_codlist INTEGER PRIMARY KEY,
+    tb_ivato TEXT DEFAULT 'N'
 );

@@ -13,16 +13,20 @@ Public Class AccontiTests
     Private Const CONTO As Integer = 1001
 
     ''' <summary>
-    ''' Customer CONTO, article "D" of the reference rows, VAT code 22 (22%) and the delivery types:
-    ''' 1 invoice that deducts advances, 2 advance, 3 services.
+    ''' Customer CONTO paying with code 5, article "D" of the reference rows, VAT code 22 (22%),
+    ''' causale 1, invoices "A" numbered from 10 and the delivery types: 1 invoice that deducts
+    ''' advances, 2 advance, 3 services.
     ''' </summary>
     Private Shared Sub InserisciTabelle(ByVal db As TestDb)
-        db.Esegui("INSERT INTO anagra (codditt, an_conto, an_tipo, an_descr1) VALUES (@p0, @p1, 'C', 'Cliente')", DITTA, CONTO)
+        db.Esegui("INSERT INTO anagra (codditt, an_conto, an_tipo, an_descr1, an_codpag) VALUES (@p0, @p1, 'C', 'Cliente', 5)", DITTA, CONTO)
+        db.Esegui("INSERT INTO tabpaga (tb_codpaga, tb_despaga, tb_tippaga) VALUES (5, 'Rimessa diretta', 3)")
         db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'D', 'Riferimento', 'PZ', 22)", DITTA)
         db.Esegui("INSERT INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (22, 'Iva 22%', 22)")
         db.Esegui("INSERT INTO tabtpbf (tb_codtpbf, tb_destpbf, tb_flacconto, tb_prestserv) VALUES (1, 'Fattura', 'E', 'N')")
         db.Esegui("INSERT INTO tabtpbf (tb_codtpbf, tb_destpbf, tb_flacconto, tb_prestserv) VALUES (2, 'Acconto', 'S', 'N')")
         db.Esegui("INSERT INTO tabtpbf (tb_codtpbf, tb_destpbf, tb_flacconto, tb_prestserv) VALUES (3, 'Servizi', 'N', 'S')")
+        db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (1, 'Vendita', 'S', -1)")
+        db.Esegui("INSERT INTO tabnuma (codditt, tb_numtipo, tb_numserie, tb_numcodl, tb_numprog) VALUES (@p0, 'A', ' ', @p1, 9)", DITTA, ANNO)
     End Sub
 
     ''' <summary>A saved document of CONTO with one row of value dValore (counterpart 40, VAT 22).</summary>
@@ -34,7 +38,10 @@ Public Class AccontiTests
                   " VALUES (@p0, @p1, @p2, ' ', @p3, 1, 'SERV', 1, @p4, @p4, 22, 40, 'N')", DITTA, strTipork, ANNO, lNumdoc, dValore)
     End Sub
 
-    ''' <summary>A new invoice of type strTipork for CONTO dated 01/03/ANNO, delivery type nTipobf, as the host opens it.</summary>
+    ''' <summary>
+    ''' A new invoice of type strTipork for CONTO dated 01/03/ANNO, delivery type nTipobf, causale 1,
+    ''' warehouse 1, as the host opens it.
+    ''' </summary>
     Private Shared Function NuovaFattura(ByVal db As TestDb, ByVal strTipork As String, ByVal nTipobf As Integer) As CLEVEBOLL
         Dim oCleBoll As CLEVEBOLL = db.Entita()
         Dim ds As New DataSet
@@ -44,6 +51,8 @@ Public Class AccontiTests
         oCleBoll.dttET.Rows(0)("et_conto") = CONTO
         oCleBoll.dttET.Rows(0)("et_tipobf") = nTipobf
         oCleBoll.dttET.Rows(0)("et_scorpo") = "N"
+        oCleBoll.dttET.Rows(0)("et_causale") = 1
+        oCleBoll.dttET.Rows(0)("et_magaz") = 1
         Return oCleBoll
     End Function
 
@@ -75,7 +84,8 @@ Public Class AccontiTests
             Assert.Equal(40, CInt(dtrRiga("ec_controp")))
             Assert.Equal({"A", ANNO.ToString, " ", "1"}, {CStr(dtrRiga("ec_actipo")), CStr(dtrRiga("ec_acanno")), CStr(dtrRiga("ec_acserie")), CStr(dtrRiga("ec_acnum"))})
             ' Once the invoice is saved the advance is used up: the next invoice's search lists nothing.
-            Assert.True(oCleBoll.SalvaDocumento("N"))
+            oCleBoll.bAccontiVerificati = True
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" // ", db.Messaggi))
             Assert.Equal(0, Acconti(NuovaFattura(db, "A", 1)).Rows.Count)
         End Using
     End Sub

@@ -11,21 +11,23 @@ Public Class ImportNoteTests
     Private Const ANNO As Integer = 2024
 
     ''' <summary>
-    ''' Customer 1001 and picking note W/ANNO/lNumdoc for it, to destination nCoddest: row 1 article
-    ''' A1 10 x 2,50, row 2 article A2 4 x 7,00.
+    ''' Customer 1001 and picking note W/ANNO/lNumdoc for it, paid with code 5, to destination
+    ''' nCoddest: row 1 article A1 10 x 2,50, row 2 article A2 4 x 7,00.
     ''' </summary>
     Private Shared Sub InserisciNota(ByVal db As TestDb, ByVal lNumdoc As Integer, ByVal nCoddest As Integer)
         db.Esegui("INSERT OR IGNORE INTO anagra (codditt, an_conto, an_tipo, an_descr1) VALUES (@p0, 1001, 'C', 'Cliente')", DITTA)
+        db.Esegui("INSERT OR IGNORE INTO tabpaga (tb_codpaga, tb_despaga, tb_tippaga) VALUES (5, 'Rimessa diretta', 3)")
+        db.Esegui("INSERT OR IGNORE INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (22, 'Iva 22%', 22)")
         db.Esegui("INSERT OR IGNORE INTO tabtpbf (tb_codtpbf, tb_destpbf) VALUES (1, 'Bolla')")
         db.Esegui("INSERT OR IGNORE INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_testci, tb_esist) VALUES (1, 'Vendita', 'S', 'D', -1)")
         db.Esegui("INSERT OR IGNORE INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A1', 'Articolo uno', 'PZ', 22)", DITTA)
         db.Esegui("INSERT OR IGNORE INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A2', 'Articolo due', 'PZ', 22)", DITTA)
-        db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_datdoc, tm_conto, tm_tipobf, tm_magaz, tm_coddest, tm_riferim) VALUES (@p0, 'W', @p1, ' ', @p2, @p3, 1001, 1, 1, @p4, 'Rif. nota')",
+        db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_datdoc, tm_conto, tm_tipobf, tm_magaz, tm_codpaga, tm_coddest, tm_riferim) VALUES (@p0, 'W', @p1, ' ', @p2, @p3, 1001, 1, 1, 5, @p4, 'Rif. nota')",
                   DITTA, ANNO, lNumdoc, New Date(ANNO, 2, 1), nCoddest)
-        db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_descr, mm_unmis, mm_ump, mm_codiva, mm_quant, mm_prezzo, mm_perqta)" &
-                  " VALUES (@p0, 'W', @p1, ' ', @p2, 1, 'A1', 'Articolo uno', 'PZ', 'PZ', 22, 10, 2.5, 1)", DITTA, ANNO, lNumdoc)
-        db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_descr, mm_unmis, mm_ump, mm_codiva, mm_quant, mm_prezzo, mm_perqta)" &
-                  " VALUES (@p0, 'W', @p1, ' ', @p2, 2, 'A2', 'Articolo due', 'PZ', 'PZ', 22, 4, 7, 1)", DITTA, ANNO, lNumdoc)
+        db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_descr, mm_unmis, mm_ump, mm_codiva, mm_quant, mm_prezzo, mm_perqta, mm_controp)" &
+                  " VALUES (@p0, 'W', @p1, ' ', @p2, 1, 'A1', 'Articolo uno', 'PZ', 'PZ', 22, 10, 2.5, 1, 1)", DITTA, ANNO, lNumdoc)
+        db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_descr, mm_unmis, mm_ump, mm_codiva, mm_quant, mm_prezzo, mm_perqta, mm_controp)" &
+                  " VALUES (@p0, 'W', @p1, ' ', @p2, 2, 'A2', 'Articolo due', 'PZ', 'PZ', 22, 4, 7, 1, 1)", DITTA, ANNO, lNumdoc)
     End Sub
 
     ''' <summary>A new delivery note of ANNO, as the host opens it: causale 1 and warehouse 1, no customer yet.</summary>
@@ -51,12 +53,14 @@ Public Class ImportNoteTests
     Public Sub ImportaNote_TestataERigheDellaNota_IlSalvataggioLeEvade()
         Using db As New TestDb
             InserisciNota(db, 7, 3)
+            db.Esegui("INSERT INTO movmatr (codditt, mma_tipork, mma_anno, mma_serie, mma_numdoc, mma_riga, mma_rigaa, mma_matric, mma_quant) VALUES (@p0, 'W', @p1, ' ', 7, 2, 1, 'M1', 4)", DITTA, ANNO)
             Dim oCleBoll As CLEVEBOLL = NuovaBolla(db)
 
             Assert.True(oCleBoll.ImportaNote(Note(db, 7)))
 
-            ' The note gives the delivery note its customer, destination and reference.
+            ' The note gives the delivery note its customer, payment, destination and reference.
             Assert.Equal(1001, CInt(oCleBoll.dttET.Rows(0)("et_conto")))
+            Assert.Equal(5, CInt(oCleBoll.dttET.Rows(0)("et_codpaga")))
             Assert.Equal(3, CInt(oCleBoll.dttET.Rows(0)("et_coddest")))
             Assert.Equal("Rif. nota", CStr(oCleBoll.dttET.Rows(0)("et_riferim")))
             Dim aRighe() As DataRow = oCleBoll.dttEC.Select("", "ec_riga")
@@ -70,6 +74,12 @@ Public Class ImportNoteTests
                 ' The whole residual of the note row is taken, so it is evaded to the full.
                 Assert.Equal("S", CStr(aRighe(nI)("ec_npsalcon")))
             Next
+            ' The serial number picked on note row 2 goes with the row that evades it.
+            Dim aMatr() As DataRow = oCleBoll.dttMOVMATR.Select()
+            Assert.Single(aMatr)
+            Assert.Equal("M1", CStr(aMatr(0)("mma_matric")))
+            Assert.Equal(4D, CDec(aMatr(0)("mma_quant")))
+            Assert.Equal(CInt(aRighe(1)("ec_riga")), CInt(aMatr(0)("mma_riga")))
 
             Assert.True(oCleBoll.SalvaDocumento("N"))
 

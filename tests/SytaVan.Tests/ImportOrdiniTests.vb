@@ -17,13 +17,14 @@ Public Class ImportOrdiniTests
         db.Esegui("INSERT OR IGNORE INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A2', 'Articolo due', 'PZ', 22)", DITTA)
         db.Esegui("INSERT OR IGNORE INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_testci) VALUES (1, 'Vendita', 'S', 'D')")
         db.Esegui("INSERT OR IGNORE INTO tabtpbf (tb_codtpbf, tb_destpbf) VALUES (1, 'Bolla')")
+        db.Esegui("INSERT OR IGNORE INTO tabpaga (tb_codpaga, tb_despaga, tb_tippaga) VALUES (5, 'Rimessa diretta', 3)")
         db.Esegui("INSERT OR IGNORE INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (22, 'Iva 22%', 22)")
-        db.Esegui("INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_tipobf, td_datord) VALUES (@p0, 'R', @p1, ' ', @p2, @p3, 1, @p4)",
+        db.Esegui("INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_tipobf, td_codpaga, td_datord) VALUES (@p0, 'R', @p1, ' ', @p2, @p3, 1, 5, @p4)",
                   DITTA, ANNO, lNumord, lConto, New Date(ANNO, 2, 1))
-        db.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_descr, mo_unmis, mo_ump, mo_codiva, mo_quant, mo_prezzo)" &
-                  " VALUES (@p0, 'R', @p1, ' ', @p2, 1, 'A1', 'Articolo uno', 'PZ', 'PZ', 22, 10, 2.5)", DITTA, ANNO, lNumord)
-        db.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_descr, mo_unmis, mo_ump, mo_codiva, mo_quant, mo_prezzo)" &
-                  " VALUES (@p0, 'R', @p1, ' ', @p2, 2, 'A2', 'Articolo due', 'PZ', 'PZ', 22, 4, 7)", DITTA, ANNO, lNumord)
+        db.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_descr, mo_unmis, mo_ump, mo_codiva, mo_controp, mo_quant, mo_prezzo)" &
+                  " VALUES (@p0, 'R', @p1, ' ', @p2, 1, 'A1', 'Articolo uno', 'PZ', 'PZ', 22, 1, 10, 2.5)", DITTA, ANNO, lNumord)
+        db.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_descr, mo_unmis, mo_ump, mo_codiva, mo_controp, mo_quant, mo_prezzo)" &
+                  " VALUES (@p0, 'R', @p1, ' ', @p2, 2, 'A2', 'Articolo due', 'PZ', 'PZ', 22, 1, 4, 7)", DITTA, ANNO, lNumord)
     End Sub
 
     ''' <summary>A new delivery note of ANNO, as the host opens it, for customer lConto (0 = none yet).</summary>
@@ -37,6 +38,7 @@ Public Class ImportOrdiniTests
         oCleBoll.dttET.Rows(0)("et_causale") = 1
         oCleBoll.dttET.Rows(0)("et_tipobf") = 1
         If lConto <> 0 Then oCleBoll.dttET.Rows(0)("et_conto") = lConto
+        oCleBoll.dttET.Rows(0)("et_codpaga") = 5
         Return oCleBoll
     End Function
 
@@ -67,6 +69,7 @@ Public Class ImportOrdiniTests
 
             Assert.True(oCleBoll.ImportaOrdini("T", Testate({5, 1001})))
 
+            Assert.Empty(db.Messaggi)
             ' The first order gives the note its customer.
             Assert.Equal(1001, CInt(oCleBoll.dttET.Rows(0)("et_conto")))
             Dim aRighe() As DataRow = oCleBoll.dttEC.Select("", "ec_riga")
@@ -81,6 +84,10 @@ Public Class ImportOrdiniTests
                 ' A whole order is evaded to the full.
                 Assert.Equal("S", CStr(aRighe(nI)("ec_salcon")))
             Next
+            ' Saved, the note closes both order rows.
+            Assert.True(oCleBoll.SalvaDocumento("N"))
+            Assert.Equal({10D, 4D}, {QuaEva(db, 5, 1), QuaEva(db, 5, 2)})
+            Assert.Equal(2L, CLng(db.Valore("SELECT COUNT(*) FROM movord WHERE mo_numord = 5 AND mo_flevas = 'S'")))
         End Using
     End Sub
 
@@ -91,6 +98,7 @@ Public Class ImportOrdiniTests
             Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 1001)
 
             Assert.True(oCleBoll.EvadiRigaOrdineDkkons("R", ANNO, " ", 5, 1, 3))
+            Assert.Empty(db.Messaggi)
             Assert.Equal(1, oCleBoll.dttEC.Rows.Count)
             Assert.Equal(3D, CDec(oCleBoll.dttEC.Rows(0)("ec_quant")))
             Assert.Equal("C", CStr(oCleBoll.dttEC.Rows(0)("ec_salcon")))
@@ -104,9 +112,14 @@ Public Class ImportOrdiniTests
             Assert.True(oAltra.EvadiRigaOrdineDkkons("R", ANNO, " ", 5, 1, 7))
             Assert.Equal("S", CStr(oAltra.dttEC.Rows(0)("ec_salcon")))
 
-            ' Deleting the note gives the 3 back.
+            ' Opened again and saved unchanged, the note evades the same 3; deleted, it gives them back.
+            Dim lNumdoc As Integer = CInt(oCleBoll.dttET.Rows(0)("et_numdoc"))
+            Assert.True(oCleBoll.ApriDoc(DITTA, False, "B", ANNO, " ", lNumdoc, New DataSet))
+            Assert.True(oCleBoll.SalvaDocumento("U"))
+            Assert.Equal(3D, QuaEva(db, 5, 1))
             Assert.True(oCleBoll.SalvaDocumento("D"))
             Assert.Equal(0D, QuaEva(db, 5, 1))
+            Assert.Equal("C", CStr(db.Valore("SELECT mo_flevas FROM movord WHERE mo_numord = 5 AND mo_riga = 1")))
         End Using
     End Sub
 
