@@ -450,6 +450,7 @@ Public Class CLEMGDOCU
         Dim tpDal As Type
         Try
             oApp = App
+            strDittaCorrente = oApp.Ditta
             oScript = oScriptEngine
             oCleComm = CType(oCleLbmenu, CLELBMENU)
 
@@ -1439,6 +1440,18 @@ Public Class CLEMGDOCU
     Public Overridable Sub AfterColUpdate_CORPO(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
         ColUpdateChiamaGestore("AfterColUpdate_CORPO_", sender, e)
     End Sub
+    ''' <summary>
+    ''' A row added to CORPO gets its company last (codditt "." and then the company, as the
+    ''' import paths write it): it then takes the header's warehouses and causale where it has
+    ''' none. RecordSalva gives it the document key and its row number.
+    ''' </summary>
+    Public Overridable Function AfterColUpdate_CORPO_codditt(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
+        If NTSCStr(e.Row("codditt")) = "." Then Return True
+        If NTSCInt(e.Row("ec_magaz")) = 0 Then e.Row("ec_magaz") = dttET.Rows(0)("et_magaz")
+        If NTSCInt(e.Row("ec_magaz2")) = 0 Then e.Row("ec_magaz2") = dttET.Rows(0)("et_magaz2")
+        If NTSCInt(e.Row("ec_causale")) = 0 Then e.Row("ec_causale") = dttET.Rows(0)("et_causale")
+        Return True
+    End Function
 
     ''' <summary>
     ''' The column dispatchers, as those of MOVCLA: nothing runs while loading (bInUnload,

@@ -7,6 +7,8 @@ Public Class CLE__APP
 #Region " Fields "
     ''' <summary>The SQLite database file that the data layers open.</summary>
     Public strDbFile As String = ""
+    ''' <summary>The company the host works on (the entity's strDittaCorrente until a document names another).</summary>
+    Public Ditta As String = ""
     Public User As New CLEUSER
     Public oGvar As New CLEGVAR
     Public InfoError As String = ""

@@ -89,6 +89,7 @@ Public Class OperazioniTests
             oCleBoll.dttET.Rows(0)("et_tipobf") = 1
             oCleBoll.AggiungiRigaCorpo(True, "A1", 0, 1, 0, 0)
             oCleBoll.dttEC.Rows(0)("ec_prezzo") = 10D
+            oCleBoll.dttEC.Rows(0)("ec_controp") = 40
             Assert.True(oCleBoll.RecordSalva(0, False))
 
             Assert.False(oCleBoll.CambiaNumdoc(oCleBoll.dsShared, "B", 1, " ", ANNO, True))
