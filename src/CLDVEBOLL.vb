@@ -1176,8 +1176,9 @@ Public Class CLDVEBOLL
         Try
             If strState = "N" Then
                 ' A number that another session took meanwhile gives way to the next free one of the
-                ' numbering, which is then advanced to the number used.
-                CheckEsist(strDitta, strTipork, nAnno, strSerie, lNumdoc, bEsiste, strTipoEsiste)
+                ' numbering, which is then advanced to the number used. A document brought in by the
+                ' import/export is stored already under its number, and is written over.
+                If Not bNuovoDaImportExport Then CheckEsist(strDitta, strTipork, nAnno, strSerie, lNumdoc, bEsiste, strTipoEsiste)
                 While bEsiste
                     lNumdoc = LegNuma(strDitta, strNumerazione, strSerie, nAnno, True)
                     CheckEsist(strDitta, strTipork, nAnno, strSerie, lNumdoc, bEsiste, strTipoEsiste)

@@ -11,7 +11,7 @@ Public Class ImportOrdiniTests
     Private Const ANNO As Integer = 2024
 
     ''' <summary>Customer nConto and order R/ANNO/lNumord for it: row 1 article A1 10 x 2,50, row 2 article A2 4 x 7,00.</summary>
-    Private Shared Sub InserisciOrdine(ByVal db As TestDb, ByVal lNumord As Integer, ByVal lConto As Integer)
+    Private Shared Sub InserisciOrdine(ByVal db As TestDb, ByVal lNumord As Integer, ByVal lConto As Integer, Optional ByVal dtOrdine As Date = #2/1/2024#)
         db.Esegui("INSERT OR IGNORE INTO anagra (codditt, an_conto, an_tipo, an_descr1) VALUES (@p0, @p1, 'C', 'Cliente')", DITTA, lConto)
         db.Esegui("INSERT OR IGNORE INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A1', 'Articolo uno', 'PZ', 22)", DITTA)
         db.Esegui("INSERT OR IGNORE INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A2', 'Articolo due', 'PZ', 22)", DITTA)
@@ -19,8 +19,8 @@ Public Class ImportOrdiniTests
         db.Esegui("INSERT OR IGNORE INTO tabtpbf (tb_codtpbf, tb_destpbf) VALUES (1, 'Bolla')")
         db.Esegui("INSERT OR IGNORE INTO tabpaga (tb_codpaga, tb_despaga, tb_tippaga) VALUES (5, 'Rimessa diretta', 3)")
         db.Esegui("INSERT OR IGNORE INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (22, 'Iva 22%', 22)")
-        db.Esegui("INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_tipobf, td_codpaga, td_datord) VALUES (@p0, 'R', @p1, ' ', @p2, @p3, 1, 5, @p4)",
-                  DITTA, ANNO, lNumord, lConto, New Date(ANNO, 2, 1))
+        db.Esegui("INSERT INTO testord (codditt, td_tipork, td_anno, td_serie, td_numord, td_conto, td_tipobf, td_codpaga, td_scorpo, td_datord) VALUES (@p0, 'R', @p1, ' ', @p2, @p3, 1, 5, 'N', @p4)",
+                  DITTA, ANNO, lNumord, lConto, dtOrdine)
         db.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_descr, mo_unmis, mo_ump, mo_codiva, mo_controp, mo_quant, mo_prezzo)" &
                   " VALUES (@p0, 'R', @p1, ' ', @p2, 1, 'A1', 'Articolo uno', 'PZ', 'PZ', 22, 1, 10, 2.5)", DITTA, ANNO, lNumord)
         db.Esegui("INSERT INTO movord (codditt, mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_codart, mo_descr, mo_unmis, mo_ump, mo_codiva, mo_controp, mo_quant, mo_prezzo)" &
@@ -148,6 +148,31 @@ Public Class ImportOrdiniTests
             Assert.True(oCleBoll.ImportaOrdini("T", Testate({5, 1001})))
 
             Assert.Equal(0, oCleBoll.dttEC.Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GetOrdiniPerAutoevasione_RigheAperteDelClienteDallaPiuVecchia_ImportateNellaBolla()
+        Using db As New TestDb
+            InserisciOrdine(db, 5, 1001, New Date(ANNO, 2, 10))
+            InserisciOrdine(db, 6, 1001, New Date(ANNO, 2, 1))
+            InserisciOrdine(db, 7, 1001)
+            InserisciOrdine(db, 8, 1002)
+            db.Esegui("UPDATE movord SET mo_quaeva = 4 WHERE mo_numord = 6")
+            db.Esegui("UPDATE movord SET mo_flevas = 'S' WHERE mo_numord = 7")
+            Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 1001)
+            Dim dttRighe As New DataTable
+
+            Assert.True(oCleBoll.GetOrdiniPerAutoevasione("A1", 0, 1001, 0, "N", dttRighe))
+
+            ' Article A1 of the open orders of 1001, the oldest order first, with what is left to evade.
+            Assert.Equal({6, 5}, dttRighe.Rows.Cast(Of DataRow).Select(Function(r) CInt(r("mo_numord"))).ToArray())
+            Assert.Equal({6D, 10D}, dttRighe.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("xx_quadaeva"))).ToArray())
+            dttRighe.Rows.RemoveAt(1)
+            Assert.True(oCleBoll.ImportaOrdini("R", dttRighe))
+            Assert.Equal(6D, CDec(oCleBoll.dttEC.Rows(0)("ec_quant")))
+            Assert.Equal(6, CInt(oCleBoll.dttEC.Rows(0)("ec_ornum")))
+            Assert.Equal("S", CStr(oCleBoll.dttEC.Rows(0)("ec_salcon")))
         End Using
     End Sub
 
