@@ -641,11 +641,18 @@ Public Class CLDVEBOLL
 
 #Region "Allegati e import/export"
     Public Overridable Function DuplicaDocAllole(ByVal strDitta As String, ByVal strTiporkOrig As String, ByVal nAnnoOrig As Integer, ByVal strSerieOrig As String, ByVal lNumdocOrig As Integer, ByVal strTiporkNew As String, ByVal nAnnoNew As Integer, ByVal strSerieNew As String, ByVal lNumdocNew As Integer) As Boolean
-        Throw New NotImplementedException()
+        ' The second and third level attachments of a stock document go to its copy.
+        Esegui("INSERT INTO allole (codditt, ao_ordini, ao_tipork, ao_anno, ao_serie, ao_numdoc, ao_livello, ao_progr, ao_descr, ao_percorso) " & _
+               "SELECT codditt, ao_ordini, @p5, @p6, @p7, @p8, ao_livello, ao_progr, ao_descr, ao_percorso FROM allole " & _
+               "WHERE codditt = @p0 AND ao_ordini = 'N' AND ao_tipork = @p1 AND ao_anno = @p2 AND ao_serie = @p3 AND ao_numdoc = @p4 AND ao_livello IN (2, 3)", _
+               strDitta, strTiporkOrig, nAnnoOrig, strSerieOrig, lNumdocOrig, strTiporkNew, nAnnoNew, strSerieNew, lNumdocNew)
+        Return True
     End Function
 
     Public Overridable Sub DeleteDocAllole(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal bOrdini As Boolean, ByVal oTrans As DbTransaction)
-        Throw New NotImplementedException()
+        ' Every attachment of the document (of an order with bOrdini).
+        Esegui("DELETE FROM allole WHERE codditt = @p0 AND ao_ordini = @p1 AND ao_tipork = @p2 AND ao_anno = @p3 AND ao_serie = @p4 AND ao_numdoc = @p5", _
+               strDitta, If(bOrdini, "S", "N"), strTipork, nAnno, strSerie, lNumdoc)
     End Sub
 
     ''' <summary>

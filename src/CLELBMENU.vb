@@ -204,7 +204,22 @@ Public Class CLELBMENU
     Public Overridable Function CreaPicking(ByVal strProg As String, ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, _
                                            ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lIdPick As Integer, _
                                            ByVal bPar1 As Boolean, ByVal bPar2 As Boolean) As Boolean
-        Throw New NotImplementedException()
+        ' The picking file of a saved document for the terminals: PIK<number>.PIK in GetPikDir(),
+        ' a line a row (row;article;quantity), under the next picking number, which the document
+        ' then keeps in tm_idpick.
+        Dim dttRighe As DataTable
+        If GetPikDir() = "" Then Return False
+        lIdPick = NTSCInt(ocldBase.OpenRecordset("SELECT MAX(tm_idpick) FROM testmag WHERE codditt = @p0", strDitta).Rows(0)(0)) + 1
+        dttRighe = ocldBase.OpenRecordset("SELECT mm_riga, mm_codart, mm_quant FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 ORDER BY mm_riga", _
+                                          strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        Using swPick As New System.IO.StreamWriter(GetPikDir() & "PIK" & lIdPick.ToString("000000000") & ".PIK")
+            For Each dtrRiga As DataRow In dttRighe.Rows
+                swPick.WriteLine(dtrRiga("mm_riga").ToString & ";" & dtrRiga("mm_codart").ToString & ";" & NTSCDec(dtrRiga("mm_quant")).ToString(Globalization.CultureInfo.InvariantCulture))
+            Next
+        End Using
+        ocldBase.Esegui("UPDATE testmag SET tm_idpick = @p0 WHERE codditt = @p1 AND tm_tipork = @p2 AND tm_anno = @p3 AND tm_serie = @p4 AND tm_numdoc = @p5", _
+                        lIdPick, strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        Return True
     End Function
 
     Public Overridable Function CreaDynasetAlert() As DataTable

@@ -1470,3 +1470,17 @@ CREATE TABLE tablist (
     tb_codlist INTEGER PRIMARY KEY,
     tb_ivato TEXT DEFAULT 'N'
 );
+
+-- document attachments (DuplicaDocAllole, DeleteDocAllole)
+CREATE TABLE allole (
+    codditt TEXT DEFAULT ' ',
+    ao_ordini TEXT DEFAULT 'N',
+    ao_tipork TEXT DEFAULT ' ',
+    ao_anno INTEGER DEFAULT 0,
+    ao_serie TEXT DEFAULT ' ',
+    ao_numdoc INTEGER DEFAULT 0,
+    ao_livello INTEGER DEFAULT 1,
+    ao_progr INTEGER DEFAULT 0,
+    ao_descr TEXT DEFAULT ' ',
+    ao_percorso TEXT DEFAULT ' '
+);

@@ -10,7 +10,7 @@ Public Class ImportOrdiniTests
     Private Const DITTA As String = "D1"
     Private Const ANNO As Integer = 2024
 
-    ''' <summary>Customer nConto and order R/ANNO/lNumord for it: row 1 article A1 10 x 2,50, row 2 article A2 4 x 7,00.</summary>
+    ''' <summary>Customer lConto and order R/ANNO/lNumord for it: row 1 article A1 10 x 2,50, row 2 article A2 4 x 7,00.</summary>
     Private Shared Sub InserisciOrdine(ByVal db As TestDb, ByVal lNumord As Integer, ByVal lConto As Integer, Optional ByVal dtOrdine As Date = #2/1/2024#)
         db.Esegui("INSERT OR IGNORE INTO anagra (codditt, an_conto, an_tipo, an_descr1) VALUES (@p0, @p1, 'C', 'Cliente')", DITTA, lConto)
         db.Esegui("INSERT OR IGNORE INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A1', 'Articolo uno', 'PZ', 22)", DITTA)
@@ -124,29 +124,21 @@ Public Class ImportOrdiniTests
     End Sub
 
     <Fact>
-    Public Sub OrdiniDiClientiDiversi_RifiutatiConIlMessaggio()
+    Public Sub OrdiniNonImportabili_DiClientiDiversiRifiutatiConIlMessaggio_GiaEvasiSenzaRighe()
         Using db As New TestDb
             InserisciOrdine(db, 5, 1001)
             InserisciOrdine(db, 6, 1002)
             Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 0)
 
+            ' Orders of two customers into a note that has none yet.
             Assert.False(oCleBoll.ImportaOrdini("T", Testate({5, 1001}, {6, 1002})))
-
             Assert.Contains(db.Messaggi, Function(m) m.Contains("non sono intestati tutti allo stesso cliente"))
             Assert.Equal(0, oCleBoll.dttEC.Rows.Count)
-        End Using
-    End Sub
 
-    <Fact>
-    Public Sub OrdineGiaEvaso_NonPortaRighe()
-        Using db As New TestDb
-            InserisciOrdine(db, 5, 1001)
-            db.Esegui("UPDATE movord SET mo_quaeva = mo_quant, mo_flevas = 'S'")
-            Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 1001)
-
+            ' An order evaded to the full brings no row, whether a row of it or the whole order is asked for.
+            db.Esegui("UPDATE movord SET mo_quaeva = mo_quant, mo_flevas = 'S' WHERE mo_numord = 5")
             Assert.True(oCleBoll.EvadiRigaOrdineDkkons("R", ANNO, " ", 5, 1, 3))
             Assert.True(oCleBoll.ImportaOrdini("T", Testate({5, 1001})))
-
             Assert.Equal(0, oCleBoll.dttEC.Rows.Count)
         End Using
     End Sub
