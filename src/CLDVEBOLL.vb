@@ -183,15 +183,39 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function ClavGetDatiRiga(ByVal strDitta As String, ByVal strCltipo As String, ByVal nClanno As Integer, ByVal strClserie As String, ByVal lClnum As Integer, ByVal nClriga As Integer, ByRef dttTmp As DataTable) As Boolean
-        Throw New NotImplementedException()
+        ' Job order (mm_commeca, its description xx_commeca from COMMESS), sub-order and lot (as
+        ' text, xx_lottox: "" for none) of load row strCltipo/nClanno/strClserie/lClnum/nClriga.
+        ' False when the row does not exist.
+        dttTmp = OpenRecordset("SELECT m.mm_commeca, IFNULL(c.co_descr1, '') AS xx_commeca, m.mm_subcommeca," &
+                               " CASE WHEN m.mm_lotto = 0 THEN '' ELSE CAST(m.mm_lotto AS TEXT) END AS xx_lottox FROM movmag m" &
+                               " LEFT JOIN commess c ON c.codditt = m.codditt AND c.co_comme = m.mm_commeca" &
+                               " WHERE m.codditt = @p0 AND m.mm_tipork = @p1 AND m.mm_anno = @p2 AND m.mm_serie = @p3 AND m.mm_numdoc = @p4 AND m.mm_riga = @p5",
+                               strDitta, strCltipo, nClanno, strClserie, lClnum, nClriga)
+        Return dttTmp.Rows.Count > 0
     End Function
 
     Public Overridable Sub ClavGetTmDatdoc(ByVal strDitta As String, ByVal strCltipo As String, ByVal nClanno As Integer, ByVal strClserie As String, ByVal lClnum As Integer, ByVal nClriga As Integer, ByRef dttTmp As DataTable)
-        Throw New NotImplementedException()
+        ' Load row strCltipo/nClanno/strClserie/lClnum/nClriga with its document's reference, open
+        ' item and account (tm_riferim, tm_annpar, tm_alfpar, tm_numpar, tm_datpar, tm_conto, its
+        ' name xx_desconto) and the row's job order, lot, descriptions and notes (as ClavGetDatiRiga,
+        ' with mm_descr, mm_desint, mm_note). No row when it does not exist.
+        dttTmp = OpenRecordset("SELECT t.tm_riferim, t.tm_annpar, t.tm_alfpar, t.tm_numpar, t.tm_datpar, t.tm_conto, IFNULL(a.an_descr1, '') AS xx_desconto," &
+                               " m.mm_commeca, IFNULL(c.co_descr1, '') AS xx_commeca, m.mm_subcommeca," &
+                               " CASE WHEN m.mm_lotto = 0 THEN '' ELSE CAST(m.mm_lotto AS TEXT) END AS xx_lottox, m.mm_descr, m.mm_desint, m.mm_note" &
+                               " FROM movmag m INNER JOIN testmag t ON t.codditt = m.codditt AND t.tm_tipork = m.mm_tipork AND t.tm_anno = m.mm_anno" &
+                               " AND t.tm_serie = m.mm_serie AND t.tm_numdoc = m.mm_numdoc" &
+                               " LEFT JOIN anagra a ON a.codditt = t.codditt AND a.an_conto = t.tm_conto" &
+                               " LEFT JOIN commess c ON c.codditt = m.codditt AND c.co_comme = m.mm_commeca" &
+                               " WHERE m.codditt = @p0 AND m.mm_tipork = @p1 AND m.mm_anno = @p2 AND m.mm_serie = @p3 AND m.mm_numdoc = @p4 AND m.mm_riga = @p5",
+                               strDitta, strCltipo, nClanno, strClserie, lClnum, nClriga)
     End Sub
 
     Public Overridable Sub ClavGetTmDatdoc(ByVal strDitta As String, ByVal strCltipo As String, ByVal nClanno As Integer, ByVal strClserie As String, ByVal lClnum As Integer, ByRef dttTmp As DataTable)
-        Throw New NotImplementedException()
+        ' Reference and open item of load document strCltipo/nClanno/strClserie/lClnum (tm_riferim,
+        ' tm_annpar, tm_alfpar, tm_numpar, tm_datpar). No row when it does not exist.
+        dttTmp = OpenRecordset("SELECT tm_riferim, tm_annpar, tm_alfpar, tm_numpar, tm_datpar FROM testmag" &
+                               " WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4",
+                               strDitta, strCltipo, nClanno, strClserie, lClnum)
     End Sub
 #End Region
 
@@ -612,7 +636,9 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function EsisteCollaudo(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer) As Boolean
-        Throw New NotImplementedException()
+        ' True when an inspection sheet (COLLAUDI) exists for row lRiga of the document.
+        Return OpenRecordset("SELECT co_riga FROM collaudi WHERE codditt = @p0 AND co_tipork = @p1 AND co_anno = @p2 AND co_serie = @p3" &
+                             " AND co_numdoc = @p4 AND co_riga = @p5", strDitta, strTipork, nAnno, strSerie, lNumdoc, lRiga).Rows.Count > 0
     End Function
 
     Public Overridable Function GetDatdocLastDoc(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByRef strTiporkPrec As String, ByVal lNumdoc As Integer, ByRef strDatdocSucc As String, ByRef strTiporkSucc As String) As Date
@@ -635,7 +661,13 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function GetQueryStampaPdf(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer) As String
-        Throw New NotImplementedException()
+        ' The query the print to PDF runs: the document's header with each of its rows, in row
+        ' order (USING keeps one codditt column). It leaves here as text, so the key is written
+        ' into it as literals (CStrSQL).
+        Return "SELECT * FROM testmag INNER JOIN movmag USING (codditt)" &
+               " WHERE codditt = " & CLN__STD.CStrSQL(strDitta) & " AND tm_tipork = " & CLN__STD.CStrSQL(strTipork) &
+               " AND tm_anno = " & nAnno.ToString & " AND tm_serie = " & CLN__STD.CStrSQL(strSerie) & " AND tm_numdoc = " & lNumdoc.ToString &
+               " AND mm_tipork = tm_tipork AND mm_anno = tm_anno AND mm_serie = tm_serie AND mm_numdoc = tm_numdoc ORDER BY mm_riga"
     End Function
 #End Region
 
@@ -715,7 +747,40 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function GetMovmagPerAutoCarprod(ByVal strDitta As String, ByVal strTipoDoc As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal bTestEsist As Boolean, ByRef dttMMOut As DataTable, ByRef dttMatrOut As DataTable, ByRef dttTCOut As DataTable) As Boolean
-        Throw New NotImplementedException()
+        ' The article rows of the stored document (movmag), with their serial numbers (movmatr) and
+        ' size quantities (movmagtc), from which a production load of the same goods is made. With
+        ' bTestEsist only what the stock does not cover is loaded: each row keeps the part of its
+        ' quantity that its warehouse lacks for its article and phase (the rows of one article
+        ' share that shortfall in row order), and a row with nothing left is dropped.
+        dttMMOut = OpenRecordset("SELECT * FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4" &
+                                 " AND TRIM(mm_codart) <> '' ORDER BY mm_riga", strDitta, strTipoDoc, nAnno, strSerie, lNumdoc)
+        If bTestEsist Then
+            Dim dicMancante As New Dictionary(Of String, Decimal)
+            For Each dtrMM As DataRow In dttMMOut.Rows
+                Dim strChiave As String = CLN__STD.NTSCStr(dtrMM("mm_codart")) & "|" & CLN__STD.NTSCInt(dtrMM("mm_fase")) & "|" & CLN__STD.NTSCInt(dtrMM("mm_magaz"))
+                If Not dicMancante.ContainsKey(strChiave) Then
+                    Dim dttEsist As DataTable = OpenRecordset("SELECT (SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale" &
+                                                              " WHERE codditt = @p0 AND mm_magaz = @p1 AND mm_codart = @p2 AND mm_fase = @p3)" &
+                                                              " + (SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale2" &
+                                                              " WHERE codditt = @p0 AND mm_magaz2 = @p1 AND mm_codart = @p2 AND mm_fase = @p3) AS esist",
+                                                              strDitta, dtrMM("mm_magaz"), dtrMM("mm_codart"), dtrMM("mm_fase"))
+                    dicMancante(strChiave) = Math.Max(-CLN__STD.NTSCDec(dttEsist.Rows(0)("esist")), 0D)
+                End If
+                Dim dQuant As Decimal = Math.Min(CLN__STD.NTSCDec(dtrMM("mm_quant")), dicMancante(strChiave))
+                dicMancante(strChiave) -= dQuant
+                If dQuant <= 0 Then
+                    dtrMM.Delete()
+                Else
+                    dtrMM("mm_quant") = dQuant
+                End If
+            Next
+            dttMMOut.AcceptChanges()
+        End If
+        dttMatrOut = OpenRecordset("SELECT * FROM movmatr WHERE codditt = @p0 AND mma_tipork = @p1 AND mma_anno = @p2 AND mma_serie = @p3 AND mma_numdoc = @p4" &
+                                   " ORDER BY mma_riga, mma_rigaa", strDitta, strTipoDoc, nAnno, strSerie, lNumdoc)
+        dttTCOut = OpenRecordset("SELECT * FROM movmagtc WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4" &
+                                 " ORDER BY mm_riga", strDitta, strTipoDoc, nAnno, strSerie, lNumdoc)
+        Return True
     End Function
 
     ''' <summary>
@@ -805,7 +870,13 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function GetPrezzoNetto(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer) As Decimal
-        Throw New NotImplementedException()
+        ' The net unit price of a stored row: its value (net of every discount) over its quantity,
+        ' to the unit-price decimals of the account currency; 0 when the row does not exist or has
+        ' no quantity.
+        Dim dttRiga As DataTable = OpenRecordset("SELECT mm_valore, mm_quant FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1 AND mm_anno = @p2" &
+                                                 " AND mm_serie = @p3 AND mm_numdoc = @p4 AND mm_riga = @p5", strDitta, strTipork, nAnno, strSerie, lNumdoc, lRiga)
+        If dttRiga.Rows.Count = 0 OrElse CLN__STD.NTSCDec(dttRiga.Rows(0)("mm_quant")) = 0 Then Return 0
+        Return CLN__STD.ArrDbl(CLN__STD.NTSCDec(dttRiga.Rows(0)("mm_valore")) / CLN__STD.NTSCDec(dttRiga.Rows(0)("mm_quant")), TrovaNdecSuPrzUn(0))
     End Function
 
     ''' <summary>Number and date of the cash-register receipt (testmagc tm_numsco, tm_datsco) of the taking oDoc.</summary>
@@ -960,7 +1031,15 @@ Public Class CLDVEBOLL
     End Sub
 
     Public Overridable Function GetDettaglioEvasioneNota(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal lRiga As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException()
+        ' The stored rows that evade row lRiga of picking note strTipork/nAnno/strSerie/lNumdoc
+        ' (their mm_np* point at it), with their document's date and account, by date and number.
+        dttOut = OpenRecordset("SELECT m.mm_tipork, m.mm_anno, m.mm_serie, m.mm_numdoc, m.mm_riga, t.tm_datdoc, t.tm_conto, m.mm_codart, m.mm_quant, m.mm_colli" &
+                               " FROM movmag m INNER JOIN testmag t ON t.codditt = m.codditt AND t.tm_tipork = m.mm_tipork AND t.tm_anno = m.mm_anno" &
+                               " AND t.tm_serie = m.mm_serie AND t.tm_numdoc = m.mm_numdoc" &
+                               " WHERE m.codditt = @p0 AND m.mm_nptipo = @p1 AND m.mm_npanno = @p2 AND m.mm_npserie = @p3 AND m.mm_npnum = @p4 AND m.mm_npriga = @p5" &
+                               " ORDER BY t.tm_datdoc, m.mm_tipork, m.mm_anno, m.mm_serie, m.mm_numdoc, m.mm_riga",
+                               strDitta, strTipork, nAnno, strSerie, lNumdoc, lRiga)
+        Return True
     End Function
 #End Region
 
@@ -1111,7 +1190,21 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function GetDichint(ByVal strDitta As String, ByVal lConto As Integer, ByVal strTipodich As String, ByVal bAncheAnnullate As Boolean, ByVal bAncheScadute As Boolean, ByVal bSoloValideAData As Boolean, ByVal strDatval As String, ByRef dsHldi As DataSet) As Boolean
-        Throw New NotImplementedException()
+        ' The declarations of intent of account lConto into table DICHINT of a new dsHldi, latest
+        ' first. strTipodich: "C" customers', "F" suppliers', "T" both. Cancelled ones (di_annull
+        ' "S") only with bAncheAnnullate; expired ones (ended before strDatval, today when blank)
+        ' only with bAncheScadute; bSoloValideAData keeps those in force at strDatval (begun by
+        ' then, and not ended).
+        Dim dtDatval As Date = If(strDatval.Trim = "", Date.Today, CLN__STD.NTSCDate(strDatval))
+        Dim strSQL As String = "SELECT * FROM dichint WHERE codditt = @p0 AND di_conto = @p1 AND (@p2 = 'T' OR di_tipo = @p2)"
+        If Not bAncheAnnullate Then strSQL &= " AND di_annull <> 'S'"
+        If Not bAncheScadute Or bSoloValideAData Then strSQL &= " AND (di_datfin IS NULL OR date(di_datfin) >= date(@p3))"
+        If bSoloValideAData Then strSQL &= " AND (di_datini IS NULL OR date(di_datini) <= date(@p3))"
+        Dim dttDich As DataTable = OpenRecordset(strSQL & " ORDER BY di_anno DESC, di_numero DESC", strDitta, lConto, strTipodich, dtDatval)
+        dttDich.TableName = "DICHINT"
+        dsHldi = New DataSet
+        dsHldi.Tables.Add(dttDich)
+        Return True
     End Function
 
     Public Overridable Function GetNregivaPerNumprot(ByVal strDitta As String, ByVal strSerie As String, ByVal nAnno As Integer, ByRef strAlfpro As String) As Integer
@@ -1294,17 +1387,29 @@ Public Class CLDVEBOLL
     ''' its "U" rows for a production load) that evades an order row adds (nSegno 1) or gives back
     ''' (nSegno -1) its quantity and packages to mo_quaeva / mo_coleva; a row evading to the full
     ''' (mm_salcon "S") closes the order row (mo_flevas "S") or, given back, opens it again ("C").
+    ''' A row that came from a picking note also takes its quantity off what the note had booked
+    ''' (mo_quapre / mo_colpre). The rows of a picking note ("W") only book: mo_quapre / mo_colpre,
+    ''' and mo_flevapre "S" (booked to the full) or, given back, "N".
     ''' </summary>
     Protected Overridable Sub SalvaDocumentoEvasioniOrdini(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String,
                                                            ByVal lNumdoc As Integer, ByVal nSegno As Integer)
-        Dim dttRighe As DataTable = OpenRecordset("SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum, mm_orriga, mm_quant, mm_colli, mm_salcon FROM movmag" & _
+        Dim strSQL As String
+        Dim dttRighe As DataTable = OpenRecordset("SELECT mm_ortipo, mm_oranno, mm_orserie, mm_ornum, mm_orriga, mm_quant, mm_colli, mm_salcon, mm_npnum FROM movmag" & _
             " WHERE codditt = @p0 AND instr(@p1, mm_tipork) > 0 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 AND mm_ornum > 0", _
             strDitta, If(strTipork = "T", "TU", strTipork), nAnno, strSerie, lNumdoc)
         For Each dtrRiga As DataRow In dttRighe.Rows
-            Esegui("UPDATE movord SET mo_quaeva = mo_quaeva + @p0, mo_coleva = mo_coleva + @p1, mo_flevas = CASE WHEN @p2 = 'S' THEN @p3 ELSE mo_flevas END" & _
-                " WHERE codditt = @p4 AND mo_tipork = @p5 AND mo_anno = @p6 AND mo_serie = @p7 AND mo_numord = @p8 AND mo_riga = @p9", _
+            If strTipork = "W" Then
+                strSQL = "UPDATE movord SET mo_quapre = mo_quapre + @p0, mo_colpre = mo_colpre + @p1, mo_flevapre = CASE WHEN @p2 = 'S' THEN @p3 ELSE mo_flevapre END"
+            ElseIf CLN__STD.NTSCInt(dtrRiga!mm_npnum) > 0 Then
+                strSQL = "UPDATE movord SET mo_quaeva = mo_quaeva + @p0, mo_coleva = mo_coleva + @p1, mo_flevas = CASE WHEN @p2 = 'S' THEN @p3 ELSE mo_flevas END," & _
+                    " mo_quapre = mo_quapre - @p0, mo_colpre = mo_colpre - @p1"
+            Else
+                strSQL = "UPDATE movord SET mo_quaeva = mo_quaeva + @p0, mo_coleva = mo_coleva + @p1, mo_flevas = CASE WHEN @p2 = 'S' THEN @p3 ELSE mo_flevas END"
+            End If
+            Esegui(strSQL & " WHERE codditt = @p4 AND mo_tipork = @p5 AND mo_anno = @p6 AND mo_serie = @p7 AND mo_numord = @p8 AND mo_riga = @p9", _
                 nSegno * CLN__STD.NTSCDec(dtrRiga!mm_quant), nSegno * CLN__STD.NTSCDec(dtrRiga!mm_colli), CLN__STD.NTSCStr(dtrRiga!mm_salcon), _
-                If(nSegno > 0, "S", "C"), strDitta, dtrRiga!mm_ortipo, dtrRiga!mm_oranno, dtrRiga!mm_orserie, dtrRiga!mm_ornum, dtrRiga!mm_orriga)
+                If(nSegno > 0, "S", If(strTipork = "W", "N", "C")), strDitta, dtrRiga!mm_ortipo, dtrRiga!mm_oranno, dtrRiga!mm_orserie, _
+                dtrRiga!mm_ornum, dtrRiga!mm_orriga)
         Next
     End Sub
 
@@ -1645,7 +1750,12 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function GetTipoBfProdInterna(ByVal strDitta As String) As Integer
-        Throw New NotImplementedException()
+        ' The first bill/invoice type with a commitment warehouse (tb_magimp not 0) whose warehouse
+        ' (tb_magaz) holds own goods (tabmaga tb_flclavo ' '); 0 when there is none.
+        Dim dttTpbf As DataTable = OpenRecordset("SELECT tabtpbf.tb_codtpbf FROM tabtpbf JOIN tabmaga ON tabmaga.tb_codmaga = tabtpbf.tb_magaz" &
+                                                 " WHERE tabtpbf.tb_magimp <> 0 AND tabmaga.tb_flclavo = ' ' ORDER BY tabtpbf.tb_codtpbf LIMIT 1")
+        If dttTpbf.Rows.Count = 0 Then Return 0
+        Return CLN__STD.NTSCInt(dttTpbf.Rows(0)("tb_codtpbf"))
     End Function
 
     Public Overridable Function TrovaContoDaContrEConto(ByVal strDitta As String, ByVal nContreff As Integer, ByVal lConeff As Integer) As Integer
@@ -1661,12 +1771,56 @@ Public Class CLDVEBOLL
                                                                    ByVal nCodpagaIn As Integer, ByRef nCodpagaOut As Integer, ByRef strDespagaOut As String,
                                                                    ByRef bInferioreAImportoMinimo As Boolean, ByRef dImportoOut2 As Decimal,
                                                                    ByRef bInferioreAImportoMassimo As Boolean, ByVal bDocArtDeterior As Boolean) As Boolean
-        Throw New NotImplementedException()
+        ' The bands (PAGSCAG) of payment code nCodpagaIn that fit the document (its type, bill type
+        ' and account, or any; those for perishable goods when bDocArtDeterior): the band with the
+        ' highest start not above dImportoIn gives nCodpagaOut and its description strDespagaOut,
+        ' and its start dImportoOut. Below the first band the code stays nCodpagaIn,
+        ' bInferioreAImportoMinimo is set and dImportoOut is that first start. dImportoOut2 is the
+        ' next start above dImportoIn (where the code changes again), bInferioreAImportoMassimo
+        ' telling there is one. False (and nCodpagaIn) when the code has no bands for the document.
+        Dim dttBande As DataTable = OpenRecordset("SELECT ps_impda, ps_codpagasc, IFNULL(tb_despaga, '') AS xx_despaga FROM pagscag LEFT JOIN tabpaga ON tb_codpaga = ps_codpagasc" &
+                                                  " WHERE codditt = @p0 AND ps_codpaga = @p1 AND ps_tipork IN (@p2, ' ') AND ps_codtpbf IN (@p3, 0) AND ps_conto IN (@p4, 0)" &
+                                                  " AND ps_deterior = @p5 ORDER BY ps_impda, ps_conto <> 0, ps_codtpbf <> 0, ps_tipork <> ' '",
+                                                  strDitta, nCodpagaIn, strTipork, nCodtpbf, lConto, If(bDocArtDeterior, "S", "N"))
+        Dim dttPaga As DataTable = Nothing
+        nCodpagaOut = nCodpagaIn
+        strDespagaOut = ""
+        If ValCodiceDb(nCodpagaIn.ToString, strDitta, "TABPAGA", "N", "", dttPaga) Then strDespagaOut = CLN__STD.NTSCStr(dttPaga.Rows(0)("tb_despaga"))
+        dImportoOut = 0
+        dImportoOut2 = 0
+        bInferioreAImportoMinimo = False
+        bInferioreAImportoMassimo = False
+        If dttBande.Rows.Count = 0 Then Return False
+
+        dImportoOut = CLN__STD.NTSCDec(dttBande.Rows(0)("ps_impda"))
+        bInferioreAImportoMinimo = dImportoIn < dImportoOut
+        For Each dtrBanda As DataRow In dttBande.Rows
+            If CLN__STD.NTSCDec(dtrBanda("ps_impda")) <= dImportoIn Then
+                dImportoOut = CLN__STD.NTSCDec(dtrBanda("ps_impda"))
+                nCodpagaOut = CLN__STD.NTSCInt(dtrBanda("ps_codpagasc"))
+                strDespagaOut = CLN__STD.NTSCStr(dtrBanda("xx_despaga"))
+            ElseIf Not bInferioreAImportoMassimo Then
+                dImportoOut2 = CLN__STD.NTSCDec(dtrBanda("ps_impda"))
+                bInferioreAImportoMassimo = True
+            End If
+        Next
+        Return True
     End Function
 
     ''' <summary>Stock of warehouse nMagaz into dttOut.</summary>
     Public Overridable Function ScaricaMagazGetEsist(ByVal strDitta As String, ByVal nMagaz As Integer, ByRef dttOut As DataTable) As Boolean
-        Throw New NotImplementedException()
+        ' One row per article, phase, job, lot and location in stock in warehouse nMagaz (lp_esist
+        ' not 0): the quantities of the stock movements signed by the tb_esist of their causale, a
+        ' movement's second warehouse (mm_magaz2) with its second causale; ar_codtagl of the article.
+        dttOut = OpenRecordset("SELECT lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz, TOTAL(lp_quant) AS lp_esist, artico.ar_codtagl FROM" &
+                               " (SELECT mm_codart AS lp_codart, mm_fase AS lp_fase, mm_commeca AS lp_commeca, mm_lotto AS lp_lotto, mm_ubicaz AS lp_ubicaz," &
+                               " mm_quant * tb_esist AS lp_quant FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale WHERE codditt = @p0 AND mm_magaz = @p1" &
+                               " UNION ALL SELECT mm_codart, mm_fase, mm_commeca, mm_lotto, mm_ubicaz, mm_quant * tb_esist" &
+                               " FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale2 WHERE codditt = @p0 AND mm_magaz2 = @p1)" &
+                               " LEFT JOIN artico ON artico.codditt = @p0 AND artico.ar_codart = lp_codart" &
+                               " GROUP BY lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz HAVING TOTAL(lp_quant) <> 0" &
+                               " ORDER BY lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz", strDitta, nMagaz)
+        Return True
     End Function
 #End Region
 

@@ -1489,11 +1489,55 @@ Public Class CLEMGDOCU
             ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
         End Try
     End Sub
+    ''' <summary>
+    ''' The column handlers of the DEMO grid (the entity's local-variables dataset, attached by
+    ''' DemoApri), as those of the CONTROP grid: Before, an unchanged value leaves the "COLUMN;"
+    ''' mark in strDemoPrevCelValue that makes After skip it, and a value the column cannot hold
+    ''' is reported; After takes the mark away, or sets bDemoHasChanges and raises GRIAGG
+    ''' ("table§column"). Then the public handler DemoBeforeColUpdate_/DemoAfterColUpdate_ &amp;
+    ''' column (lower case) is called by reflection. The demo fields are the entity's
+    ''' (CLEVEBOLL.vb), reached late-bound.
+    ''' </summary>
     Public Overridable Sub DemoBeforeColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Throw New NotImplementedException()
+        Dim strError As String = ""
+        Dim oEntita As Object = Me
+        Dim oMethod As System.Reflection.MethodInfo
+        Try
+            If ValoriUguali(e.ProposedValue.ToString, e.Row(e.Column.ColumnName).ToString) Then
+                oEntita.strDemoPrevCelValue = e.Column.ColumnName.ToUpper & ";"
+                Exit Sub
+            End If
+            If Not CheckCellaShort(e, strError) Then Throw New NTSException(strError)
+
+            oMethod = Me.GetType.GetMethod("DemoBeforeColUpdate_" & e.Column.ColumnName.ToLower)
+            If Not oMethod Is Nothing Then oMethod.Invoke(Me, New Object() {sender, e})
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Sub
     Public Overridable Sub DemoAfterColUpdate(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs)
-        Throw New NotImplementedException()
+        Dim oEntita As Object = Me
+        Dim strMarca As String = e.Column.ColumnName.ToUpper & ";"
+        Dim strPrev As String
+        Dim oMethod As System.Reflection.MethodInfo
+        Try
+            strPrev = oEntita.strDemoPrevCelValue
+            If strPrev.IndexOf(strMarca) > -1 Then
+                oEntita.strDemoPrevCelValue = strPrev.Remove(strPrev.IndexOf(strMarca), strMarca.Length)
+                Exit Sub
+            End If
+
+            oEntita.bDemoHasChanges = True
+            ThrowRemoteEvent(New NTSEventArgs("GRIAGG", e.Column.Table.TableName & "§" & e.Column.ColumnName))
+            e.Row.EndEdit()
+
+            oMethod = Me.GetType.GetMethod("DemoAfterColUpdate_" & e.Column.ColumnName.ToLower)
+            If Not oMethod Is Nothing Then oMethod.Invoke(Me, New Object() {sender, e})
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Sub
     ''' <summary>
     ''' Checks the code proposed for a column (e) in code table strTabella ("CAUM" is TABCAUM,

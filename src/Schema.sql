@@ -726,7 +726,9 @@ CREATE TABLE tabtpbf (
     tb_new506 TEXT DEFAULT 'N', -- 'S': evading a production commitment takes causale tb_tcauscap
     tb_tcauscap INTEGER DEFAULT 0,
     tb_flresocl TEXT DEFAULT ' ', -- 'S' invoice follows, 'F' invoice / fiscal receipt follows
-    tb_prestserv TEXT DEFAULT 'N' -- 'S' supply of services
+    tb_prestserv TEXT DEFAULT 'N', -- 'S' supply of services
+    tb_magaz INTEGER DEFAULT 0, -- the warehouse of its documents
+    tb_magimp INTEGER DEFAULT 0 -- the commitment warehouse of its documents
 );
 
 -- Sales options: one row, read by the fixed code 1.
@@ -886,7 +888,17 @@ CREATE TABLE prinot (
     pn_numreg INTEGER DEFAULT 0,
     pn_imponib DECIMAL DEFAULT 0,
     pn_dianno INTEGER DEFAULT 0,
-    pn_dinumero INTEGER DEFAULT 0
+    pn_dinumero INTEGER DEFAULT 0,
+    pn_riga INTEGER DEFAULT 0,
+    pn_conto INTEGER DEFAULT 0,
+    pn_darave TEXT DEFAULT 'D',
+    pn_importo DECIMAL DEFAULT 0,
+    pn_codiva INTEGER DEFAULT 0,
+    pn_escomp INTEGER DEFAULT 0,
+    pn_tipork TEXT DEFAULT ' ',
+    pn_anno INTEGER DEFAULT 0,
+    pn_serie TEXT DEFAULT ' ',
+    pn_numdoc INTEGER DEFAULT 0
 );
 
 CREATE TABLE scaden (
@@ -928,7 +940,9 @@ CREATE TABLE tabagco (
 CREATE TABLE tabpecg (
     tb_codpecg INTEGER PRIMARY KEY,
     tb_contreff INTEGER DEFAULT 0,
-    tb_coneff INTEGER DEFAULT 0
+    tb_coneff INTEGER DEFAULT 0,
+    tb_conivav INTEGER DEFAULT 0, -- VAT account of sales (posting of issued documents)
+    tb_conivaa INTEGER DEFAULT 0 -- VAT account of purchases (posting of received documents)
 );
 INSERT INTO tabpecg (tb_codpecg) VALUES (1);
 
@@ -1370,6 +1384,9 @@ CREATE TABLE dichint (
     di_numero INTEGER DEFAULT 0,
     di_conto INTEGER DEFAULT 0,
     di_impmaxplaf DECIMAL DEFAULT 0,
+    di_datini DATETIME,
+    di_datfin DATETIME,
+    di_annull TEXT DEFAULT 'N',
     PRIMARY KEY (codditt, di_tipo, di_anno, di_numero)
 );
 
@@ -1454,7 +1471,8 @@ CREATE TABLE tabmaga (
     tb_codmaga INTEGER PRIMARY KEY,
     tb_desmaga TEXT DEFAULT ' ',
     tb_flclavo TEXT DEFAULT ' ',
-    tb_codstab INTEGER DEFAULT 0
+    tb_codstab INTEGER DEFAULT 0,
+    tb_magconto INTEGER DEFAULT 0 -- the account (customer/supplier) of the warehouse
 );
 
 -- Countries, with their ISO code.
@@ -1462,6 +1480,41 @@ CREATE TABLE tabstat (
     tb_codstat TEXT PRIMARY KEY,
     tb_desstat TEXT DEFAULT ' ',
     tb_siglaiso TEXT DEFAULT ' '
+);
+
+-- zoom (issue 11): look-ups
+-- Job orders, with their description.
+CREATE TABLE commess (
+    codditt TEXT DEFAULT ' ',
+    co_comme INTEGER DEFAULT 0,
+    co_descr1 TEXT DEFAULT ' ',
+    PRIMARY KEY (codditt, co_comme)
+);
+
+-- Inspection sheets (collaudi) made for the rows of a document.
+CREATE TABLE collaudi (
+    codditt TEXT DEFAULT ' ',
+    co_tipork TEXT DEFAULT ' ',
+    co_anno INTEGER DEFAULT 0,
+    co_serie TEXT DEFAULT ' ',
+    co_numdoc INTEGER DEFAULT 0,
+    co_riga INTEGER DEFAULT 0,
+    PRIMARY KEY (codditt, co_tipork, co_anno, co_serie, co_numdoc, co_riga)
+);
+
+-- Payment codes by amount bands: a document with payment ps_codpaga whose amount reaches
+-- ps_impda takes ps_codpagasc (the band with the highest ps_impda not above the amount).
+-- ps_tipork ' ', ps_codtpbf 0, ps_conto 0: any; ps_deterior 'S': bands of the documents of
+-- perishable goods (art. 62).
+CREATE TABLE pagscag (
+    codditt TEXT DEFAULT ' ',
+    ps_codpaga INTEGER DEFAULT 0,
+    ps_tipork TEXT DEFAULT ' ',
+    ps_codtpbf INTEGER DEFAULT 0,
+    ps_conto INTEGER DEFAULT 0,
+    ps_deterior TEXT DEFAULT 'N',
+    ps_impda DECIMAL DEFAULT 0,
+    ps_codpagasc INTEGER DEFAULT 0
 );
 
 -- operazioni (issue 9): document-wide operations

@@ -27,12 +27,12 @@ Public Class ImportOrdiniTests
                   " VALUES (@p0, 'R', @p1, ' ', @p2, 2, 'A2', 'Articolo due', 'PZ', 'PZ', 22, 1, 4, 7)", DITTA, ANNO, lNumord)
     End Sub
 
-    ''' <summary>A new delivery note of ANNO, as the host opens it, for customer lConto (0 = none yet).</summary>
-    Private Shared Function NuovaBolla(ByVal db As TestDb, ByVal lConto As Integer) As CLEVEBOLL
+    ''' <summary>A new delivery note (or document of type strTipo) of ANNO, as the host opens it, for customer lConto (0 = none yet).</summary>
+    Private Shared Function NuovaBolla(ByVal db As TestDb, ByVal lConto As Integer, Optional ByVal strTipo As String = "B") As CLEVEBOLL
         Dim oCleBoll As CLEVEBOLL = db.Entita()
         Dim ds As New DataSet
-        Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, ds))
-        Assert.True(oCleBoll.NuovoDocumento(DITTA, "B", ANNO, " ", oCleBoll.LegNuma("B", " ", ANNO)))
+        Assert.True(oCleBoll.ApriDoc(DITTA, True, strTipo, ANNO, " ", 0, ds))
+        Assert.True(oCleBoll.NuovoDocumento(DITTA, strTipo, ANNO, " ", oCleBoll.LegNuma(strTipo, " ", ANNO)))
         oCleBoll.dttET.Rows(0)("et_datdoc") = New Date(ANNO, 3, 1)
         oCleBoll.dttET.Rows(0)("et_magaz") = 1
         oCleBoll.dttET.Rows(0)("et_causale") = 1
@@ -165,6 +165,30 @@ Public Class ImportOrdiniTests
             Assert.Equal(6D, CDec(oCleBoll.dttEC.Rows(0)("ec_quant")))
             Assert.Equal(6, CInt(oCleBoll.dttEC.Rows(0)("ec_ornum")))
             Assert.Equal("S", CStr(oCleBoll.dttEC.Rows(0)("ec_salcon")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NotaDiPrelievo_PrenotaLaRigaDOrdine_LaBollaCheEvadeLaNotaEvadeLOrdine()
+        Using db As New TestDb
+            InserisciOrdine(db, 5, 1001)
+            Dim oNota As CLEVEBOLL = NuovaBolla(db, 1001, "W")
+
+            Assert.True(oNota.EvadiRigaOrdineDkkons("R", ANNO, " ", 5, 1, 3))
+            Assert.True(oNota.SalvaDocumento("N"))
+
+            ' A picking note books the 3, it does not evade them.
+            Assert.Equal(3D, CDec(db.Valore("SELECT mo_quapre FROM movord WHERE mo_numord = 5 AND mo_riga = 1")))
+            Assert.Equal(0D, QuaEva(db, 5, 1))
+            ' The delivery note made from the picking note evades them and frees the booking.
+            Dim oCld As New CLD__BASE
+            oCld.Init(db.oApp)
+            Dim oBolla As CLEVEBOLL = NuovaBolla(db, 1001)
+            Assert.True(oBolla.ImportaNote(oCld.OpenRecordset("SELECT * FROM testmag WHERE codditt = @p0 AND tm_tipork = 'W'", DITTA)))
+            Assert.Equal(5, CInt(oBolla.dttEC.Rows(0)("ec_ornum")))
+            Assert.True(oBolla.SalvaDocumento("N"))
+            Assert.Equal(0D, CDec(db.Valore("SELECT mo_quapre FROM movord WHERE mo_numord = 5 AND mo_riga = 1")))
+            Assert.Equal(3D, QuaEva(db, 5, 1))
         End Using
     End Sub
 
