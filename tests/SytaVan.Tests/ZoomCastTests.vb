@@ -89,6 +89,8 @@ Public Class ZoomCastTests
                 db.Esegui("UPDATE movmag SET mm_nptipo = 'W', mm_npanno = @p0, mm_npnum = 7, mm_npriga = @p3 WHERE mm_tipork = 'B' AND mm_numdoc = @p1 AND mm_riga = @p2",
                           ANNO, aEvas(0), aEvas(1), aEvas(2))
             Next
+            ' A picking note is opened only with its TESTMAGC row.
+            db.Esegui("INSERT INTO testmagc (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc) VALUES (@p0, 'W', @p1, ' ', 7)", DITTA, ANNO)
             Dim oCleBoll As CLEVEBOLL = Apri(db, "W", 7)
             Dim dttEvas As DataTable = Nothing
 
