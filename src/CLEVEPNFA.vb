@@ -83,13 +83,6 @@ Public Class CLEVEPNFA
             If NTSCInt(dtrTm("tm_conto")) = 0 Then Return ScriviLog(strDoc, "conto cliente/fornitore mancante.")
             dttRighe.Rows.Add(NTSCInt(dtrTm("tm_conto")), strLatoConto, NTSCDec(dtrTm("tm_totdoc")), 0, 0D)
 
-            For n As Integer = 1 To 8
-                If NTSCDec(dtrTm("tm_imposta_" & n)) <> 0 Then
-                    If lContoIva = 0 Then Return ScriviLog(strDoc, "conto IVA mancante nella tabella dei parametri di contabilità generale.")
-                    dttRighe.Rows.Add(lContoIva, strLatoContro, NTSCDec(dtrTm("tm_imposta_" & n)), NTSCInt(dtrTm("tm_codiva_" & n)), NTSCDec(dtrTm("tm_imponib_" & n)))
-                End If
-            Next
-
             ' The total less VAT is credited (debited) to the rows' counterparts; the remainder
             ' to the header's.
             Dim dResiduo As Decimal = NTSCDec(dtrTm("tm_totdoc"))
@@ -113,6 +106,12 @@ Public Class CLEVEPNFA
                 If lConto = 0 Then Return ScriviLog(strDoc, "importo di " & dResiduo.ToString & " senza contropartita: indicare la contropartita di testata.")
                 dttRighe.Rows.Add(lConto, strLatoContro, dResiduo, 0, 0D)
             End If
+            For n As Integer = 1 To 8
+                If NTSCDec(dtrTm("tm_imposta_" & n)) <> 0 Then
+                    If lContoIva = 0 Then Return ScriviLog(strDoc, "conto IVA mancante nella tabella dei parametri di contabilità generale.")
+                    dttRighe.Rows.Add(lContoIva, strLatoContro, NTSCDec(dtrTm("tm_imposta_" & n)), NTSCInt(dtrTm("tm_codiva_" & n)), NTSCDec(dtrTm("tm_imponib_" & n)))
+                End If
+            Next
 
             Dim dtDatreg As Date = NTSCDate(strDatdoc)
             ocldBase.IniziaTransazione()

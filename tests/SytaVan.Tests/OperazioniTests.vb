@@ -49,11 +49,10 @@ Public Class OperazioniTests
         Return oCleBoll
     End Function
 
-    ''' <summary>The entity as the host has it before a reversal: set on the company (a new note started).</summary>
+    ''' <summary>The entity as the host has it before a reversal: on the company it works on (oApp.Ditta).</summary>
     Private Shared Function EntitaSullaDitta(ByVal db As TestDb) As CLEVEBOLL
-        Dim oCleBoll As CLEVEBOLL = db.Entita()
-        Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, New DataSet))
-        Return oCleBoll
+        db.oApp.Ditta = DITTA
+        Return db.Entita()
     End Function
 
     <Fact>

@@ -50,6 +50,7 @@ Public Class ScaricoPnfaTests
             Movimento(db, 4, "A3", 2, 1, 7)
             Movimento(db, 5, "A4", 1, 20, 1)
             Dim oCleBoll As CLEVEBOLL = NuovoDoc(db, "Z")
+            oCleBoll.dttET.Rows(0)("et_conto") = 1001
             oCleBoll.dttET.Rows(0)("et_causale") = 10
             oCleBoll.dttET.Rows(0)("et_magaz") = 1
             oCleBoll.dttET.Rows(0)("et_magaz2") = 2
