@@ -191,6 +191,7 @@ ProssimaMatricola:
 			Next dtrCorr
 
 			' --- IMPOSTA IL PAGAMENTO
+			CalcolaTotali()
 			With dttET.Rows(0)
 				' E.g. et_totdoc 120, et_abbuono 2, et_totomag 0 gives et_pagato 118.
 				.Item("et_pagato") = NTSCDec(.Item("et_totdoc")) - NTSCDec(.Item("et_abbuono")) - NTSCDec(.Item("et_totomag"))

@@ -159,6 +159,8 @@ Public Class AccontiTests
             Assert.Equal({"Rif. scontrino n.7 del 03/02/2024", "Rif. scontrino n.7 del 03/02/2024"}, aRighe.Select(Function(r) CStr(r("ec_descr"))).ToArray())
             Assert.Equal({22, 10}, aRighe.Select(Function(r) CInt(r("ec_codiva"))).ToArray())
             Assert.Equal({100D, 10D}, aRighe.Select(Function(r) CDec(r("ec_prezzo"))).ToArray())
+            ' The taking was paid at the till: the invoice is paid for its whole total.
+            Assert.Equal(133D, CDec(oCleBoll.dttET.Rows(0)("et_pagato")))
         End Using
     End Sub
 
