@@ -9,7 +9,7 @@ Public Class CLEMGDOCU
 #Region " Fields "
     Public dttET As DataTable
     Public oApp As CLE__APP
-    Public strDittaCorrente As String
+    Public strDittaCorrente As String = ""
     Public dttEC As DataTable
     Public bNew As Boolean
     Public dttECTC As DataTable
@@ -28,7 +28,7 @@ Public Class CLEMGDOCU
     Public bRendiBloccantiAlertCLavoro As Boolean
     Public bTerzista As Boolean
     Public dttMOVCONA As DataTable
-    Public strFSalcon As String
+    Public strFSalcon As String = ""
     Public nTestCostoCaricoListino1 As Integer
     Public nTestCostoCaricoListino2 As Integer
     Public bDocNonModificabile As Boolean
@@ -36,18 +36,18 @@ Public Class CLEMGDOCU
     Public bModPM As Boolean
     Public dsTabmaga As DataSet
     Public lModuliSupDittaDitt As Integer
-    Public strNomeCampoArtico As String
+    Public strNomeCampoArtico As String = ""
     Public bDocDaRetail As Boolean
     Public bEvadendoRiportaSempreDatiTrasp As Boolean
     Public bInImportRigheOrd As Boolean
     Public bProgrCambiato As Boolean
     Public lContoCF As Integer
     Public nControllaConcorrenzaOggetti As Integer
-    Public strFDarave As String
-    Public strProgChiamante As String
+    Public strFDarave As String = ""
+    Public strProgChiamante As String = ""
     Public bHasChangesET As Boolean
     Public dFCostorim As Decimal
-    Public strTestSottoCostoQuando As String
+    Public strTestSottoCostoQuando As String = ""
     Public BORDINI As Boolean
     Public bConsMultiEvasRigheOrdNote As Boolean
     Public bIgnoraMagTestata1Ordine As Boolean
@@ -55,10 +55,10 @@ Public Class CLEMGDOCU
     Public bModifCastScad As Boolean
     Public lConclpriv As Integer
     Public nContoNuoviDocQuale As Integer
-    Public strFGestcost As String
-    Public strFPrevgrup As String
-    Public strTestSottoCosto As String
-    Public strTestSottoCostoModifica As String
+    Public strFGestcost As String = ""
+    Public strFPrevgrup As String = ""
+    Public strTestSottoCosto As String = ""
+    Public strTestSottoCostoModifica As String = ""
     Public CustomClass As Object
     Public bInNuovoDocSilent As Boolean
     Public bNoCambioDataContratto As Boolean
@@ -71,10 +71,10 @@ Public Class CLEMGDOCU
     Public nInibisciTipiArticoliDiversi As Integer
     Public ocldBase As CLD__BASE
     Public oCldDocu As CLD__BASE
-    Public strContrFidoInsolinInsDoc As String
-    Public strDaravedef As String
-    Public strDataInibisciArticoliDiversi As String
-    Public strElencoMagazzini As String
+    Public strContrFidoInsolinInsDoc As String = ""
+    Public strDaravedef As String = ""
+    Public strDataInibisciArticoliDiversi As String = ""
+    Public strElencoMagazzini As String = ""
     Public bDocumentLockNoSave As Boolean
     Public bInCreaDocDaGnor As Boolean
     Public bInDuplicadoc As Boolean
@@ -91,7 +91,7 @@ Public Class CLEMGDOCU
     Public lContoNewDoc As Integer
     Public nDatiniCompMese As Integer
     Public nListinoCalcoloRicaricoMargine As Integer
-    Public strNoteNuoviDocumenti As String
+    Public strNoteNuoviDocumenti As String = ""
     Public bArticoliDiversiChiediConferma As Boolean
     Public bAttribRifCLavAttSuScarProdArtFasi As Boolean
     Public bCollega_MG_DI As Boolean
@@ -126,11 +126,11 @@ Public Class CLEMGDOCU
     Public nRicalcProvvOrd As Integer
     Public nRicalcScontiNota As Integer
     Public nRicalcScontiOrd As Integer
-    Public strAutoNumProt As String
-    Public strNetProDB As String
-    Public strOut As String
-    Public strTestSottoCostoTipo As String
-    Public strTestSottoCostoZero As String
+    Public strAutoNumProt As String = ""
+    Public strNetProDB As String = ""
+    Public strOut As String = ""
+    Public strTestSottoCostoTipo As String = ""
+    Public strTestSottoCostoZero As String = ""
     Public bApriAnalottiDopoNew As Boolean
     Public bBloccaAgente1 As Boolean
     Public bCalcolaSpeseTraspSoloNuovi As Boolean
@@ -184,24 +184,24 @@ Public Class CLEMGDOCU
     Public nSalvaCondizioniFinaliFornitoriDove As Integer
     Public nSpeseDaRipartire As Integer
     Public nVisMemNumList As Integer
-    Public strCalcPesi As String
-    Public strCalcolaSpeseTrasp As String
-    Public strDescrLinguaRifAcc As String
-    Public strInDuplicadocTiporkOrig As String
-    Public strPeacIvaInc2Fine As String
-    Public strPeacIvaInc3Fine As String
-    Public strPeveIvaInc2Fine As String
-    Public strPeveIvaInc3Fine As String
-    Public strRipartiSpeaccSuValstat As String
-    Public strTestEsist As String
-    Public strTestEsistArtTc As String
-    Public strTestEsistCome As String
-    Public strTestEsistQuando As String
-    Public strTestScomin As String
-    Public strTestSottoPWD As String
-    Public strVisMemList1 As String
-    Public strVisNoteConto As String
-    Public strVisNoteContoApertura As String
+    Public strCalcPesi As String = ""
+    Public strCalcolaSpeseTrasp As String = ""
+    Public strDescrLinguaRifAcc As String = ""
+    Public strInDuplicadocTiporkOrig As String = ""
+    Public strPeacIvaInc2Fine As String = ""
+    Public strPeacIvaInc3Fine As String = ""
+    Public strPeveIvaInc2Fine As String = ""
+    Public strPeveIvaInc3Fine As String = ""
+    Public strRipartiSpeaccSuValstat As String = ""
+    Public strTestEsist As String = ""
+    Public strTestEsistArtTc As String = ""
+    Public strTestEsistCome As String = ""
+    Public strTestEsistQuando As String = ""
+    Public strTestScomin As String = ""
+    Public strTestSottoPWD As String = ""
+    Public strVisMemList1 As String = ""
+    Public strVisNoteConto As String = ""
+    Public strVisNoteContoApertura As String = ""
     Public bAddScontiPerPeso As Boolean
     Public bAggMovClaFasiFiltroCliente As Boolean
     Public bAggMovClaFasiPerCommessa As Boolean
@@ -308,26 +308,26 @@ Public Class CLEMGDOCU
     Public nPeveIvaInc3 As Integer
     Public nPeveTipobf As Integer
     Public nTabling As Integer
-    Public strCallPnfa As String
-    Public strDispMultiMag As String
-    Public strGLOBCalcPesi As String
-    Public strGLOBCalcolaSpeseTrasp As String
-    Public strGLOBContrFidoInsolinInsDoc As String
-    Public strGLOBDataInibisciArticoliDiversi As String
-    Public strGLOBNoteNuoviDocumenti As String
-    Public strGLOBTestEsist As String
-    Public strGLOBTestEsistArtTc As String
-    Public strGLOBTestEsistCome As String
-    Public strGLOBTestEsistQuando As String
-    Public strGLOBTestScomin As String
-    Public strGLOBTestSottoCosto As String
-    Public strGLOBTestSottoCostoModifica As String
-    Public strGLOBTestSottoCostoQuando As String
-    Public strGLOBTestSottoCostoTipo As String
-    Public strGLOBTestSottoCostoZero As String
-    Public strGLOBVisMemList1 As String
-    Public strGLOBVisNoteConto As String
-    Public strGLOBVisNoteContoApertura As String
+    Public strCallPnfa As String = ""
+    Public strDispMultiMag As String = ""
+    Public strGLOBCalcPesi As String = ""
+    Public strGLOBCalcolaSpeseTrasp As String = ""
+    Public strGLOBContrFidoInsolinInsDoc As String = ""
+    Public strGLOBDataInibisciArticoliDiversi As String = ""
+    Public strGLOBNoteNuoviDocumenti As String = ""
+    Public strGLOBTestEsist As String = ""
+    Public strGLOBTestEsistArtTc As String = ""
+    Public strGLOBTestEsistCome As String = ""
+    Public strGLOBTestEsistQuando As String = ""
+    Public strGLOBTestScomin As String = ""
+    Public strGLOBTestSottoCosto As String = ""
+    Public strGLOBTestSottoCostoModifica As String = ""
+    Public strGLOBTestSottoCostoQuando As String = ""
+    Public strGLOBTestSottoCostoTipo As String = ""
+    Public strGLOBTestSottoCostoZero As String = ""
+    Public strGLOBVisMemList1 As String = ""
+    Public strGLOBVisNoteConto As String = ""
+    Public strGLOBVisNoteContoApertura As String = ""
     ''' <summary>The data layer that Init creates: "BD__BASE" is CLD__BASE, a derived entity names its own ("BDVEBOLL").</summary>
     Public strNomeDal As String = "BD__BASE"
     Public bAbilOrdiniBarcode As Boolean
@@ -427,16 +427,16 @@ Public Class CLEMGDOCU
     Public nScperqta As Integer
     Public nTrattaSoloCliFornDellAgente As Integer
     Public oScript As INT__SCRIPT
-    Public strControlloPIvaCodFis As String
-    Public strOmaggiDesel As String
-    Public strPeveDatora As String
-    Public strProgName As String
-    Public strPromoNoStornoResi As String
-    Public strQuandoAgContropManca As String
-    Public strStampaRigaOmaggi As String
-    Public strTipValSemPf As String
-    Public strTipiRkNoPromozioni As String
-    Public strTipoListinoMat As String
+    Public strControlloPIvaCodFis As String = ""
+    Public strOmaggiDesel As String = ""
+    Public strPeveDatora As String = ""
+    Public strProgName As String = ""
+    Public strPromoNoStornoResi As String = ""
+    Public strQuandoAgContropManca As String = ""
+    Public strStampaRigaOmaggi As String = ""
+    Public strTipValSemPf As String = ""
+    Public strTipiRkNoPromozioni As String = ""
+    Public strTipoListinoMat As String = ""
 #End Region
 
     ''' <summary>

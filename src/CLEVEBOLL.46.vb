@@ -339,8 +339,6 @@ Partial Public Class CLEVEBOLL
                 End If
             Next
 
-            nrArticoliElaborati -= 1
-
             ThrowRemoteEvent(New NTSEventArgs("MSG_INFO", oApp.Tr(Me, 128698332776875000, "Elaborazione completata: trattati |" & nrArticoliElaborati.ToString & "| articoli")))
             Return (True)
         Catch ex As Exception

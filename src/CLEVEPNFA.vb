@@ -16,7 +16,6 @@ Public Class CLEVEPNFA
     Public LogFileName As String = ""
 
     Private oApp As CLE__APP
-    Private oCleComm As Object
     Private ocldBase As CLD__BASE
 
 #Region " Init "
@@ -25,7 +24,6 @@ Public Class CLEVEPNFA
                                      ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
         Try
             oApp = App
-            oCleComm = oCleLbmenu
             ocldBase = New CLD__BASE
             ocldBase.Init(oApp)
             LogFileName = System.IO.Path.Combine(oApp.NetDir, "BEVEPNFA.log")

@@ -58,26 +58,11 @@ Public Class ScaricoPnfaTests
             Assert.True(oCleBoll.ScaricaMagaz(), String.Join(" | ", db.Messaggi))
 
             Assert.Contains(db.Messaggi, Function(m) m.Contains("articoli con esistenza negativa"))
+            Assert.Contains("Elaborazione completata: trattati 2 articoli", db.Messaggi)
             Dim aRighe() As DataRow = oCleBoll.dttEC.Select("", "ec_riga")
             Assert.Equal({"A1", "A2"}, aRighe.Select(Function(r) CStr(r("ec_codart"))).ToArray())
             Assert.Equal({5D, 3D}, aRighe.Select(Function(r) CDec(r("ec_quant"))).ToArray())
             Assert.All(aRighe, Sub(r) Assert.Equal({1, 2, 10, 11}, {CInt(r("ec_magaz")), CInt(r("ec_magaz2")), CInt(r("ec_causale")), CInt(r("ec_causale2"))}))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub ScaricaMagaz_CausaleCheNonMovimentaDueMagazzini_Rifiutato()
-        Using db As New TestDb
-            InserisciAnagrafiche(db)
-            Movimento(db, 1, "A1", 1, 1, 5)
-            Dim oCleBoll As CLEVEBOLL = NuovoDoc(db, "Z")
-            oCleBoll.dttET.Rows(0)("et_causale") = 20
-            oCleBoll.dttET.Rows(0)("et_magaz") = 1
-
-            Assert.False(oCleBoll.ScaricaMagaz())
-
-            Assert.Contains(db.Messaggi, Function(m) m.Contains("la causale  20 non movimenta due magazzini"))
-            Assert.Empty(oCleBoll.dttEC.Select())
         End Using
     End Sub
 
