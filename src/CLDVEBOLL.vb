@@ -314,9 +314,8 @@ Public Class CLDVEBOLL
     Public Overridable Function CheckEsist(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef bDocEsistente As Boolean, ByRef strTipodocOrig As String) As Boolean
         ' Whether a document of the numbering of strTipork has year nAnno, series strSerie and number
         ' lNumdoc already; strTipodocOrig gets its type.
-        Dim dttDoc As DataTable = OpenRecordset("SELECT tm_tipork FROM testmag WHERE codditt = @p0 AND instr(@p1, tm_tipork) > 0" &
-                                                " AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4", strDitta, TipiNumerazione(strTipork), nAnno, strSerie, lNumdoc)
-        bDocEsistente = dttDoc.Rows.Count > 0
+        Dim dttDoc As DataTable = Nothing
+        bDocEsistente = EsisteDoc(strDitta, strTipork, nAnno, strSerie, lNumdoc, dttDoc)
         strTipodocOrig = If(bDocEsistente, CLN__STD.NTSCStr(dttDoc.Rows(0)("tm_tipork")), "")
         Return True
     End Function
@@ -619,14 +618,8 @@ Public Class CLDVEBOLL
     ''' share the numbering of strTipork (A, D, E, N, £ - L, K, J, ( - F, I); dttDoc gets it.
     ''' </summary>
     Public Overridable Function EsisteDoc(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef dttDoc As DataTable) As Boolean
-        Dim strTipi As String = strTipork
-        Select Case strTipork
-            Case "A", "D", "E", "N", "£" : strTipi = "ADEN£"
-            Case "L", "K", "J", "(" : strTipi = "LKJ("
-            Case "F", "I" : strTipi = "FI"
-        End Select
         dttDoc = OpenRecordset("SELECT * FROM testmag WHERE codditt = @p0 AND instr(@p1, tm_tipork) > 0 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4",
-                               strDitta, strTipi, nAnno, strSerie, lNumdoc)
+                               strDitta, TipiNumerazione(strTipork), nAnno, strSerie, lNumdoc)
         Return dttDoc.Rows.Count > 0
     End Function
 
@@ -696,16 +689,6 @@ Public Class CLDVEBOLL
     ''' Import/Export module, off without a licence; nothing here depends on it.
     ''' </summary>
     Public Overridable Function DocStornaImportExport(ByVal strDitta As String, ByVal bGestImpExp As Boolean, ByVal strDtIniMenoUno As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByRef strMsg As String) As Boolean
-        ' Document tables and their key columns (type, year, series, number).
-        Dim aTabelle()() As String = {New String() {"testmag", "tm_tipork", "tm_anno", "tm_serie", "tm_numdoc"},
-                                      New String() {"testmagc", "tm_tipork", "tm_anno", "tm_serie", "tm_numdoc"},
-                                      New String() {"movmag", "mm_tipork", "mm_anno", "mm_serie", "mm_numdoc"},
-                                      New String() {"movmagtc", "mm_tipork", "mm_anno", "mm_serie", "mm_numdoc"},
-                                      New String() {"lavcent", "lce_tipork", "lce_anno", "lce_serie", "lce_numdoc"},
-                                      New String() {"movcla", "mc_outipo", "mc_ouanno", "mc_ouserie", "mc_ounum"},
-                                      New String() {"movmatr", "mma_tipork", "mma_anno", "mma_serie", "mma_numdoc"},
-                                      New String() {"movcona", "mma_tipork", "mma_anno", "mma_serie", "mma_numdoc"},
-                                      New String() {"schetrasp", "sct_tipork", "sct_anno", "sct_serie", "sct_numdoc"}}
         Dim bOk As Boolean = False
         Dim dtDatdoc As Date = CLN__STD.NTSCDate(OpenRecordset("SELECT tm_datdoc FROM testmag WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2" &
                                                                " AND tm_serie = @p3 AND tm_numdoc = @p4", strDitta, strTipork, nAnno, strSerie, lNumdoc).Rows(0)("tm_datdoc"))
@@ -719,9 +702,10 @@ Public Class CLDVEBOLL
         IniziaTransazione()
         Try
             SalvaDocumentoEvasioni(strDitta, strTipork, nAnno, strSerie, lNumdoc, -1)
-            For Each aTabella As String() In aTabelle
-                Esegui("DELETE FROM " & aTabella(0) & " WHERE codditt = @p0 AND " & aTabella(1) & " = @p1 AND " & aTabella(2) & " = @p2 AND " &
-                       aTabella(3) & " = @p3 AND " & aTabella(4) & " = @p4", strDitta, strTipork, nAnno, strSerie, lNumdoc)
+            For Each aTabella As String() In aTabelleDoc
+                Dim aChiave() As String = aTabella(4).Split(","c)
+                Esegui("DELETE FROM " & aTabella(1) & " WHERE codditt = @p0 AND " & aChiave(0) & " = @p1 AND " & aChiave(1) & " = @p2 AND " &
+                       aChiave(2) & " = @p3 AND " & aChiave(3) & " = @p4", strDitta, strTipork, nAnno, strSerie, lNumdoc)
             Next
             bOk = True
         Finally
@@ -759,10 +743,7 @@ Public Class CLDVEBOLL
             For Each dtrMM As DataRow In dttMMOut.Rows
                 Dim strChiave As String = CLN__STD.NTSCStr(dtrMM("mm_codart")) & "|" & CLN__STD.NTSCInt(dtrMM("mm_fase")) & "|" & CLN__STD.NTSCInt(dtrMM("mm_magaz"))
                 If Not dicMancante.ContainsKey(strChiave) Then
-                    Dim dttEsist As DataTable = OpenRecordset("SELECT (SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale" &
-                                                              " WHERE codditt = @p0 AND mm_magaz = @p1 AND mm_codart = @p2 AND mm_fase = @p3)" &
-                                                              " + (SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale2" &
-                                                              " WHERE codditt = @p0 AND mm_magaz2 = @p1 AND mm_codart = @p2 AND mm_fase = @p3) AS esist",
+                    Dim dttEsist As DataTable = OpenRecordset("SELECT TOTAL(lp_quant) AS esist FROM (" & SqlMovimentiEsist("", "@p1", " AND mm_codart = @p2 AND mm_fase = @p3") & ")",
                                                               strDitta, dtrMM("mm_magaz"), dtrMM("mm_codart"), dtrMM("mm_fase"))
                     dicMancante(strChiave) = Math.Max(-CLN__STD.NTSCDec(dttEsist.Rows(0)("esist")), 0D)
                 End If
@@ -965,15 +946,20 @@ Public Class CLDVEBOLL
     Public Overridable Function GetRigaOrdineDaEvadereLikeHLMO(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumord As Integer, ByVal lRiga As Integer, ByRef dttRiga As DataTable) As Boolean
         Dim dttTC As DataTable = Nothing
         If Not GetMovord(strDitta, strTipork, nAnno, strSerie, lNumord, lRiga, dttRiga, dttTC) Then Return False
-        dttRiga.Columns.Add("xx_quadaeva", GetType(Decimal))
-        dttRiga.Columns.Add("xx_flevasdaeva", GetType(String))
-        For Each dtrRiga As DataRow In dttRiga.Rows
+        AggiungiColonneDaEvadere(dttRiga)
+        Return True
+    End Function
+
+    ''' <summary>Adds to the order rows of dtt the selection columns of the order-row search: xx_quadaeva (mo_quant - mo_quaeva) and xx_flevasdaeva ("C").</summary>
+    Private Shared Sub AggiungiColonneDaEvadere(ByVal dtt As DataTable)
+        dtt.Columns.Add("xx_quadaeva", GetType(Decimal))
+        dtt.Columns.Add("xx_flevasdaeva", GetType(String))
+        For Each dtrRiga As DataRow In dtt.Rows
             dtrRiga("xx_quadaeva") = CLN__STD.NTSCDec(dtrRiga("mo_quant")) - CLN__STD.NTSCDec(dtrRiga("mo_quaeva"))
             dtrRiga("xx_flevasdaeva") = "C"
         Next
-        dttRiga.AcceptChanges()
-        Return True
-    End Function
+        dtt.AcceptChanges()
+    End Sub
 
     ''' <summary>
     ''' Rows still open of the customer orders ("R") of lConto in currency nValuta and VAT mode
@@ -989,13 +975,7 @@ Public Class CLDVEBOLL
             " AND td_valuta = @p4 AND td_scorpo = @p5 AND mo_flevas <> 'S'" & _
             " ORDER BY td_datord, mo_anno, mo_serie, mo_numord, mo_riga", _
             strDitta, strCodart, nFase, lConto, nValuta, strScorpo)
-        dttOut.Columns.Add("xx_quadaeva", GetType(Decimal))
-        dttOut.Columns.Add("xx_flevasdaeva", GetType(String))
-        For Each dtrRiga As DataRow In dttOut.Rows
-            dtrRiga("xx_quadaeva") = CLN__STD.NTSCDec(dtrRiga("mo_quant")) - CLN__STD.NTSCDec(dtrRiga("mo_quaeva"))
-            dtrRiga("xx_flevasdaeva") = "C"
-        Next
-        dttOut.AcceptChanges()
+        AggiungiColonneDaEvadere(dttOut)
         Return True
     End Function
 
@@ -1085,48 +1065,47 @@ Public Class CLDVEBOLL
         ' Per size (01..24) of order row strOrTipork/.../lOrRiga: what is left of it in dttQuaEvas
         ' (QuaDiffNN: ordered less what every stored row evading it took, with its flag FLEVAS), and in
         ' dQuaEva(NN) what document strTipork/nAnno/strSerie/lNumdoc took of it as stored.
-        Dim strSomme As String = ""
-        Dim strDiff As String = ""
-        For i As Integer = 1 To 24
-            strSomme &= If(i > 1, ", ", "") & "TOTAL(movmagtc.mm_quant" & i.ToString("00") & ") AS q" & i.ToString("00")
-            strDiff &= ", CAST(movordtc.mo_quant" & i.ToString("00") & " - eva.q" & i.ToString("00") & " AS REAL) AS QuaDiff" & i.ToString("00")
-        Next
-        Dim strEvasa As String = "SELECT " & strSomme & " FROM movmagtc INNER JOIN movmag ON movmag.codditt = movmagtc.codditt AND movmag.mm_tipork = movmagtc.mm_tipork" &
-                                 " AND movmag.mm_anno = movmagtc.mm_anno AND movmag.mm_serie = movmagtc.mm_serie AND movmag.mm_numdoc = movmagtc.mm_numdoc AND movmag.mm_riga = movmagtc.mm_riga" &
-                                 " WHERE movmag.codditt = @p0 AND mm_ortipo = @p1 AND mm_oranno = @p2 AND mm_orserie = @p3 AND mm_ornum = @p4 AND mm_orriga = @p5"
-        dttQuaEvas = OpenRecordset("SELECT mo_flevas AS FLEVAS" & strDiff & " FROM movord INNER JOIN movordtc ON movordtc.codditt = movord.codditt" &
-                                   " AND movordtc.mo_tipork = movord.mo_tipork AND movordtc.mo_anno = movord.mo_anno AND movordtc.mo_serie = movord.mo_serie" &
-                                   " AND movordtc.mo_numord = movord.mo_numord AND movordtc.mo_riga = movord.mo_riga, (" & strEvasa & ") AS eva" &
-                                   " WHERE movord.codditt = @p0 AND movord.mo_tipork = @p1 AND movord.mo_anno = @p2 AND movord.mo_serie = @p3 AND movord.mo_numord = @p4 AND movord.mo_riga = @p5",
-                                   strDitta, strOrTipork, nOrAnno, strOrSerie, lOrNum, lOrRiga)
-        Dim dttDoc As DataTable = OpenRecordset(strEvasa & " AND movmag.mm_tipork = @p6 AND movmag.mm_anno = @p7 AND movmag.mm_serie = @p8 AND movmag.mm_numdoc = @p9",
-                                                strDitta, strOrTipork, nOrAnno, strOrSerie, lOrNum, lOrRiga, strTipork, nAnno, strSerie, lNumdoc)
-        If dQuaEva Is Nothing OrElse dQuaEva.Length < 25 Then ReDim dQuaEva(25)
-        For i As Integer = 1 To 24
-            dQuaEva(i) = CLN__STD.NTSCDec(dttDoc.Rows(0)("q" & i.ToString("00")))
-        Next
-        Return True
+        Return GetQuaevaRigaTc("mm_or", "mo_flevas AS FLEVAS", "movordtc.mo_quant", "movord INNER JOIN movordtc ON movordtc.codditt = movord.codditt" &
+                               " AND movordtc.mo_tipork = movord.mo_tipork AND movordtc.mo_anno = movord.mo_anno AND movordtc.mo_serie = movord.mo_serie" &
+                               " AND movordtc.mo_numord = movord.mo_numord AND movordtc.mo_riga = movord.mo_riga",
+                               "movord.codditt = @p0 AND movord.mo_tipork = @p1 AND movord.mo_anno = @p2 AND movord.mo_serie = @p3 AND movord.mo_numord = @p4 AND movord.mo_riga = @p5",
+                               strDitta, strTipork, nAnno, strSerie, lNumdoc, strOrTipork, nOrAnno, strOrSerie, lOrNum, lOrRiga, dQuaEva, dttQuaEvas)
     End Function
 
     Public Overridable Function GetQuaevaNOTAtc(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal strNpTipork As String, ByVal nNpAnno As Integer, ByVal strNpSerie As String, ByVal lNpNum As Integer, ByVal lNpRiga As Integer, ByRef dQuaEva() As Decimal, ByRef dttQuaEvas As DataTable) As Boolean
         ' As GetQuaevaORDtc for row strNpTipork/.../lNpRiga of a picking note: booked per size less
         ' what the stored rows evading it took (QuaDiffNN, with the note row's flag mm_nprflevas).
+        Return GetQuaevaRigaTc("mm_np", "np.mm_nprflevas", "nptc.mm_quant", "movmag np INNER JOIN movmagtc nptc ON nptc.codditt = np.codditt" &
+                               " AND nptc.mm_tipork = np.mm_tipork AND nptc.mm_anno = np.mm_anno AND nptc.mm_serie = np.mm_serie" &
+                               " AND nptc.mm_numdoc = np.mm_numdoc AND nptc.mm_riga = np.mm_riga",
+                               "np.codditt = @p0 AND np.mm_tipork = @p1 AND np.mm_anno = @p2 AND np.mm_serie = @p3 AND np.mm_numdoc = @p4 AND np.mm_riga = @p5",
+                               strDitta, strTipork, nAnno, strSerie, lNumdoc, strNpTipork, nNpAnno, strNpSerie, lNpNum, lNpRiga, dQuaEva, dttQuaEvas)
+    End Function
+
+    ''' <summary>
+    ''' GetQuaevaORDtc and GetQuaevaNOTAtc: the origin row is read from strTabOrig by its key
+    ''' strChiaveOrig (@p0..@p5) with strFlag and, per size NN, QuaDiffNN (strQuantOrig & NN less
+    ''' what every stored row linked to it by strPrefEva, "mm_or" or "mm_np", took); dQuaEva(NN)
+    ''' gets what document strTipork/nAnno/strSerie/lNumdoc took of it as stored.
+    ''' </summary>
+    Private Function GetQuaevaRigaTc(ByVal strPrefEva As String, ByVal strFlag As String, ByVal strQuantOrig As String, ByVal strTabOrig As String, ByVal strChiaveOrig As String,
+                                     ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer,
+                                     ByVal strOrTipork As String, ByVal nOrAnno As Integer, ByVal strOrSerie As String, ByVal lOrNum As Integer, ByVal lOrRiga As Integer,
+                                     ByRef dQuaEva() As Decimal, ByRef dttQuaEvas As DataTable) As Boolean
         Dim strSomme As String = ""
         Dim strDiff As String = ""
         For i As Integer = 1 To 24
             strSomme &= If(i > 1, ", ", "") & "TOTAL(movmagtc.mm_quant" & i.ToString("00") & ") AS q" & i.ToString("00")
-            strDiff &= ", CAST(nptc.mm_quant" & i.ToString("00") & " - eva.q" & i.ToString("00") & " AS REAL) AS QuaDiff" & i.ToString("00")
+            strDiff &= ", CAST(" & strQuantOrig & i.ToString("00") & " - eva.q" & i.ToString("00") & " AS REAL) AS QuaDiff" & i.ToString("00")
         Next
         Dim strEvasa As String = "SELECT " & strSomme & " FROM movmagtc INNER JOIN movmag ON movmag.codditt = movmagtc.codditt AND movmag.mm_tipork = movmagtc.mm_tipork" &
                                  " AND movmag.mm_anno = movmagtc.mm_anno AND movmag.mm_serie = movmagtc.mm_serie AND movmag.mm_numdoc = movmagtc.mm_numdoc AND movmag.mm_riga = movmagtc.mm_riga" &
-                                 " WHERE movmag.codditt = @p0 AND mm_nptipo = @p1 AND mm_npanno = @p2 AND mm_npserie = @p3 AND mm_npnum = @p4 AND mm_npriga = @p5"
-        dttQuaEvas = OpenRecordset("SELECT np.mm_nprflevas" & strDiff & " FROM movmag np INNER JOIN movmagtc nptc ON nptc.codditt = np.codditt" &
-                                   " AND nptc.mm_tipork = np.mm_tipork AND nptc.mm_anno = np.mm_anno AND nptc.mm_serie = np.mm_serie" &
-                                   " AND nptc.mm_numdoc = np.mm_numdoc AND nptc.mm_riga = np.mm_riga, (" & strEvasa & ") AS eva" &
-                                   " WHERE np.codditt = @p0 AND np.mm_tipork = @p1 AND np.mm_anno = @p2 AND np.mm_serie = @p3 AND np.mm_numdoc = @p4 AND np.mm_riga = @p5",
-                                   strDitta, strNpTipork, nNpAnno, strNpSerie, lNpNum, lNpRiga)
+                                 " WHERE movmag.codditt = @p0 AND " & strPrefEva & "tipo = @p1 AND " & strPrefEva & "anno = @p2 AND " & strPrefEva & "serie = @p3 AND " &
+                                 strPrefEva & "num = @p4 AND " & strPrefEva & "riga = @p5"
+        dttQuaEvas = OpenRecordset("SELECT " & strFlag & strDiff & " FROM " & strTabOrig & ", (" & strEvasa & ") AS eva WHERE " & strChiaveOrig,
+                                   strDitta, strOrTipork, nOrAnno, strOrSerie, lOrNum, lOrRiga)
         Dim dttDoc As DataTable = OpenRecordset(strEvasa & " AND movmag.mm_tipork = @p6 AND movmag.mm_anno = @p7 AND movmag.mm_serie = @p8 AND movmag.mm_numdoc = @p9",
-                                                strDitta, strNpTipork, nNpAnno, strNpSerie, lNpNum, lNpRiga, strTipork, nAnno, strSerie, lNumdoc)
+                                                strDitta, strOrTipork, nOrAnno, strOrSerie, lOrNum, lOrRiga, strTipork, nAnno, strSerie, lNumdoc)
         If dQuaEva Is Nothing OrElse dQuaEva.Length < 25 Then ReDim dQuaEva(25)
         For i As Integer = 1 To 24
             dQuaEva(i) = CLN__STD.NTSCDec(dttDoc.Rows(0)("q" & i.ToString("00")))
@@ -1236,6 +1215,23 @@ Public Class CLDVEBOLL
 
 #Region " Salvataggio documento "
     ''' <summary>
+    ''' The document's tables: table of ds, database table, column prefix in ds and in the database,
+    ''' document key columns. CORPOIMP holds the unload rows ("U") of a production load, stored in
+    ''' movmag like the rows.
+    ''' </summary>
+    Private Shared ReadOnly aTabelleDoc()() As String = {New String() {"TESTA", "testmag", "et_", "tm_", "tm_tipork,tm_anno,tm_serie,tm_numdoc"},
+                                                         New String() {"TESTAC", "testmagc", "tm_", "tm_", "tm_tipork,tm_anno,tm_serie,tm_numdoc"},
+                                                         New String() {"CORPO", "movmag", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
+                                                         New String() {"CORPOIMP", "movmag", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
+                                                         New String() {"CORPOTC", "movmagtc", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
+                                                         New String() {"CORPOIMPTC", "movmagtc", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
+                                                         New String() {"LAVCENT", "lavcent", "lce_", "lce_", "lce_tipork,lce_anno,lce_serie,lce_numdoc"},
+                                                         New String() {"MOVCLA", "movcla", "mc_", "mc_", "mc_outipo,mc_ouanno,mc_ouserie,mc_ounum"},
+                                                         New String() {"MOVMATR", "movmatr", "mma_", "mma_", "mma_tipork,mma_anno,mma_serie,mma_numdoc"},
+                                                         New String() {"MOVCONA", "movcona", "mma_", "mma_", "mma_tipork,mma_anno,mma_serie,mma_numdoc"},
+                                                         New String() {"SCHETRASP", "schetrasp", "et_", "sct_", "sct_tipork,sct_anno,sct_serie,sct_numdoc"}}
+
+    ''' <summary>
     ''' Saves the document held in ds (TESTA, TESTAC, CORPO, ...) in one transaction. strRet gets
     ''' the message to show (a leading "*N*" means the document number changed).
     ''' bModCollaudi = company module bit 134217728, bModPlafondDich = additional module bit 2097152.
@@ -1246,19 +1242,6 @@ Public Class CLDVEBOLL
                                                ByVal bCheckeScad As Boolean, ByVal bModCollaudi As Boolean, ByVal bTerzista As Boolean,
                                                ByVal strNetProDB As String, ByVal bFlagRielabFattDiffSuVariazioneDDT As Boolean,
                                                ByVal bModPlafondDich As Boolean, ByVal bCollega_MG_DI As Boolean) As Boolean
-        ' Table of ds, database table, column prefix in ds and in the database, document key columns.
-        ' CORPOIMP holds the unload rows ("U") of a production load, stored in movmag like the rows.
-        Dim aTabelle()() As String = {New String() {"TESTA", "testmag", "et_", "tm_", "tm_tipork,tm_anno,tm_serie,tm_numdoc"},
-                                      New String() {"TESTAC", "testmagc", "tm_", "tm_", "tm_tipork,tm_anno,tm_serie,tm_numdoc"},
-                                      New String() {"CORPO", "movmag", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
-                                      New String() {"CORPOIMP", "movmag", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
-                                      New String() {"CORPOTC", "movmagtc", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
-                                      New String() {"CORPOIMPTC", "movmagtc", "ec_", "mm_", "mm_tipork,mm_anno,mm_serie,mm_numdoc"},
-                                      New String() {"LAVCENT", "lavcent", "lce_", "lce_", "lce_tipork,lce_anno,lce_serie,lce_numdoc"},
-                                      New String() {"MOVCLA", "movcla", "mc_", "mc_", "mc_outipo,mc_ouanno,mc_ouserie,mc_ounum"},
-                                      New String() {"MOVMATR", "movmatr", "mma_", "mma_", "mma_tipork,mma_anno,mma_serie,mma_numdoc"},
-                                      New String() {"MOVCONA", "movcona", "mma_", "mma_", "mma_tipork,mma_anno,mma_serie,mma_numdoc"},
-                                      New String() {"SCHETRASP", "schetrasp", "et_", "sct_", "sct_tipork,sct_anno,sct_serie,sct_numdoc"}}
         Dim dtrTesta As DataRow = ds.Tables("TESTA").Rows(0)
         Dim strDitta As String = CLN__STD.NTSCStr(dtrTesta("codditt"))
         Dim strTipork As String = CLN__STD.NTSCStr(dtrTesta("et_tipork"))
@@ -1291,13 +1274,13 @@ Public Class CLDVEBOLL
 
             ' The stored document goes (header and rows of every table), then its tables are written
             ' again from ds.
-            For Each aTabella As String() In aTabelle
+            For Each aTabella As String() In aTabelleDoc
                 Dim aChiave() As String = aTabella(4).Split(","c)
                 Esegui("DELETE FROM " & aTabella(1) & " WHERE codditt = @p0 AND instr(@p1, " & aChiave(0) & ") > 0 AND " & aChiave(1) & " = @p2 AND " &
                        aChiave(2) & " = @p3 AND " & aChiave(3) & " = @p4", strDitta, If(aTabella(1).StartsWith("testmag"), strTipork, strTipiRighe), nAnno, strSerie, lNumdoc)
             Next
             If strState <> "D" Then
-                For Each aTabella As String() In aTabelle
+                For Each aTabella As String() In aTabelleDoc
                     If ds.Tables(aTabella(0)) Is Nothing Then Continue For
                     If aTabella(1) = "movmagtc" AndAlso Not bModTCO Then Continue For
                     SalvaDocumentoTabella(ds.Tables(aTabella(0)), aTabella(1), aTabella(2), aTabella(3), aTabella(4).Split(","c), strDitta, strTipork, nAnno, strSerie, lNumdoc)
@@ -1419,8 +1402,8 @@ Public Class CLDVEBOLL
     ''' its quantity and packages to mm_nprquaeva / mm_nprcoleva; a row evading to the full
     ''' (mm_npsalcon "S") closes the note row (mm_nprflevas "S") or, given back, opens it again ("C").
     ''' </summary>
-    Public Overridable Sub SalvaDocumentoEvasioniNote(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String,
-                                                      ByVal lNumdoc As Integer, ByVal nSegno As Integer)
+    Protected Overridable Sub SalvaDocumentoEvasioniNote(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String,
+                                                         ByVal lNumdoc As Integer, ByVal nSegno As Integer)
         Dim dttRighe As DataTable = OpenRecordset("SELECT mm_nptipo, mm_npanno, mm_npserie, mm_npnum, mm_npriga, mm_quant, mm_colli, mm_npsalcon FROM movmag" & _
             " WHERE codditt = @p0 AND instr(@p1, mm_tipork) > 0 AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 AND mm_npnum > 0", _
             strDitta, If(strTipork = "T", "TU", strTipork), nAnno, strSerie, lNumdoc)
@@ -1482,48 +1465,48 @@ Public Class CLDVEBOLL
     Public Overridable Function GetTimeStampTestmagOrdin(ByVal strDitta As String, ByVal dttCorpo As DataTable, ByRef dttOut As DataTable) As Boolean
         ' The order rows evaded by dttCorpo whose mo_ultagg is no longer the one read with them
         ' (xxo_orultagg); rows that carry no timestamp are not checked.
-        dttOut = OpenRecordset("SELECT mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga FROM movord WHERE 0")
-        For Each dtrRiga As DataRow In dttCorpo.Select("ec_ornum > 0")
-            If Not dttCorpo.Columns.Contains("xxo_orultagg") OrElse IsDBNull(dtrRiga("xxo_orultagg")) Then Continue For
-            Dim dttOrd As DataTable = OpenRecordset("SELECT mo_tipork, mo_anno, mo_serie, mo_numord, mo_riga, mo_ultagg FROM movord WHERE codditt = @p0 AND mo_tipork = @p1" &
-                                                    " AND mo_anno = @p2 AND mo_serie = @p3 AND mo_numord = @p4 AND mo_riga = @p5", strDitta, dtrRiga("ec_ortipo"),
-                                                    dtrRiga("ec_oranno"), dtrRiga("ec_orserie"), dtrRiga("ec_ornum"), dtrRiga("ec_orriga"))
-            If dttOrd.Rows.Count > 0 AndAlso CLN__STD.NTSCDate(dttOrd.Rows(0)("mo_ultagg")) <> CLN__STD.NTSCDate(dtrRiga("xxo_orultagg")) Then
-                dttOut.Rows.Add(dttOrd.Rows(0)("mo_tipork"), dttOrd.Rows(0)("mo_anno"), dttOrd.Rows(0)("mo_serie"), dttOrd.Rows(0)("mo_numord"), dttOrd.Rows(0)("mo_riga"))
-            End If
-        Next
-        Return True
+        Return GetTimeStampFonti(strDitta, dttCorpo, "ec_or", "xxo_orultagg", "movord", "mo_tipork,mo_anno,mo_serie,mo_numord,mo_riga", "mo_ultagg", dttOut)
     End Function
 
     ''' <summary>Rows of dttCorpo whose source picking note changed since they were read come back in dttOut.</summary>
     Public Overridable Function GetTimeStampTestmagNotePrel(ByVal strDitta As String, ByVal dttCorpo As DataTable, ByRef dttOut As DataTable) As Boolean
         ' The picking-note rows evaded by dttCorpo whose mm_ultagg is no longer the one read with them
         ' (xxo_npultagg); rows that carry no timestamp are not checked.
-        dttOut = OpenRecordset("SELECT mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga FROM movmag WHERE 0")
-        For Each dtrRiga As DataRow In dttCorpo.Select("ec_npnum > 0")
-            If Not dttCorpo.Columns.Contains("xxo_npultagg") OrElse IsDBNull(dtrRiga("xxo_npultagg")) Then Continue For
-            Dim dttNota As DataTable = OpenRecordset("SELECT mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_ultagg FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1" &
-                                                     " AND mm_anno = @p2 AND mm_serie = @p3 AND mm_numdoc = @p4 AND mm_riga = @p5", strDitta, dtrRiga("ec_nptipo"),
-                                                     dtrRiga("ec_npanno"), dtrRiga("ec_npserie"), dtrRiga("ec_npnum"), dtrRiga("ec_npriga"))
-            If dttNota.Rows.Count > 0 AndAlso CLN__STD.NTSCDate(dttNota.Rows(0)("mm_ultagg")) <> CLN__STD.NTSCDate(dtrRiga("xxo_npultagg")) Then
-                dttOut.Rows.Add(dttNota.Rows(0)("mm_tipork"), dttNota.Rows(0)("mm_anno"), dttNota.Rows(0)("mm_serie"), dttNota.Rows(0)("mm_numdoc"), dttNota.Rows(0)("mm_riga"))
-            End If
-        Next
-        Return True
+        Return GetTimeStampFonti(strDitta, dttCorpo, "ec_np", "xxo_npultagg", "movmag", "mm_tipork,mm_anno,mm_serie,mm_numdoc,mm_riga", "mm_ultagg", dttOut)
     End Function
 
     ''' <summary>Rows of dttCorpo whose source fiscal receipt changed since they were read come back in dttOut.</summary>
     Public Overridable Function GetTimeStampTestmagRicFisc(ByVal strDitta As String, ByVal dttCorpo As DataTable, ByRef dttOut As DataTable) As Boolean
         ' The fiscal receipts re-issued by dttCorpo whose tm_ultagg is no longer the one read with
         ' them (xxo_orultagg); rows that carry no timestamp are not checked.
-        dttOut = OpenRecordset("SELECT tm_tipork, tm_anno, tm_serie, tm_numdoc FROM testmag WHERE 0")
-        For Each dtrRiga As DataRow In dttCorpo.Select("ec_prnum > 0")
-            If Not dttCorpo.Columns.Contains("xxo_orultagg") OrElse IsDBNull(dtrRiga("xxo_orultagg")) Then Continue For
-            Dim dttRic As DataTable = OpenRecordset("SELECT tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_ultagg FROM testmag WHERE codditt = @p0 AND tm_tipork = @p1" &
-                                                    " AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4", strDitta, dtrRiga("ec_prtipo"),
-                                                    dtrRiga("ec_pranno"), dtrRiga("ec_prserie"), dtrRiga("ec_prnum"))
-            If dttRic.Rows.Count > 0 AndAlso CLN__STD.NTSCDate(dttRic.Rows(0)("tm_ultagg")) <> CLN__STD.NTSCDate(dtrRiga("xxo_orultagg")) Then
-                dttOut.Rows.Add(dttRic.Rows(0)("tm_tipork"), dttRic.Rows(0)("tm_anno"), dttRic.Rows(0)("tm_serie"), dttRic.Rows(0)("tm_numdoc"))
+        Return GetTimeStampFonti(strDitta, dttCorpo, "ec_pr", "xxo_orultagg", "testmag", "tm_tipork,tm_anno,tm_serie,tm_numdoc", "tm_ultagg", dttOut)
+    End Function
+
+    ''' <summary>
+    ''' GetTimeStampTestmag*: the rows of dttCorpo that name a source row of strTabella through
+    ''' strPrefCorpo & tipo, anno, serie, num (not 0), riga (as far as its key strChiave goes) are
+    ''' checked; dttOut gets the key of each source row whose strUltagg is no longer the one read
+    ''' with it (strCampoUltagg). Rows that carry no timestamp are not checked.
+    ''' </summary>
+    Private Function GetTimeStampFonti(ByVal strDitta As String, ByVal dttCorpo As DataTable, ByVal strPrefCorpo As String, ByVal strCampoUltagg As String,
+                                       ByVal strTabella As String, ByVal strChiave As String, ByVal strUltagg As String, ByRef dttOut As DataTable) As Boolean
+        Dim aChiave() As String = strChiave.Split(","c)
+        Dim aCampiCorpo() As String = {"tipo", "anno", "serie", "num", "riga"}
+        Dim strWhere As String = ""
+        For i As Integer = 0 To aChiave.Length - 1
+            strWhere &= " AND " & aChiave(i) & " = @p" & (i + 1).ToString
+        Next
+        dttOut = OpenRecordset("SELECT " & strChiave & " FROM " & strTabella & " WHERE 0")
+        For Each dtrRiga As DataRow In dttCorpo.Select(strPrefCorpo & "num > 0")
+            If Not dttCorpo.Columns.Contains(strCampoUltagg) OrElse IsDBNull(dtrRiga(strCampoUltagg)) Then Continue For
+            Dim aValori(aChiave.Length) As Object
+            aValori(0) = strDitta
+            For i As Integer = 0 To aChiave.Length - 1
+                aValori(i + 1) = dtrRiga(strPrefCorpo & aCampiCorpo(i))
+            Next
+            Dim dttFonte As DataTable = OpenRecordset("SELECT " & strChiave & ", " & strUltagg & " FROM " & strTabella & " WHERE codditt = @p0" & strWhere, aValori)
+            If dttFonte.Rows.Count > 0 AndAlso CLN__STD.NTSCDate(dttFonte.Rows(0)(strUltagg)) <> CLN__STD.NTSCDate(dtrRiga(strCampoUltagg)) Then
+                dttOut.Rows.Add(dttFonte.Rows(0).ItemArray.Take(aChiave.Length).ToArray())
             End If
         Next
         Return True
@@ -1608,12 +1591,7 @@ Public Class CLDVEBOLL
     Public Overridable Function GetValevaAcconti(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String,
                                                  ByVal lNumdoc As Integer, ByVal strActipo As String, ByVal nAcanno As Integer, ByVal strAcserie As String,
                                                  ByVal lAcnum As Integer, ByRef dttOut As DataTable, ByRef dValEva As Decimal, ByRef dValEvav As Decimal) As Boolean
-        dttOut = OpenRecordset("SELECT CAST((SELECT TOTAL(mm_valore) FROM movmag WHERE movmag.codditt = testmag.codditt AND ((mm_tipork = tm_tipork" &
-                               " AND mm_anno = tm_anno AND mm_serie = tm_serie AND mm_numdoc = tm_numdoc) OR (mm_actipo = tm_tipork AND mm_acanno = tm_anno" &
-                               " AND mm_acserie = tm_serie AND mm_acnum = tm_numdoc))) AS REAL) AS Resid," &
-                               " CAST((SELECT TOTAL(mm_valorev) FROM movmag WHERE movmag.codditt = testmag.codditt AND ((mm_tipork = tm_tipork" &
-                               " AND mm_anno = tm_anno AND mm_serie = tm_serie AND mm_numdoc = tm_numdoc) OR (mm_actipo = tm_tipork AND mm_acanno = tm_anno" &
-                               " AND mm_acserie = tm_serie AND mm_acnum = tm_numdoc))) AS REAL) AS Residv" &
+        dttOut = OpenRecordset("SELECT CAST(" & SqlResiduoAcconto("mm_valore") & " AS REAL) AS Resid, CAST(" & SqlResiduoAcconto("mm_valorev") & " AS REAL) AS Residv" &
                                " FROM testmag WHERE codditt = @p0 AND tm_tipork = @p1 AND tm_anno = @p2 AND tm_serie = @p3 AND tm_numdoc = @p4",
                                strDitta, strActipo, nAcanno, strAcserie, lAcnum)
         Dim dttDoc As DataTable = OpenRecordset("SELECT TOTAL(mm_valore) AS ValEva, TOTAL(mm_valorev) AS ValEvav FROM movmag WHERE codditt = @p0 AND mm_tipork = @p1" &
@@ -1641,10 +1619,18 @@ Public Class CLDVEBOLL
             " AND date(testmag.tm_datdoc) <= " & CLN__STD.CStrSQL(CLN__STD.NTSCDate(strDatdoc).ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)) &
             " AND testmag.tm_tipobf IN (SELECT tabtpbf.tb_codtpbf FROM tabtpbf WHERE tabtpbf.tb_flacconto = 'S')"
         If lCommeca <> 0 Then strWhere &= " AND testmag.tm_commeca = " & lCommeca.ToString
-        strWhere &= " AND (SELECT SUM(movmag.mm_valore) FROM movmag WHERE movmag.codditt = testmag.codditt" &
-            " AND ((movmag.mm_tipork = testmag.tm_tipork AND movmag.mm_anno = testmag.tm_anno AND movmag.mm_serie = testmag.tm_serie AND movmag.mm_numdoc = testmag.tm_numdoc)" &
-            " OR (movmag.mm_actipo = testmag.tm_tipork AND movmag.mm_acanno = testmag.tm_anno AND movmag.mm_acserie = testmag.tm_serie AND movmag.mm_acnum = testmag.tm_numdoc))) > 0"
+        strWhere &= " AND " & SqlResiduoAcconto("mm_valore") & " > 0"
         Return strWhere
+    End Function
+
+    ''' <summary>
+    ''' SQL of the residual of the advance document of the testmag row in the query: strColonna
+    ''' totalled over its rows and the rows of the documents that deducted it.
+    ''' </summary>
+    Private Shared Function SqlResiduoAcconto(ByVal strColonna As String) As String
+        Return "(SELECT TOTAL(movmag." & strColonna & ") FROM movmag WHERE movmag.codditt = testmag.codditt" &
+            " AND ((movmag.mm_tipork = testmag.tm_tipork AND movmag.mm_anno = testmag.tm_anno AND movmag.mm_serie = testmag.tm_serie AND movmag.mm_numdoc = testmag.tm_numdoc)" &
+            " OR (movmag.mm_actipo = testmag.tm_tipork AND movmag.mm_acanno = testmag.tm_anno AND movmag.mm_acserie = testmag.tm_serie AND movmag.mm_acnum = testmag.tm_numdoc)))"
     End Function
 
     ''' <summary>
@@ -1812,11 +1798,8 @@ Public Class CLDVEBOLL
         ' One row per article, phase, job, lot and location in stock in warehouse nMagaz (lp_esist
         ' not 0): the quantities of the stock movements signed by the tb_esist of their causale, a
         ' movement's second warehouse (mm_magaz2) with its second causale; ar_codtagl of the article.
-        dttOut = OpenRecordset("SELECT lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz, TOTAL(lp_quant) AS lp_esist, artico.ar_codtagl FROM" &
-                               " (SELECT mm_codart AS lp_codart, mm_fase AS lp_fase, mm_commeca AS lp_commeca, mm_lotto AS lp_lotto, mm_ubicaz AS lp_ubicaz," &
-                               " mm_quant * tb_esist AS lp_quant FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale WHERE codditt = @p0 AND mm_magaz = @p1" &
-                               " UNION ALL SELECT mm_codart, mm_fase, mm_commeca, mm_lotto, mm_ubicaz, mm_quant * tb_esist" &
-                               " FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale2 WHERE codditt = @p0 AND mm_magaz2 = @p1)" &
+        dttOut = OpenRecordset("SELECT lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz, TOTAL(lp_quant) AS lp_esist, artico.ar_codtagl FROM (" &
+                               SqlMovimentiEsist("mm_codart AS lp_codart, mm_fase AS lp_fase, mm_commeca AS lp_commeca, mm_lotto AS lp_lotto, mm_ubicaz AS lp_ubicaz, ", "@p1", "") & ")" &
                                " LEFT JOIN artico ON artico.codditt = @p0 AND artico.ar_codart = lp_codart" &
                                " GROUP BY lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz HAVING TOTAL(lp_quant) <> 0" &
                                " ORDER BY lp_codart, lp_fase, lp_commeca, lp_lotto, lp_ubicaz", strDitta, nMagaz)

@@ -114,6 +114,19 @@ Public Class CLD__BASE
         End If
         Return Convert.ChangeType(oValore, tpColonna, Globalization.CultureInfo.InvariantCulture)
     End Function
+
+    ''' <summary>
+    ''' SQL of the stock movements of company @p0 in the warehouse placeholder strMagaz, narrowed by
+    ''' strFiltro (" AND ..."): the columns strColonne (each followed by ", "), then lp_quant, the
+    ''' quantity signed by the tb_esist (+1 load, -1 unload, 0 none) of the causale; a movement's
+    ''' second warehouse (mm_magaz2) counts with its second causale.
+    ''' </summary>
+    Friend Shared Function SqlMovimentiEsist(ByVal strColonne As String, ByVal strMagaz As String, ByVal strFiltro As String) As String
+        Return "SELECT " & strColonne & "mm_quant * tb_esist AS lp_quant FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale" &
+               " WHERE codditt = @p0 AND mm_magaz = " & strMagaz & strFiltro &
+               " UNION ALL SELECT " & strColonne & "mm_quant * tb_esist FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale2" &
+               " WHERE codditt = @p0 AND mm_magaz2 = " & strMagaz & strFiltro
+    End Function
 #End Region
 
 #Region " Code tables "

@@ -94,10 +94,7 @@ Public Class CLELBMENU
         Dim strFiltro As String = " AND mm_codart = @p1 AND mm_fase = @p3" & _
                                   If(nLotto <> 0, " AND mm_lotto = @p4", "") & If(strUbicaz.Trim <> "", " AND mm_ubicaz = @p5", "")
         Dim dttEsist As DataTable = ocldBase.OpenRecordset( _
-            "SELECT (SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale" & _
-            " WHERE codditt = @p0 AND mm_magaz = @p2" & strFiltro & ")" & _
-            " + (SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale2" & _
-            " WHERE codditt = @p0 AND mm_magaz2 = @p2" & strFiltro & ") AS esist," & _
+            "SELECT (SELECT TOTAL(lp_quant) FROM (" & CLD__BASE.SqlMovimentiEsist("", "@p2", strFiltro) & ")) AS esist," & _
             " (SELECT TOTAL(mm_quant) FROM movmag WHERE codditt = @p0 AND mm_magaz = @p2 AND mm_tipork = 'W'" & _
             " AND mm_nprflevas <> 'S'" & strFiltro & ") AS impegnato", _
             strDitta, strCodart, nMagaz, nFase, nLotto, strUbicaz)
@@ -117,11 +114,12 @@ Public Class CLELBMENU
 #Region " Blocchi, registrazioni contabili "
     ''' <summary>
     ''' The blocks that the access configuration sets for the user on documents of type strTipork
-    ''' of company strDitta (what may be seen, saved, deleted, which causali used). No access
-    ''' configuration is installed: dttAccconf comes back without blocks.
+    ''' of company strDitta (what may be seen, deleted, which causali used): the rows of ACCCONF
+    ''' for the company, the type and the user (ac_tipo the kind of block, ac_codice its code).
     ''' </summary>
     Public Overridable Sub AccconfGetBlocchi(ByVal strDitta As String, ByVal strTipork As String, ByRef dttAccconf As DataTable)
-        dttAccconf = New DataTable("ACCCONF")
+        dttAccconf = ocldBase.OpenRecordset("SELECT ac_tipo, ac_codice FROM accconf WHERE codditt = @p0 AND ac_tipork = @p1 AND ac_opnome = @p2", _
+                                            strDitta, strTipork, oApp.User.Nome)
     End Sub
 
     ''' <summary>

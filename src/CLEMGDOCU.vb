@@ -1566,27 +1566,47 @@ Public Class CLEMGDOCU
     End Function
     ''' <summary>
     ''' Whether the user may put code nCodice of kind strTipo ("CA" causale, "CS" production
-    ''' unload causale) on the document: a block comes from the access configuration that
-    ''' AccconfGetBlocchi reads into dttAccconf, and none is installed, so every code may be used.
+    ''' unload causale) on the document: not when dttAccconf (the user's blocks that
+    ''' AccconfGetBlocchi read) holds that kind and code, which is reported.
     ''' </summary>
     Public Overridable Function Accconf_CheckBeforecolupdate(ByVal strTipo As String, ByVal nCodice As Integer) As Boolean
-        Return True
+        Try
+            If dttAccconf.Select("ac_tipo = '" & strTipo & "' AND ac_codice = " & nCodice).Length = 0 Then Return True
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, If(strTipo = "CS", "Causale di scarico a produzione |", "Causale di magazzino |") & nCodice & _
+                                                          "| non consentita all'utente |" & oApp.User.Nome & "| dalla configurazione degli accessi.")))
+            Return False
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Function
     ''' <summary>
-    ''' Whether the user may save or (strOperazione "CANC") delete the document: a block comes
-    ''' from the access configuration that AccconfGetBlocchi reads into dttAccconf, and none is
-    ''' installed, so every document may be saved and deleted.
+    ''' Whether the user may delete the document (strOperazione "CANC", the only operation the
+    ''' entity checks): not when dttAccconf holds a block of that kind, which is reported.
     ''' </summary>
     Public Overridable Function Accconf_CheckSalvaCancella(ByVal strOperazione As String) As Boolean
-        Return True
+        Try
+            If dttAccconf.Select("ac_tipo = '" & strOperazione & "'").Length = 0 Then Return True
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Cancellazione del documento non consentita all'utente |" & oApp.User.Nome & "| dalla configurazione degli accessi.")))
+            Return False
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Function
     ''' <summary>
-    ''' Whether the user may see the document just opened: a block comes from the access
-    ''' configuration that AccconfGetBlocchi reads into dttAccconf, and none is installed, so every
-    ''' document may be seen.
+    ''' Whether the user may see the document just opened: not when dttAccconf holds a "VIS"
+    ''' block, which is reported.
     ''' </summary>
     Public Overridable Function Accconf_CheckVis() As Boolean
-        Return True
+        Try
+            If dttAccconf.Select("ac_tipo = 'VIS'").Length = 0 Then Return True
+            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Apertura del documento non consentita all'utente |" & oApp.User.Nome & "| dalla configurazione degli accessi.")))
+            Return False
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
     End Function
 #End Region
 
@@ -1620,14 +1640,7 @@ Public Class CLEMGDOCU
             End If
 
             bNuova = dtrRiga.RowState = DataRowState.Added And Not lstRigheConfermate.Contains(dtrRiga)
-            If bNuova Then
-                dtrRiga("codditt") = strDittaCorrente
-                dtrRiga("ec_tipork") = dttET.Rows(0)("et_tipork")
-                dtrRiga("ec_anno") = dttET.Rows(0)("et_anno")
-                dtrRiga("ec_serie") = dttET.Rows(0)("et_serie")
-                dtrRiga("ec_numdoc") = dttET.Rows(0)("et_numdoc")
-                If NTSCInt(dtrRiga("ec_riga")) = 0 Then dtrRiga("ec_riga") = ProssimaRiga(dttEC)
-            End If
+            If bNuova Then ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
 
             If Not CorpoBeforeUpdate(nRow) Then Return False
             SettaValoriRiga(dtrRiga)
@@ -1655,6 +1668,16 @@ Public Class CLEMGDOCU
         Next
         Return nMax + If(nIncremContatoreRiga > 0, nIncremContatoreRiga, 1)
     End Function
+
+    ''' <summary>A new row of dttRighe takes the document's key with type oTipork, and the next row number when it has none.</summary>
+    Private Sub ImpostaChiaveRiga(ByVal dtrRiga As DataRow, ByVal oTipork As Object, ByVal dttRighe As DataTable)
+        dtrRiga("codditt") = strDittaCorrente
+        dtrRiga("ec_tipork") = oTipork
+        dtrRiga("ec_anno") = dttET.Rows(0)("et_anno")
+        dtrRiga("ec_serie") = dttET.Rows(0)("et_serie")
+        dtrRiga("ec_numdoc") = dttET.Rows(0)("et_numdoc")
+        If NTSCInt(dtrRiga("ec_riga")) = 0 Then dtrRiga("ec_riga") = ProssimaRiga(dttRighe)
+    End Sub
     ''' <summary>
     ''' Confirms a row of CORPOIMP, the components that a production load ("T") unloads in its
     ''' "U" document: a new row gets the "U" key and the next row number, its article is checked
@@ -1675,14 +1698,7 @@ Public Class CLEMGDOCU
                 Return True
             End If
 
-            If dtrRiga.RowState = DataRowState.Added Then
-                dtrRiga("codditt") = strDittaCorrente
-                dtrRiga("ec_tipork") = "U"
-                dtrRiga("ec_anno") = dttET.Rows(0)("et_anno")
-                dtrRiga("ec_serie") = dttET.Rows(0)("et_serie")
-                dtrRiga("ec_numdoc") = dttET.Rows(0)("et_numdoc")
-                If NTSCInt(dtrRiga("ec_riga")) = 0 Then dtrRiga("ec_riga") = ProssimaRiga(dttECIMP)
-            End If
+            If dtrRiga.RowState = DataRowState.Added Then ImpostaChiaveRiga(dtrRiga, "U", dttECIMP)
 
             If GetMemDttArti(NTSCStr(dtrRiga("ec_codart"))).Rows.Count = 0 Then
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Codice articolo |" & NTSCStr(dtrRiga("ec_codart")) & "| inesistente.")))
@@ -1730,12 +1746,7 @@ Public Class CLEMGDOCU
         Dim dttArt As DataTable
         Try
             dtrRiga = dttEC.NewRow
-            dtrRiga("codditt") = strDittaCorrente
-            dtrRiga("ec_tipork") = dttET.Rows(0)("et_tipork")
-            dtrRiga("ec_anno") = dttET.Rows(0)("et_anno")
-            dtrRiga("ec_serie") = dttET.Rows(0)("et_serie")
-            dtrRiga("ec_numdoc") = dttET.Rows(0)("et_numdoc")
-            dtrRiga("ec_riga") = ProssimaRiga(dttEC)
+            ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
             dttEC.Rows.Add(dtrRiga)
 
             dtrRiga("ec_codart") = strCodart

@@ -1537,3 +1537,14 @@ CREATE TABLE allole (
     ao_descr TEXT DEFAULT ' ',
     ao_percorso TEXT DEFAULT ' '
 );
+
+-- accconf (access configuration): the blocks set for operator ac_opnome on the documents of
+-- type ac_tipork. ac_tipo: 'CA' warehouse causale ac_codice, 'CS' production-unload causale
+-- ac_codice, 'CANC' deleting, 'VIS' opening.
+CREATE TABLE accconf (
+    codditt TEXT DEFAULT ' ',
+    ac_tipork TEXT DEFAULT ' ',
+    ac_opnome TEXT DEFAULT ' ',
+    ac_tipo TEXT DEFAULT ' ',
+    ac_codice INTEGER DEFAULT 0
+);
