@@ -640,35 +640,20 @@ Public Class CLEMGDOCU
 
     ''' <summary>After a row already in the document is confirmed: the document has changes.</summary>
     Public Overridable Function CorpoAfterUpdate(ByVal nRow As Integer) As Boolean
-        Try
-            bHasChangesET = True
-            Return True
-        Catch ex As Exception
-            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
-            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
-        End Try
+        bHasChangesET = True
+        Return True
     End Function
 
     ''' <summary>After a new row is confirmed for the first time: the document has changes.</summary>
     Public Overridable Function CorpoAfterInsert(ByVal nRow As Integer) As Boolean
-        Try
-            bHasChangesET = True
-            Return True
-        Catch ex As Exception
-            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
-            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
-        End Try
+        bHasChangesET = True
+        Return True
     End Function
 
     ''' <summary>After a row is deleted (dtrDeleted holds a copy of its values).</summary>
     Public Overridable Function CorpoAfterDelete(ByRef dtrDeleted As DataRow) As Boolean
-        Try
-            bHasChangesET = True
-            Return True
-        Catch ex As Exception
-            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
-            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
-        End Try
+        bHasChangesET = True
+        Return True
     End Function
     ''' <summary>
     ''' Whether row nRow of CORPO may be deleted: not in a document locked at its opening (by
