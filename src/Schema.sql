@@ -727,6 +727,7 @@ CREATE TABLE tabtpbf (
     tb_tcauscap INTEGER DEFAULT 0,
     tb_flresocl TEXT DEFAULT ' ', -- 'S' invoice follows, 'F' invoice / fiscal receipt follows
     tb_prestserv TEXT DEFAULT 'N', -- 'S' supply of services
+    tb_fattextrc TEXT DEFAULT 'N', -- 'S' extra-EU type: a received document needs a VAT exemption code
     tb_magaz INTEGER DEFAULT 0, -- the warehouse of its documents
     tb_magimp INTEGER DEFAULT 0 -- the commitment warehouse of its documents
 );
