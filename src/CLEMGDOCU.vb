@@ -771,9 +771,14 @@ Public Class CLEMGDOCU
         End Try
     End Function
 
-    ''' <summary>New collection expenses: the totals are computed again.</summary>
+    ''' <summary>
+    ''' New collection expenses: the totals are computed again. A value refused by the entity's
+    ''' handler (which changes e.ProposedValue, too late for the cell) is put in the cell, whose
+    ''' handlers then compute them.
+    ''' </summary>
     Public Overridable Function AfterColUpdate_TESTA_et_speinc(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
         Try
+            If NTSCDec(e.ProposedValue) <> NTSCDec(e.Row("et_speinc")) Then e.Row("et_speinc") = e.ProposedValue : Return True
             Return CalcolaTotali()
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))

@@ -82,4 +82,19 @@ Public Class TotaliTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SpeseIncasso_SenzaAddebito_RifiutateEFuoriDalTotale()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            db.Esegui("UPDATE tabpeve SET tb_ivainc = 22")
+            Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, {New Object() {"A1", 1, 10D, 0}})
+            oCleBoll.dttET.Rows(0)("et_flspinc") = "N"
+
+            oCleBoll.dttET.Rows(0)("et_speinc") = 5D
+
+            Assert.Contains(db.Messaggi, Function(m) m.StartsWith("Le spese incasso devono essere a 0"))
+            Assert.Equal({0D, 12.2D}, {CDec(oCleBoll.dttET.Rows(0)("et_speinc")), CDec(oCleBoll.dttET.Rows(0)("et_totdoc"))})
+        End Using
+    End Sub
+
 End Class
