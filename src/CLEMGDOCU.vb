@@ -983,8 +983,11 @@ Public Class CLEMGDOCU
     ''' et_totdoc(v) is taxable plus tax. Amounts are rounded to the decimals of their currency,
     ''' the tax per code on its summed taxable. In a VAT-included document (et_scorpo "S") a code
     ''' sums the rows' VAT-included values (xxo_valrigaic; the charges too with the option
-    ''' bSpesePiedeIvateDocScorporo) and the tax is taken out of that sum. With et_flscdb "S" the
-    ''' breakdown was typed by hand and stays as it is. oParamSalvaDocumento: no caller reads it.
+    ''' bSpesePiedeIvateDocScorporo) and the tax is taken out of that sum. The contropartite
+    ''' breakdown of TESTAC (tm_ccontr_n, tm_impcont_n, tm_impcontv_n, up to 20) takes each row's
+    ''' value on its ec_controp, the charges apart (as ControllaCastelletti compares them). With
+    ''' et_flscdb "S" the breakdowns were typed by hand and stay as they are.
+    ''' oParamSalvaDocumento: no caller reads it.
     ''' </summary>
     Public Overridable Function CalcolaTotali(Optional ByRef oParamSalvaDocumento As CLELBMENU.OutTestata = Nothing) As Boolean
         Dim n As Integer
@@ -1003,26 +1006,36 @@ Public Class CLEMGDOCU
             Dim nDecV As Integer = oCldDocu.TrovaNdec(NTSCInt(dtrT("et_valuta")))
             Dim dtDatdoc As Date = NTSCDate(dtrT("et_datdoc"))
 
-            ' Adds an amount to the slot of its VAT code, taking the first free slot for a new code;
-            ' a VAT-included amount (dLordo) goes apart.
+            Dim dtrC As DataRow = dttETC.Rows(0)
+
+            ' Adds an amount to the slot of its code in a breakdown of dtr (columns aCol(0), aCol(1),
+            ' aCol(2) & slot: code, amount, amount in currency; nSlotMax slots; aCol(3) names the
+            ' codes), taking the first free slot for a new code. Returns the slot.
+            Dim AggiungiCastelletto As Func(Of DataRow, String(), Integer, Integer, Decimal, Decimal, Integer) = _
+                Function(dtr As DataRow, aCol As String(), nSlotMax As Integer, nCodice As Integer, dImp As Decimal, dImpv As Decimal) As Integer
+                    For nSlot As Integer = 1 To nSlotMax
+                        If NTSCInt(dtr(aCol(0) & nSlot)) = 0 Then dtr(aCol(0) & nSlot) = nCodice
+                        If NTSCInt(dtr(aCol(0) & nSlot)) = nCodice Then
+                            dtr(aCol(1) & nSlot) = NTSCDec(dtr(aCol(1) & nSlot)) + dImp
+                            dtr(aCol(2) & nSlot) = NTSCDec(dtr(aCol(2) & nSlot)) + dImpv
+                            Return nSlot
+                        End If
+                    Next
+                    Throw New NTSException(oApp.Tr(Me, 0, "Il documento ha più di " & nSlotMax & " codici " & aCol(3) & ": il codice |" & nCodice & "| non trova posto nel castelletto."))
+                End Function
+            ' Adds an amount to the slot of its VAT code; a VAT-included amount (dLordo) goes apart.
             Dim AggiungiImponibile As Action(Of Integer, Decimal, Decimal, Decimal) = _
                 Sub(nCodiva As Integer, dImp As Decimal, dImpv As Decimal, dLordo As Decimal)
                     If bManuale Or nCodiva = 0 Or (dImp = 0 And dImpv = 0 And dLordo = 0) Then Return
-                    For nSlot As Integer = 1 To 8
-                        If NTSCInt(dtrT("et_codiva_" & nSlot)) = 0 Then dtrT("et_codiva_" & nSlot) = nCodiva
-                        If NTSCInt(dtrT("et_codiva_" & nSlot)) = nCodiva Then
-                            dtrT("et_imponib_" & nSlot) = NTSCDec(dtrT("et_imponib_" & nSlot)) + dImp
-                            dtrT("et_imponibv_" & nSlot) = NTSCDec(dtrT("et_imponibv_" & nSlot)) + dImpv
-                            aLordo(nSlot) += dLordo
-                            Return
-                        End If
-                    Next
-                    Throw New NTSException(oApp.Tr(Me, 0, "Il documento ha più di 8 codici IVA: il codice |" & nCodiva & "| non trova posto nel castelletto."))
+                    aLordo(AggiungiCastelletto(dtrT, {"et_codiva_", "et_imponib_", "et_imponibv_", "IVA"}, 8, nCodiva, dImp, dImpv)) += dLordo
                 End Sub
 
             If Not bManuale Then
                 For n = 1 To 8
                     dtrT("et_codiva_" & n) = 0 : dtrT("et_imponib_" & n) = 0 : dtrT("et_imponibv_" & n) = 0 : dtrT("et_imposta_" & n) = 0
+                Next
+                For n = 1 To 20
+                    dtrC("tm_ccontr_" & n) = 0 : dtrC("tm_impcont_" & n) = 0 : dtrC("tm_impcontv_" & n) = 0
                 Next
             End If
             dtrT("et_totmerce") = 0 : dtrT("et_totmercev") = 0
@@ -1036,6 +1049,7 @@ Public Class CLEMGDOCU
                 Else
                     AggiungiImponibile(NTSCInt(dtrRiga("ec_codiva")), NTSCDec(dtrRiga("ec_valore")), NTSCDec(dtrRiga("ec_valorev")), 0)
                 End If
+                If Not bManuale And NTSCInt(dtrRiga("ec_controp")) <> 0 Then AggiungiCastelletto(dtrC, {"tm_ccontr_", "tm_impcont_", "tm_impcontv_", "contropartita"}, 20, NTSCInt(dtrRiga("ec_controp")), NTSCDec(dtrRiga("ec_valore")), NTSCDec(dtrRiga("ec_valorev")))
             Next
             dtrT("et_totmerce") = ArrDbl(NTSCDec(dtrT("et_totmerce")), nDec)
             dtrT("et_totmercev") = ArrDbl(NTSCDec(dtrT("et_totmercev")), nDecV)

@@ -91,6 +91,27 @@ Public Class AccontiTests
     End Sub
 
     <Fact>
+    Public Sub FatturaDAcconto_DueContropartiteRifiutata_FatturaSalvataConIlCastelletto()
+        Using db As New TestDb
+            InserisciTabelle(db)
+            Dim oCleBoll As CLEVEBOLL = NuovaFattura(db, "A", 2)
+            For Each aRiga As Integer() In {New Integer() {40, 100}, New Integer() {41, 30}, New Integer() {40, 20}}
+                oCleBoll.AggiungiRigaCorpo(False, "D", 0, 1, 0, aRiga(1))
+                oCleBoll.dttEC.Rows(oCleBoll.dttEC.Rows.Count - 1)("ec_controp") = aRiga(0)
+                Assert.True(oCleBoll.RecordSalva(oCleBoll.dttEC.Rows.Count - 1, False))
+            Next
+
+            Assert.False(oCleBoll.SalvaDocumento("N"))
+            Assert.Contains("Per documenti di acconto è ammesso un solo codice contropartita.", db.Messaggi)
+
+            oCleBoll.dttET.Rows(0)("et_tipobf") = 1
+            oCleBoll.bAccontiVerificati = True
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" // ", db.Messaggi))
+            Assert.Equal("40 120 41 30 0", CStr(db.Valore("SELECT tm_ccontr_1 || ' ' || tm_impcont_1 || ' ' || tm_ccontr_2 || ' ' || tm_impcont_2 || ' ' || tm_ccontr_3 FROM testmagc")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AccontoGiaUsato_NonCompareTraGliAcconti()
         Using db As New TestDb
             InserisciTabelle(db)
