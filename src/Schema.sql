@@ -780,7 +780,8 @@ CREATE TABLE tabesco (
 -- Company accounting data (one row per company, code = codditt).
 CREATE TABLE anaditac (
     codditt TEXT PRIMARY KEY,
-    ac_flgiobol TEXT DEFAULT 'S'
+    ac_flgiobol TEXT DEFAULT 'S',
+    ac_flrifboi TEXT DEFAULT 'N' -- 'S' the company manages economic periods: rows need a valid competence period
 );
 
 CREATE TABLE tabanaz (
@@ -790,7 +791,10 @@ CREATE TABLE tabanaz (
     tb_rgullg INTEGER DEFAULT 0,
     tb_dtullgp DATETIME,
     tb_rgullgp INTEGER DEFAULT 0,
-    tb_dtulaca DATETIME
+    tb_dtulaca DATETIME,
+    tb_dtulap DATETIME, -- last update of the stock progressives: no new document on or before it
+    tb_conclpriv INTEGER DEFAULT 0, -- the generic private customer's account
+    tb_lottonew TEXT DEFAULT 'N' -- 'S' alphanumeric lots
 );
 
 CREATE TABLE barcode (
@@ -1481,6 +1485,33 @@ CREATE TABLE tabstat (
     tb_codstat TEXT PRIMARY KEY,
     tb_desstat TEXT DEFAULT ' ',
     tb_siglaiso TEXT DEFAULT ' '
+);
+
+-- Intrastat codes of the header (et_codntra, et_codport, et_codrsta, et_coderog, et_codmodi) and
+-- of the rows (ec_codnomc, combined nomenclature).
+CREATE TABLE tabntra (
+    tb_codntra INTEGER PRIMARY KEY,
+    tb_desntra TEXT DEFAULT ' '
+);
+CREATE TABLE tabmpor (
+    tb_codmpor TEXT PRIMARY KEY,
+    tb_desmpor TEXT DEFAULT ' '
+);
+CREATE TABLE tabrsta (
+    tb_codrsta INTEGER PRIMARY KEY,
+    tb_desrsta TEXT DEFAULT ' '
+);
+CREATE TABLE taberog (
+    tb_coderog TEXT PRIMARY KEY,
+    tb_deserog TEXT DEFAULT ' '
+);
+CREATE TABLE tabmodi (
+    tb_codmodi TEXT PRIMARY KEY,
+    tb_desmodi TEXT DEFAULT ' '
+);
+CREATE TABLE tabtaric (
+    tb_codtaric TEXT PRIMARY KEY,
+    tb_destaric TEXT DEFAULT ' '
 );
 
 -- zoom (issue 11): look-ups

@@ -76,6 +76,33 @@ Public Class EditTests
     End Sub
 
     <Fact>
+    Public Sub CodiciIntrastat_EsistenteAccettato_ErratoRifiutatoConIlSuoMessaggio()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            For Each strTab As String In {"ntra", "mpor", "rsta", "erog", "modi", "taric"}
+                db.Esegui("INSERT INTO tab" & strTab & " (tb_cod" & strTab & ", tb_des" & strTab & ") VALUES ('1', 'Codice " & strTab & "')")
+            Next
+            Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 1001)
+            oCleBoll.AggiungiRigaCorpo(False, "A1", 0, 1, 0, 10)
+
+            For Each aCampo As String() In {New String() {"et_codntra", "NATURA TRANSAZIONE 9 non"}, New String() {"et_codport", "TRASPORTO INTRASTAT '9' non"},
+                                            New String() {"et_codrsta", "REGIME STATISTICO 9 non"}, New String() {"et_coderog", "MODALITA' DI EROGAZIONE '9' non"},
+                                            New String() {"et_codmodi", "MODALITA' DI INCASSO '9' non"}}
+                oCleBoll.dttET.Rows(0)(aCampo(0)) = 1
+                Assert.Equal(1, CInt(oCleBoll.dttET.Rows(0)(aCampo(0))))
+                Assert.StartsWith("Codice", CStr(oCleBoll.dttET.Rows(0)("xx" & aCampo(0).Substring(2))))
+                oCleBoll.dttET.Rows(0)(aCampo(0)) = 9
+                Assert.Equal(1, CInt(oCleBoll.dttET.Rows(0)(aCampo(0))))
+                Assert.Contains(db.Messaggi, Function(m) m.Contains(aCampo(1)))
+            Next
+            oCleBoll.dttEC.Rows(0)("ec_codnomc") = "1"
+            Assert.Equal("1", CStr(oCleBoll.dttEC.Rows(0)("ec_codnomc")))
+            oCleBoll.dttEC.Rows(0)("ec_codnomc") = "9"
+            Assert.Contains("Codice nomenclatura combinata 9 non corretto", db.Messaggi)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NuovaRiga_ArticoloEQuantita_DannoPrezzoEImporto()
         Using db As New TestDb
             InserisciAnagrafiche(db)
