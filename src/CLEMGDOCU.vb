@@ -442,9 +442,9 @@ Public Class CLEMGDOCU
     ''' <summary>
     ''' Sets the entity up: keeps the application object, the script engine and the common
     ''' services (oCleLbmenu, a CLELBMENU), creates the data layer named by strNomeDal ("BDxxxxxx"
-    ''' is class CLDxxxxxx) into ocldBase and oCldDocu, and reads the licence and the option on
-    ''' documents open in two places. The data layer runs in this process: strTabella, bRemoting,
-    ''' strRemoteServer and strRemotePort are not used.
+    ''' is class CLDxxxxxx) into ocldBase and oCldDocu, and reads the company's record (oApp.Ditta),
+    ''' the licence and the option on documents open in two places. The data layer runs in this
+    ''' process: strTabella, bRemoting, strRemoteServer and strRemotePort are not used.
     ''' </summary>
     Public Overridable Function Init(ByRef App As CLE__APP, ByRef oScriptEngine As INT__SCRIPT, ByRef oCleLbmenu As Object, ByVal strTabella As String, ByVal bRemoting As Boolean, ByVal strRemoteServer As String, ByVal strRemotePort As String) As Boolean
         Dim tpDal As Type
@@ -490,6 +490,19 @@ Public Class CLEMGDOCU
                 nPeacScapro = NTSCInt(!tb_scapro)
                 nGLOBPeacTipobf = NTSCInt(!tb_tipobf)
             End With
+            ' The default document types start from these (LeggiRegistroDoc may set them per type).
+            nPeveTipobf = nGLOBPeveTipobf
+            nPeacTipobf = nGLOBPeacTipobf
+
+            ' The company's record (TABANAZ, kept in dttAnaz): the last update of the stock
+            ' progressives, the generic private customer's account, alphanumeric lots.
+            If ocldBase.ValCodiceDb(strDittaCorrente, strDittaCorrente, "TABANAZ", "S", "", dttAnaz) Then
+                With dttAnaz.Rows(0)
+                    dtUlap = NTSCDate(!tb_dtulap)
+                    lConclpriv = NTSCInt(!tb_conclpriv)
+                    bLottoNew = (NTSCStr(!tb_lottonew) = "S")
+                End With
+            End If
 
             ' Posting to accounting after a save: "S" issued documents, "P" received ones, "A"
             ' both, "N" none.
@@ -541,6 +554,8 @@ Public Class CLEMGDOCU
             Else
                 dtrET("et_datdoc") = Date.Today
             End If
+            ' The default bill/invoice type of issued or of received documents.
+            dtrET("et_tipobf") = If(bDocEmesso, nPeveTipobf, nPeacTipobf)
             dttET.Rows.Add(dtrET)
 
             ' The contract slots start at 0, as ApriDoc makes the row of a document without one.

@@ -55,6 +55,41 @@ Public Class DocumentoTests
     End Sub
 
     <Fact>
+    Public Sub NuovoDocumento_TipoBollaFatturaDalleOpzioni()
+        Using db As New TestDb
+            InserisciBolla(db)
+            db.Esegui("UPDATE tabpeve SET tb_tipobf = 4")
+            Dim oCleBoll As CLEVEBOLL = db.Entita()
+            Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, New DataSet))
+
+            Assert.True(oCleBoll.NuovoDocumento(DITTA, "B", ANNO, " ", 8))
+
+            Assert.Equal(4, CInt(oCleBoll.dttET.Rows(0)("et_tipobf")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NuovoDocumento_ClientePrivatoEDataUltimoAggiornamentoDellaDitta()
+        Using db As New TestDb
+            InserisciBolla(db)
+            db.Esegui("INSERT INTO tabanaz (codditt, tb_dtulap, tb_conclpriv) VALUES (@p0, @p1, 1001)", DITTA, New Date(ANNO, 3, 31))
+            For Each aOpz As String() In {New String() {"ContoNuoviDoc", "-1"}, New String() {"ContoNuoviDocQuale", "1"}}
+                db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_valore) VALUES (@p0, 'Bsveboll', 'Opzioni', '.', @p1, @p2)", DITTA, aOpz(0), aOpz(1))
+            Next
+            db.oApp.Ditta = DITTA
+            Dim oCleBoll As CLEVEBOLL = db.Entita()
+            Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, New DataSet))
+            Assert.True(oCleBoll.NuovoDocumento(DITTA, "B", ANNO, " ", 8))
+            Assert.Equal(1001, CInt(oCleBoll.dttET.Rows(0)("et_conto")))
+
+            oCleBoll.dttET.Rows(0)("et_datdoc") = New Date(ANNO, 3, 31)
+
+            Assert.Equal(Date.Today, CDate(oCleBoll.dttET.Rows(0)("et_datdoc")))
+            Assert.Contains("La data del nuovo documento deve essere successiva alla data ultimo aggiornamento progressivi di magazzino.", db.Messaggi)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NuovoDocumento_NumeroGiaUsato_RifiutatoConIlSuoMessaggio()
         Using db As New TestDb
             InserisciBolla(db)

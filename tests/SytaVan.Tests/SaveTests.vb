@@ -22,14 +22,14 @@ Public Class SaveTests
         db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A2', 'Articolo due', 'PZ', 22)", DITTA)
     End Sub
 
-    ''' <summary>A new note of 1 March for customer 1001 with 2 x A1 at 10,00 and 3 x A2 at 5,00, saved; its number.</summary>
-    Private Shared Function SalvaNuovaNota(ByVal db As TestDb, ByVal oCleBoll As CLEVEBOLL) As Integer
+    ''' <summary>A new note (strTipork) of 1 March for lConto with 2 x A1 at 10,00 and 3 x A2 at 5,00, saved; its number.</summary>
+    Private Shared Function SalvaNuovaNota(ByVal db As TestDb, ByVal oCleBoll As CLEVEBOLL, Optional ByVal strTipork As String = "B", Optional ByVal lConto As Integer = 1001) As Integer
         Dim ds As New DataSet
-        Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, ds))
-        Dim lNumdoc As Integer = oCleBoll.LegNuma("B", " ", ANNO)
-        Assert.True(oCleBoll.NuovoDocumento(DITTA, "B", ANNO, " ", lNumdoc))
+        Assert.True(oCleBoll.ApriDoc(DITTA, True, strTipork, ANNO, " ", 0, ds))
+        Dim lNumdoc As Integer = oCleBoll.LegNuma(strTipork, " ", ANNO)
+        Assert.True(oCleBoll.NuovoDocumento(DITTA, strTipork, ANNO, " ", lNumdoc))
         oCleBoll.dttET.Rows(0)("et_datdoc") = New Date(ANNO, 3, 1)
-        oCleBoll.dttET.Rows(0)("et_conto") = 1001
+        oCleBoll.dttET.Rows(0)("et_conto") = lConto
         oCleBoll.dttET.Rows(0)("et_causale") = 1
         oCleBoll.dttET.Rows(0)("et_magaz") = 1
         oCleBoll.dttET.Rows(0)("et_tipobf") = 1
@@ -66,6 +66,30 @@ Public Class SaveTests
                                     CDec(db.Valore("SELECT mm_quant FROM movmag WHERE mm_numdoc = @p0 AND mm_riga = 2", lNumdoc))})
             ' The numbering moved on: the next note takes the following number.
             Assert.Equal(lNumdoc + 1, oCleBoll.LegNuma("B", " ", ANNO))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NotaConDatiContabiliDellaDitta_Salvata()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            db.Esegui("INSERT INTO anaditac (codditt) VALUES (@p0)", DITTA)
+
+            Dim lNumdoc As Integer = SalvaNuovaNota(db, db.Entita())
+
+            Assert.Equal(New Object() {42.7D, 22, 35D, 7.7D, 2}, Nota(db, lNumdoc))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BollaRicevuta_Salvata()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            db.Esegui("INSERT INTO anagra (codditt, an_conto, an_tipo, an_descr1, an_codpag) VALUES (@p0, 2001, 'F', 'Bianchi Srl', 5)", DITTA)
+
+            Dim lNumdoc As Integer = SalvaNuovaNota(db, db.Entita(), "M", 2001)
+
+            Assert.Equal(2, CInt(db.Valore("SELECT COUNT(*) FROM movmag WHERE mm_tipork = 'M' AND mm_numdoc = @p0", lNumdoc)))
         End Using
     End Sub
 
