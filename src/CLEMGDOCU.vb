@@ -613,24 +613,17 @@ Public Class CLEMGDOCU
         End Try
     End Function
     ''' <summary>
-    ''' Checks a row of CORPO before it is confirmed: its article must exist. What the row leaves
-    ''' blank (description, units, VAT code, price-per quantity) is taken from the article.
+    ''' Checks a row of CORPO before it is confirmed: its article must exist (the row took the
+    ''' article's data when ec_codart was set, AfterColUpdate_CORPO_ec_codart).
     ''' </summary>
     Public Overridable Function CorpoBeforeUpdate(ByVal nRow As Integer) As Boolean
         Dim dtrRiga As DataRow
-        Dim dttArt As DataTable
         Try
             dtrRiga = dttEC.Rows(nRow)
-            dttArt = GetMemDttArti(NTSCStr(dtrRiga("ec_codart")))
-            If dttArt.Rows.Count = 0 Then
+            If GetMemDttArti(NTSCStr(dtrRiga("ec_codart"))).Rows.Count = 0 Then
                 ThrowRemoteEvent(New NTSEventArgs("", Tr("Codice articolo |" & NTSCStr(dtrRiga("ec_codart")) & "| inesistente.")))
                 Return False
             End If
-            If NTSCStr(dtrRiga("ec_descr")).Trim = "" Then dtrRiga("ec_descr") = dttArt.Rows(0)("ar_descr")
-            If NTSCStr(dtrRiga("ec_unmis")).Trim = "" Then dtrRiga("ec_unmis") = dttArt.Rows(0)("ar_unmis")
-            If NTSCStr(dtrRiga("ec_ump")).Trim = "" Then dtrRiga("ec_ump") = dttArt.Rows(0)("ar_unmis")
-            If NTSCInt(dtrRiga("ec_codiva")) = 0 Then dtrRiga("ec_codiva") = dttArt.Rows(0)("ar_codiva")
-            If NTSCDec(dtrRiga("ec_perqta")) = 0 Then dtrRiga("ec_perqta") = dttArt.Rows(0)("ar_perqta")
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -897,13 +890,14 @@ Public Class CLEMGDOCU
     ''' when they are not there yet: the descriptions of the header's codes (TESTA, TESTAC) and,
     ''' on the rows (CORPO, CORPOIMP), the data of their causali and articles. The rows already
     ''' there get them as the column handlers give them to a new row: the header's causale
-    ''' description; on each row the data of its ec_causale and ec_causale2 (TABCAUM) and the
-    ''' management flags and size table of its article (ARTICO).
+    ''' description; on each row the data of its ec_causale and ec_causale2 (TABCAUM), the type
+    ''' of its two warehouses (SettaTipoMagazziniRiga) and the management flags and size table of
+    ''' its article (SettaFlagArticoloRiga). MOVCONA gets the description and units of the
+    ''' CONAI article (xx_codart, xx_unmis) that ScriviRigaConai writes.
     ''' </summary>
     Public Overridable Sub AggiungiColonneUnbound(ByRef ds As DataSet)
         Dim bNonValidarePrec As Boolean = bNonValidare
         Dim dttCaum As DataTable = Nothing
-        Dim dttArt As DataTable = Nothing
         Dim strDescr As String = ""
         Try
             bNonValidare = True
@@ -939,7 +933,6 @@ Public Class CLEMGDOCU
                         dtrRiga("xxo_tipcaum") = dttCaum.Rows(0)("tb_tipcaum")
                         dtrRiga("xxo_codcacadd") = dttCaum.Rows(0)("tb_codcacadd")
                         dtrRiga("xxo_codcacalv") = dttCaum.Rows(0)("tb_codcacalv")
-                        dtrRiga("xxo_flclavo") = dttCaum.Rows(0)("tb_flclavo")
                     End If
                     If oCldDocu.ValCodiceDb(NTSCStr(dtrRiga("ec_causale2")), strDittaCorrente, "TABCAUM", "N", strDescr, dttCaum) Then
                         dtrRiga("xxo_causale2") = strDescr
@@ -948,14 +941,13 @@ Public Class CLEMGDOCU
                         dtrRiga("xxo_tipcaum2") = dttCaum.Rows(0)("tb_tipcaum")
                         dtrRiga("xxo_codcacadd2") = dttCaum.Rows(0)("tb_codcacadd")
                         dtrRiga("xxo_codcacalv2") = dttCaum.Rows(0)("tb_codcacalv")
-                        dtrRiga("xxo_flclavo2") = dttCaum.Rows(0)("tb_flclavo")
                     End If
-                    If oCldDocu.ValCodiceDb(NTSCStr(dtrRiga("ec_codart")), strDittaCorrente, "ARTICO", "S", "", dttArt) Then
-                        dtrRiga("xxo_gescomm") = dttArt.Rows(0)("ar_gescomm")
-                        dtrRiga("xxo_gesfasi") = dttArt.Rows(0)("ar_gesfasi")
-                        dtrRiga("xxo_codtagl") = dttArt.Rows(0)("ar_codtagl")
-                    End If
+                    SettaTipoMagazziniRiga(dtrRiga)
+                    SettaFlagArticoloRiga(dtrRiga, GetMemDttArti(NTSCStr(dtrRiga("ec_codart"))))
                 Next
+            Next
+            For Each strCol As String In {"xx_codart", "xx_unmis"}
+                If Not ds.Tables("MOVCONA").Columns.Contains(strCol) Then ds.Tables("MOVCONA").Columns.Add(strCol, GetType(String))
             Next
 
             For Each dtrTesta As DataRow In ds.Tables("TESTA").Rows
@@ -1427,16 +1419,75 @@ Public Class CLEMGDOCU
     End Sub
     ''' <summary>
     ''' A row added to CORPO gets its company last (codditt "." and then the company, as the
-    ''' import paths write it): it then takes the header's warehouses and causale where it has
-    ''' none. RecordSalva gives it the document key and its row number.
+    ''' import paths write it): it then takes the header's warehouses, causale and contropartita
+    ''' where it has none. RecordSalva gives it the document key and its row number.
     ''' </summary>
     Public Overridable Function AfterColUpdate_CORPO_codditt(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
         If NTSCStr(e.Row("codditt")) = "." Then Return True
         If NTSCInt(e.Row("ec_magaz")) = 0 Then e.Row("ec_magaz") = dttET.Rows(0)("et_magaz")
         If NTSCInt(e.Row("ec_magaz2")) = 0 Then e.Row("ec_magaz2") = dttET.Rows(0)("et_magaz2")
         If NTSCInt(e.Row("ec_causale")) = 0 Then e.Row("ec_causale") = dttET.Rows(0)("et_causale")
+        If NTSCInt(e.Row("ec_controp")) = 0 Then e.Row("ec_controp") = dttET.Rows(0)("et_controp")
         Return True
     End Function
+    ''' <summary>
+    ''' A row given its article takes the article's description, units, VAT code and
+    ''' price-per quantity and its management flags (SettaFlagArticoloRiga), then its price and
+    ''' discounts from the commercial conditions at the row's quantity (those changed by hand
+    ''' stay). A code that is no article (a description row "D") changes nothing. An article
+    ''' inserted from a zoom (bInInsertArticoDaZoom) gets the same: what the zoom brings
+    ''' (description, quantity, the original prices) its caller writes afterwards.
+    ''' </summary>
+    Public Overridable Function AfterColUpdate_CORPO_ec_codart(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
+        Dim dttArt As DataTable
+        Try
+            dttArt = GetMemDttArti(NTSCStr(e.Row("ec_codart")))
+            If dttArt.Rows.Count = 0 Then Return True
+            e.Row("ec_descr") = dttArt.Rows(0)("ar_descr")
+            e.Row("ec_unmis") = dttArt.Rows(0)("ar_unmis")
+            e.Row("ec_ump") = dttArt.Rows(0)("ar_unmis")
+            e.Row("ec_codiva") = dttArt.Rows(0)("ar_codiva")
+            e.Row("ec_perqta") = dttArt.Rows(0)("ar_perqta")
+            SettaFlagArticoloRiga(e.Row, dttArt)
+            SettaCondCommerciali(True, True, True, e.Row, NTSCInt(dttArt.Rows(0)("ar_clascon")), nClscan, False)
+            Return True
+        Catch ex As Exception
+            If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
+            ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, "", oApp.InfoError, "", False)))
+        End Try
+    End Function
+    ''' <summary>A row's warehouse sets its type (SettaTipoMagazziniRiga).</summary>
+    Public Overridable Function AfterColUpdate_CORPO_ec_magaz(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
+        SettaTipoMagazziniRiga(e.Row)
+        Return True
+    End Function
+    ''' <summary>A row's second warehouse sets its type (SettaTipoMagazziniRiga).</summary>
+    Public Overridable Function AfterColUpdate_CORPO_ec_magaz2(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
+        SettaTipoMagazziniRiga(e.Row)
+        Return True
+    End Function
+    ''' <summary>
+    ''' The type of a row's warehouses, TABMAGA tb_flclavo of ec_magaz into xxo_flclavo and of
+    ''' ec_magaz2 into xxo_flclavo2: " " own goods, "C" others' goods held here, "F" / "X" a
+    ''' subcontractor's. A warehouse that is not in TABMAGA (or none) is own goods.
+    ''' </summary>
+    Public Overridable Sub SettaTipoMagazziniRiga(ByVal dtrRiga As DataRow)
+        Dim dtrMaga() As DataRow
+        For Each strSuff As String In {"", "2"}
+            dtrMaga = dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & NTSCInt(dtrRiga("ec_magaz" & strSuff)).ToString)
+            dtrRiga("xxo_flclavo" & strSuff) = If(dtrMaga.Length > 0, NTSCStr(dtrMaga(0)("tb_flclavo")), " ")
+        Next
+    End Sub
+    ''' <summary>
+    ''' The management flags of a row's article (dttArt, its ARTICO row; none leaves them as they
+    ''' are): job order (xxo_gescomm), phases (xxo_gesfasi) and size table (xxo_codtagl).
+    ''' </summary>
+    Public Overridable Sub SettaFlagArticoloRiga(ByVal dtrRiga As DataRow, ByVal dttArt As DataTable)
+        If dttArt.Rows.Count = 0 Then Return
+        dtrRiga("xxo_gescomm") = dttArt.Rows(0)("ar_gescomm")
+        dtrRiga("xxo_gesfasi") = dttArt.Rows(0)("ar_gesfasi")
+        dtrRiga("xxo_codtagl") = dttArt.Rows(0)("ar_codtagl")
+    End Sub
 
     ''' <summary>
     ''' The column dispatchers, as those of MOVCLA: nothing runs while loading (bInUnload,
@@ -1722,37 +1773,28 @@ Public Class CLEMGDOCU
     End Function
     ''' <summary>
     ''' Appends to CORPO a row of strCodart with the document's key, the next row number, the
-    ''' article's description, units and VAT code and the header's warehouse and causale. With
-    ''' bApplicaCondComm the price and discounts come from the commercial conditions; otherwise
-    ''' dPrezzo is the price. The caller confirms the row with RecordSalva.
+    ''' header's defaults (AfterColUpdate_CORPO_codditt) and the article's data
+    ''' (AfterColUpdate_CORPO_ec_codart). With bApplicaCondComm the price and discounts come from
+    ''' the commercial conditions; otherwise dPrezzo is the price, with no discount. The caller
+    ''' confirms the row with RecordSalva.
     ''' </summary>
     Public Overridable Sub AggiungiRigaCorpo(ByVal bApplicaCondComm As Boolean, ByVal strCodart As String, ByVal nFase As Integer, ByVal dQuant As Decimal, ByVal dColli As Decimal, ByVal dPrezzo As Decimal)
         Dim dtrRiga As DataRow
-        Dim dttArt As DataTable
         Try
             dtrRiga = dttEC.NewRow
-            ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
             dttEC.Rows.Add(dtrRiga)
+            dtrRiga("codditt") = "."
+            ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
 
-            dtrRiga("ec_codart") = strCodart
             dtrRiga("ec_fase") = nFase
-            dtrRiga("ec_magaz") = dttET.Rows(0)("et_magaz")
-            dtrRiga("ec_magaz2") = dttET.Rows(0)("et_magaz2")
-            dtrRiga("ec_causale") = dttET.Rows(0)("et_causale")
-            dttArt = GetMemDttArti(strCodart)
-            If dttArt.Rows.Count > 0 Then
-                dtrRiga("ec_descr") = dttArt.Rows(0)("ar_descr")
-                dtrRiga("ec_unmis") = dttArt.Rows(0)("ar_unmis")
-                dtrRiga("ec_ump") = dttArt.Rows(0)("ar_unmis")
-                dtrRiga("ec_codiva") = dttArt.Rows(0)("ar_codiva")
-                dtrRiga("ec_perqta") = dttArt.Rows(0)("ar_perqta")
-            End If
             dtrRiga("ec_colli") = dColli
             dtrRiga("ec_quant") = dQuant
-            dtrRiga("ec_prezzo") = dPrezzo
-
-            If bApplicaCondComm And dttArt.Rows.Count > 0 Then
-                SettaCondCommerciali(True, True, True, dtrRiga, NTSCInt(dttArt.Rows(0)("ar_clascon")), nClscan, True)
+            dtrRiga("ec_codart") = strCodart
+            If Not bApplicaCondComm Then
+                dtrRiga("ec_prezzo") = dPrezzo
+                For i As Integer = 1 To 6
+                    dtrRiga("ec_scont" & i.ToString) = 0
+                Next
             End If
 
         Catch ex As Exception
