@@ -19,11 +19,11 @@ Public Class CtoVisioneConaiTests
         db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (1, 'Vendita', 'S', -1), (11, 'Carico c/visione', 'C', 1), (12, 'Scarico c/visione', 'U', -1)")
     End Sub
 
-    ''' <summary>A new delivery note of 1 March for customer 1001 from warehouse nMagaz with causale nCausale.</summary>
-    Private Shared Function NuovaBolla(ByVal db As TestDb, ByVal nMagaz As Integer, ByVal nCausale As Integer) As CLEVEBOLL
+    ''' <summary>A new delivery note (or document of type strTipork) of 1 March for customer 1001 from warehouse nMagaz with causale nCausale.</summary>
+    Private Shared Function NuovaBolla(ByVal db As TestDb, ByVal nMagaz As Integer, ByVal nCausale As Integer, Optional ByVal strTipork As String = "B") As CLEVEBOLL
         Dim oCleBoll As CLEVEBOLL = db.Entita()
-        Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, New DataSet))
-        Assert.True(oCleBoll.NuovoDocumento(DITTA, "B", ANNO, " ", oCleBoll.LegNuma("B", " ", ANNO)))
+        Assert.True(oCleBoll.ApriDoc(DITTA, True, strTipork, ANNO, " ", 0, New DataSet))
+        Assert.True(oCleBoll.NuovoDocumento(DITTA, strTipork, ANNO, " ", oCleBoll.LegNuma(strTipork, " ", ANNO)))
         With oCleBoll.dttET.Rows(0)
             .Item("et_datdoc") = New Date(ANNO, 3, 1)
             .Item("et_conto") = 1001
@@ -32,11 +32,16 @@ Public Class CtoVisioneConaiTests
         Return oCleBoll
     End Function
 
-    <Fact>
-    Public Sub CtoVisione_SaldiDelClienteDiventanoRigheConPrezzoDelCarico()
+    <Theory>
+    <InlineData("-1", 12.5, 10)>
+    <InlineData("0", 9, 0)>
+    Public Sub CtoVisione_SaldiDelClienteDiventanoRigheDellaFatturaConPrezzoDelCaricoODelListino(ByVal strUsaPrezzi As String, ByVal dPrezzo As Decimal, ByVal dSconto As Decimal)
         Using db As New TestDb
             InserisciAnagrafiche(db)
-            db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_tipodoc, rg_valore) VALUES (' ', 'BSVEBOLL', 'OPZIONI', '.', 'UsaPrezziScontiCtoVisione', ' ', '-1')")
+            db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_tipodoc, rg_valore) VALUES (' ', 'BSVEBOLL', 'OPZIONI', '.', 'UsaPrezziScontiCtoVisione', ' ', @p0)", strUsaPrezzi)
+            ' Price list 1 sells A1 at 9,00; contropartita 40.
+            db.Esegui("INSERT INTO listini (codditt, lc_codart, lc_listino, lc_datini, lc_prezzo) VALUES (@p0, 'A1', 1, @p1, 9)", DITTA, New Date(ANNO, 1, 1))
+            db.Esegui("INSERT INTO tabcove (tb_codcove, tb_concove) VALUES (40, 4001)")
             ' Note 5 sent 10 A1 on approval into warehouse 2 at 12,50 less 10%; note 6 already took back 3 of them.
             For Each lNumdoc As Integer In {5, 6}
                 db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_datdoc) VALUES (@p0, 'B', @p1, ' ', @p2, 1001, @p3)", DITTA, ANNO, lNumdoc, New Date(ANNO, 2, 1))
@@ -45,7 +50,9 @@ Public Class CtoVisioneConaiTests
                       " VALUES (@p0, 'B', @p1, ' ', 5, 1, 'A1', 'Uno in visione', 2, 11, 10, 12.5, 10)", DITTA, ANNO)
             db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant, mm_cvtipo, mm_cvanno, mm_cvserie, mm_cvnum, mm_cvriga)" &
                       " VALUES (@p0, 'B', @p1, ' ', 6, 1, 'A1', 2, 12, 3, 'B', @p1, ' ', 5, 1)", DITTA, ANNO)
-            Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 2, 12)
+            Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 2, 12, "A")
+            oCleBoll.dttET.Rows(0)("et_listino") = 1
+            oCleBoll.dttET.Rows(0)("et_controp") = 40
             Dim dsSaldi As New DataSet
 
             Assert.True(oCleBoll.CreaSaldiCtoVisione(dsSaldi))
@@ -59,8 +66,8 @@ Public Class CtoVisioneConaiTests
 
             Dim dtrRiga As DataRow = oCleBoll.dttEC.Rows(0)
             Assert.Equal("A1 4 5 1", $"{dtrRiga("ec_codart")} {CDec(dtrRiga("ec_quant")):0.##} {dtrRiga("ec_cvnum")} {dtrRiga("ec_cvriga")}")
-            Assert.Equal(12.5D, CDec(dtrRiga("ec_prezzo")))
-            Assert.Equal(10D, CDec(dtrRiga("ec_scont1")))
+            Assert.Equal({dPrezzo, dSconto}, {CDec(dtrRiga("ec_prezzo")), CDec(dtrRiga("ec_scont1"))})
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
         End Using
     End Sub
 
@@ -137,18 +144,23 @@ Public Class CtoVisioneConaiTests
             db.Esegui("INSERT INTO listini (codditt, lc_codart, lc_listino, lc_datini, lc_prezzo) VALUES (@p0, 'CONAI1', 1, @p1, 2)", DITTA, New Date(ANNO, 1, 1))
             db.Esegui("INSERT INTO anacona (codditt, acn_conto, acn_sotgru, acn_perescon) VALUES (@p0, 1001, 3, 50)", DITTA)
             Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 1, 1)
+            oCleBoll.dttET.Rows(0)("et_controp") = 40
             oCleBoll.AggiungiRigaCorpo(False, "A1", 0, 7, 0, 5)
             Assert.True(oCleBoll.RecordSalva(0, False))
 
             Assert.True(oCleBoll.ScriviRigheConai(oCleBoll.dttEC.Rows(0)))
+            ' No message but the grid's notices of the cells written (GRIAGG "MOVCONA§column").
+            Assert.All(db.Messaggi, Sub(m) Assert.StartsWith("MOVCONA§", m))
+            Assert.Single(oCleBoll.dttEC.Select())
             Dim dtrCona As DataRow = oCleBoll.dttMOVCONA.Rows(0)
-            Assert.Equal("CONAI1 1 1 0.875 2 50", $"{dtrCona("mma_codart")} {dtrCona("mma_riga")} {dtrCona("mma_rigaa")} {CDec(dtrCona("mma_quant")).ToString(Globalization.CultureInfo.InvariantCulture)} {CDec(dtrCona("mma_prezzo")):0.##} {CDec(dtrCona("mma_perescon")):0.##}")
+            Assert.Equal("CONAI1 1 1 0.875 2 50 Contributo carta KG", $"{dtrCona("mma_codart")} {dtrCona("mma_riga")} {dtrCona("mma_rigaa")} {CDec(dtrCona("mma_quant")).ToString(Globalization.CultureInfo.InvariantCulture)} {CDec(dtrCona("mma_prezzo")):0.##} {CDec(dtrCona("mma_perescon")):0.##} {dtrCona("xx_codart")} {dtrCona("xx_unmis")}")
 
             Assert.True(oCleBoll.ScriviRigheDaConai(True))
             Dim dtrRiga As DataRow = oCleBoll.dttEC.Select("ec_codart = 'CONAI1'")(0)
-            ' 0,875 less the 50% exemption.
+            ' 0,875 less the 50% exemption, on the header's contropartita.
             Assert.Equal(0.438D, CDec(dtrRiga("ec_quant")))
             Assert.Equal(2D, CDec(dtrRiga("ec_prezzo")))
+            Assert.Equal(40, CInt(dtrRiga("ec_controp")))
         End Using
     End Sub
 

@@ -108,6 +108,54 @@ Public Class EditTests
         End Using
     End Sub
 
+    ''' <summary>A note of customer 1001 on counterpart 1 (warehouse 1, causale 1, VAT 22%) with a row typed in the grid: article strCodart, quantity 4.</summary>
+    Private Shared Function NotaConRigaDaGriglia(ByVal db As TestDb, ByVal strCodart As String) As CLEVEBOLL
+        db.Esegui("INSERT INTO tabciva (tb_codciva, tb_aliq) VALUES (22, 22)")
+        db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_esist) VALUES (1, 'Vendita', -1)")
+        db.Esegui("INSERT INTO tabtpbf (tb_codtpbf, tb_destpbf) VALUES (1, 'Bolla')")
+        db.Esegui("INSERT INTO tabcove (tb_codcove, tb_concove) VALUES (1, 4001)")
+        db.Esegui("INSERT INTO listini (codditt, lc_codart, lc_listino, lc_datini, lc_prezzo) VALUES (@p0, @p1, 2, @p2, 12.5)", DITTA, strCodart, New Date(ANNO, 1, 1))
+        Dim oCleBoll As CLEVEBOLL = NuovaBolla(db, 1001)
+        With oCleBoll.dttET.Rows(0)
+            .Item("et_magaz") = 1 : .Item("et_causale") = 1 : .Item("et_tipobf") = 1 : .Item("et_controp") = 1
+        End With
+        Dim dtrRiga As DataRow = oCleBoll.dttEC.NewRow
+        oCleBoll.dttEC.Rows.Add(dtrRiga)
+        dtrRiga("codditt") = "."
+        dtrRiga("codditt") = DITTA
+        dtrRiga("ec_codart") = strCodart
+        dtrRiga("ec_quant") = 4D
+        Assert.True(oCleBoll.RecordSalva(dtrRiga, False))
+        Return oCleBoll
+    End Function
+
+    <Fact>
+    Public Sub RigaDaGriglia_PrendeDatiArticoloPrezzoDiListinoEContropartitaDiTestata()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            Dim oCleBoll As CLEVEBOLL = NotaConRigaDaGriglia(db, "A1")
+
+            Dim dtrRiga As DataRow = oCleBoll.dttEC.Rows(0)
+            Assert.Equal("Articolo uno PZ 22 12,5 1", $"{dtrRiga("ec_descr")} {dtrRiga("ec_unmis")} {dtrRiga("ec_codiva")} {CDec(dtrRiga("ec_prezzo")):0.##} {dtrRiga("ec_controp")}")
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+            ' 4 x 12,50 less the header's 3%.
+            Assert.Equal(48.5D, CDec(db.Valore("SELECT mm_valore FROM movmag WHERE mm_codart = 'A1'")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RigaDaGriglia_ArticoloACommessaSenzaCommessa_RifiutataAlPrimoSalvataggio()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            db.Esegui("UPDATE artico SET ar_gescomm = 'S'")
+            Dim oCleBoll As CLEVEBOLL = NotaConRigaDaGriglia(db, "A1")
+
+            Assert.False(oCleBoll.SalvaDocumento("N"))
+
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("gestito a commessa e non è indicato nessun numero di commessa"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CancellaRiga_UsataDaUnAltroDocumento_RifiutataSeNonConfermata()
         Using db As New TestDb

@@ -49,11 +49,13 @@ Public Class ZoomCastTests
             db.Esegui("UPDATE movmag SET mm_causale = 2, mm_commeca = 5, mm_lotto = 3, mm_descr = 'Grezzo' WHERE mm_tipork = 'M'")
             db.Esegui("UPDATE movmag SET mm_cltipo = 'M', mm_clanno = @p0, mm_clnum = 3, mm_clriga = 1 WHERE mm_tipork = 'B'", ANNO)
             db.Esegui("INSERT INTO commess (codditt, co_comme, co_descr1) VALUES (@p0, 5, 'Commessa cinque')", DITTA)
+            ' Warehouse 1 holds others' goods; the note gives them back worked (causale 2, type 'E').
+            db.Esegui("INSERT INTO tabmaga (tb_codmaga, tb_desmaga, tb_flclavo) VALUES (1, 'Merce altrui', 'C')")
             Dim oCleBoll As CLEVEBOLL = db.Entita()
             Assert.True(oCleBoll.ApriDoc(DITTA, True, "B", ANNO, " ", 0, New DataSet))
             Assert.True(oCleBoll.NuovoDocumento(DITTA, "B", ANNO, " ", oCleBoll.LegNuma("B", " ", ANNO)))
             With oCleBoll.dttET.Rows(0)
-                .Item("et_conto") = 1001 : .Item("et_magaz") = 1 : .Item("et_tipobf") = 1 : .Item("et_causale") = 1
+                .Item("et_conto") = 1001 : .Item("et_magaz") = 1 : .Item("et_tipobf") = 1 : .Item("et_causale") = 2
             End With
             oCleBoll.AggiungiRigaCorpo(False, "A1", 0, 1, 0, 0)
             Dim dtrEc As DataRow = oCleBoll.dttEC.Rows(0)
@@ -68,14 +70,16 @@ Public Class ZoomCastTests
             Assert.Equal({"DDT 45", "12", "Rossi Spa", "Commessa cinque", "3", "Grezzo", "2,5"},
                          {dtrSaldo("xx_riferim"), dtrSaldo("xx_numpar"), dtrSaldo("xx_desconto"), dtrSaldo("xx_commeca"), dtrSaldo("xx_lottox"), dtrSaldo("mm_descr"), dtrSaldo("xx_prznet")}.Select(Function(o) CStr(o).Trim).ToArray())
 
-            ' Production loads are listed only for a row whose causale is a worked return ('E') to others' goods ('C').
+            ' Production loads are listed for a row whose causale is a worked return ('E') to others' goods ('C').
             dttMcla = Nothing
-            Assert.False(oCleBoll.CreaSalCPPerZoom(dtrEc, dttMcla, nMagaz))
-            Assert.Contains(db.Messaggi, Function(m) m.Contains("Merce altrui"))
-            dtrEc("xxo_flclavo") = "C" : dtrEc("xxo_tipcaum") = "E"
-            Assert.True(oCleBoll.CreaSalCPPerZoom(dtrEc, dttMcla, nMagaz))
+            Assert.True(oCleBoll.CreaSalCPPerZoom(dtrEc, dttMcla, nMagaz), String.Join(" | ", db.Messaggi))
             dtrSaldo = Assert.Single(dttMcla.Select())
             Assert.Equal({"DDT 45", "5", "Commessa cinque", "3"}, {dtrSaldo("xx_riferim"), dtrSaldo("mm_commeca"), dtrSaldo("xx_commeca"), dtrSaldo("xx_lottox")}.Select(Function(o) CStr(o).Trim).ToArray())
+
+            ' A phase-managed row in others' goods has no subcontracting balances.
+            dtrEc("ec_fase") = 1
+            Assert.False(oCleBoll.CreaSalClPerZoom(dtrEc, dttMcla, nMagaz))
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("articoli gestiti a fase, in magazzini di tipo merce altrui"))
         End Using
     End Sub
 
