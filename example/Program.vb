@@ -44,21 +44,18 @@ Module Program
         If Not oCleBoll.ApriDoc(strDitta, True, "B", nAnno, " ", 0, ds) Then Return 1
         Dim lNumdoc As Integer = oCleBoll.LegNuma("B", " ", nAnno)
         If Not oCleBoll.NuovoDocumento(strDitta, "B", nAnno, " ", lNumdoc) Then Return 1
-        ' The header of the note: the customer given, warehouse 1, document kind 1, causale 1.
+        ' The header of the note: the customer given, warehouse 1, document kind 1, causale 1,
+        ' sales offset account (contropartita) 1, which the rows take.
         With oCleBoll.dttET.Rows(0)
             .Item("et_conto") = CInt(args(2))
             .Item("et_magaz") = 1
             .Item("et_tipobf") = 1
             .Item("et_causale") = 1
+            .Item("et_controp") = 1
         End With
         For i As Integer = 3 To args.Length - 1
             Dim aArt() As String = args(i).Split(":"c)
-            oCleBoll.AggiungiRigaCorpo(True, aArt(0), 0, 0, 0, 0)
-            ' The quantity given, sales offset account (contropartita) 1.
-            With oCleBoll.dttEC.Rows(oCleBoll.dttEC.Rows.Count - 1)
-                .Item("ec_quant") = Decimal.Parse(aArt(1), CultureInfo.InvariantCulture)
-                .Item("ec_controp") = 1
-            End With
+            oCleBoll.AggiungiRigaCorpo(True, aArt(0), 0, Decimal.Parse(aArt(1), CultureInfo.InvariantCulture), 0, 0)
             If Not oCleBoll.RecordSalva(oCleBoll.dttEC.Rows.Count - 1, False, Nothing) Then Return 1
         Next
         If Not oCleBoll.SalvaDocumento("N") Then Return 1
