@@ -1683,7 +1683,8 @@ Public Class CLEMGDOCU
 #Region " Rows "
     ''' <summary>
     ''' Confirms a row of CORPO, given by its index or by the DataRow itself. A new row gets the
-    ''' document's key and the next row number, then CorpoBeforeUpdate, SettaValoriRiga and
+    ''' document's key, the next row number and the header's defaults (AfterColUpdate_CORPO_codditt,
+    ''' for a row whose company was never written), then CorpoBeforeUpdate, SettaValoriRiga and
     ''' CorpoAfterInsert (CorpoAfterUpdate for a row already confirmed) run in this order.
     ''' With bDelete the row is deleted when CorpoTestPreCancella allows it: dtrDeleted gets a
     ''' detached copy of its values, which CorpoAfterDelete reads.
@@ -1710,7 +1711,10 @@ Public Class CLEMGDOCU
             End If
 
             bNuova = dtrRiga.RowState = DataRowState.Added And Not lstRigheConfermate.Contains(dtrRiga)
-            If bNuova Then ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
+            If bNuova Then
+                ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
+                AfterColUpdate_CORPO_codditt(dttEC, New DataColumnChangeEventArgs(dtrRiga, dttEC.Columns("codditt"), dtrRiga("codditt")))
+            End If
 
             If Not CorpoBeforeUpdate(nRow) Then Return False
             SettaValoriRiga(dtrRiga)

@@ -148,7 +148,6 @@ Public Class EditTests
         End With
         Dim dtrRiga As DataRow = oCleBoll.dttEC.NewRow
         oCleBoll.dttEC.Rows.Add(dtrRiga)
-        dtrRiga("codditt") = "."
         dtrRiga("codditt") = DITTA
         dtrRiga("ec_codart") = strCodart
         dtrRiga("ec_quant") = 4D
