@@ -261,7 +261,9 @@ Public Class CLDVEBOLL
             ds.Tables.Add(dtt)
         Next
 
-        dtt = OpenRecordset("SELECT * FROM lavcent WHERE codditt = @p0 AND lce_tipork = @p1 AND lce_anno = @p2 AND lce_serie = @p3 AND lce_numdoc = @p4 ORDER BY lce_riga, lce_rigaa",
+        ' The processing rows come with the warehouse of their work centre (xx_magterz).
+        dtt = OpenRecordset("SELECT lavcent.*, tb_magterz AS xx_magterz FROM lavcent LEFT JOIN tabcent ON tabcent.codditt = lavcent.codditt AND tb_codcent = lce_codcent" &
+                            " WHERE lavcent.codditt = @p0 AND lce_tipork = @p1 AND lce_anno = @p2 AND lce_serie = @p3 AND lce_numdoc = @p4 ORDER BY lce_riga, lce_rigaa",
                             strDitta, strTipoDoc, nAnno, strSerie, lNumdoc)
         For Each strCol As String In {"xx_tempatte", "xx_tempese", "xx_tempattem", "xx_tempesem"}
             dtt.Columns.Add(strCol, GetType(Decimal))
@@ -1306,8 +1308,8 @@ Public Class CLDVEBOLL
     ''' <summary>
     ''' Writes the rows of dtt (a table of the document in memory) into strTabella: each column of the
     ''' database table takes the ds column named with prefix strPrefDs for strPrefDb (tm_flbolli and
-    ''' mm_flstat are et_flboll and ec_ricimp in memory); company, year, series and number come from
-    ''' the header, the type too when the row has none.
+    ''' mm_flstat are et_flboll and ec_ricimp in memory); company, type, year, series and number come
+    ''' from the header, except that the rows of a production load keep their own "T" or "U".
     ''' </summary>
     Private Sub SalvaDocumentoTabella(ByVal dtt As DataTable, ByVal strTabella As String, ByVal strPrefDs As String, ByVal strPrefDb As String,
                                       ByVal aChiave() As String, ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer,
@@ -1326,7 +1328,7 @@ Public Class CLDVEBOLL
                 If strColonna = "codditt" Then
                     lstValori.Add(strDitta)
                 ElseIf strColonna = aChiave(0) Then
-                    lstValori.Add(If(dtt.Columns.Contains(strColonnaDs) AndAlso CLN__STD.NTSCStr(dtrRiga(strColonnaDs)).Trim <> "", dtrRiga(strColonnaDs), strTipork))
+                    lstValori.Add(If(strTipork = "T" AndAlso dtt.Columns.Contains(strColonnaDs) AndAlso {"T", "U"}.Contains(CLN__STD.NTSCStr(dtrRiga(strColonnaDs))), dtrRiga(strColonnaDs), strTipork))
                 ElseIf strColonna = aChiave(1) Then
                     lstValori.Add(nAnno)
                 ElseIf strColonna = aChiave(2) Then

@@ -527,6 +527,14 @@ CREATE TABLE lavcent (
     PRIMARY KEY (codditt, lce_tipork, lce_anno, lce_serie, lce_numdoc, lce_riga, lce_rigaa)
 );
 
+-- Work centres (lce_codcent) with their warehouse, which the processing rows are loaded with (xx_magterz).
+CREATE TABLE tabcent (
+    codditt TEXT DEFAULT ' ',
+    tb_codcent INTEGER DEFAULT 0,
+    tb_magterz INTEGER DEFAULT 0,
+    PRIMARY KEY (codditt, tb_codcent)
+);
+
 CREATE TABLE movcla (
     codditt TEXT DEFAULT ' ',
     mc_carscar INTEGER DEFAULT 0,

@@ -125,6 +125,16 @@ Public Class ScaricoPnfaTests
             Assert.Equal({"A1", "A2"}, aRighe.Select(Function(r) CStr(r("ec_codart"))).ToArray())
             Assert.Equal({2D, 3D}, aRighe.Select(Function(r) CDec(r("ec_quant"))).ToArray())
             Assert.Equal({"M1", "M2"}, oCarico.dttMOVMATR.Select("", "mma_rigaa").Select(Function(r) CStr(r("mma_matric"))).ToArray())
+
+            ' Saved, reopened and saved again: the serials stay under the load, the note keeps its own,
+            ' and the load gives back to warehouse 1 what the note took.
+            dtrET("et_causcap") = 20
+            Assert.True(oCarico.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+            Dim lNumdoc As Integer = CInt(dtrET("et_numdoc"))
+            Assert.True(oCarico.ApriDoc(DITTA, False, "T", ANNO, " ", lNumdoc, New DataSet))
+            Assert.True(oCarico.SalvaDocumento("U"), String.Join(" | ", db.Messaggi))
+            Assert.Equal($"T{lNumdoc}M1 T{lNumdoc}M2 B7M1 B7M2", db.Valore("SELECT GROUP_CONCAT(mma_tipork || mma_numdoc || mma_matric, ' ') FROM (SELECT * FROM movmatr ORDER BY mma_tipork DESC, mma_rigaa)").ToString)
+            Assert.Equal(0D, Convert.ToDecimal(db.Valore("SELECT TOTAL(mm_quant * tb_esist) FROM movmag JOIN tabcaum ON tb_codcaum = mm_causale WHERE mm_magaz = 1")))
         End Using
     End Sub
 
