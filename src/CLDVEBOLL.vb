@@ -1272,6 +1272,7 @@ Public Class CLDVEBOLL
             Else
                 ' What the stored document evaded is given back before its rows go.
                 SalvaDocumentoEvasioni(strDitta, strTipork, nAnno, strSerie, lNumdoc, -1)
+                SalvaDocumentoCorrispettivi(ds, strState, strDitta, strTipork, nAnno, strSerie, lNumdoc, False)
             End If
 
             ' The stored document goes (header and rows of every table), then its tables are written
@@ -1288,6 +1289,7 @@ Public Class CLDVEBOLL
                     SalvaDocumentoTabella(ds.Tables(aTabella(0)), aTabella(1), aTabella(2), aTabella(3), aTabella(4).Split(","c), strDitta, strTipork, nAnno, strSerie, lNumdoc)
                 Next
                 SalvaDocumentoEvasioni(strDitta, strTipork, nAnno, strSerie, lNumdoc, 1)
+                SalvaDocumentoCorrispettivi(ds, strState, strDitta, strTipork, nAnno, strSerie, lNumdoc, True)
                 ' The protocol number of a new received document advances its register's numbering.
                 If bSalvaRegistro Then
                     SalvaDocumentoNumerazione(strDitta, "P", "A" & If(CLN__STD.NTSCStr(dtrTesta("et_alfpro")) = "", " ", CLN__STD.NTSCStr(dtrTesta("et_alfpro"))) &
@@ -1415,6 +1417,35 @@ Public Class CLDVEBOLL
                 nSegno * CLN__STD.NTSCDec(dtrRiga!mm_quant), nSegno * CLN__STD.NTSCDec(dtrRiga!mm_colli), CLN__STD.NTSCStr(dtrRiga!mm_npsalcon), _
                 If(nSegno > 0, "S", "C"), strDitta, dtrRiga!mm_nptipo, dtrRiga!mm_npanno, dtrRiga!mm_npserie, dtrRiga!mm_npnum, dtrRiga!mm_npriga)
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Hook of SalvaDocumento for the takings ("C") that a figurative invoice imports, inside the
+    ''' save's transaction. Before the stored document goes (bMarca False) the takings linked to it
+    ''' (tm_tiporkfat, tm_annfat, tm_alffat its series, tm_numfat) are given back: tm_flfatt "N" and
+    ''' the link emptied. Once its rows are written (bMarca True) each taking that a row names
+    ''' (xx_rifcorr: type|year|series|number|VAT code) is marked invoiced by it (tm_flfatt "S", the
+    ''' link and tm_datfat). xx_rifcorr is not stored: the rows of a reopened invoice name no taking,
+    ''' and while a row names none a re-save leaves the links as they are.
+    ''' </summary>
+    Protected Overridable Sub SalvaDocumentoCorrispettivi(ByVal ds As DataSet, ByVal strState As String, ByVal strDitta As String, ByVal strTipork As String,
+                                                          ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal bMarca As Boolean)
+        Dim dttCorpo As DataTable = ds.Tables("CORPO")
+        Dim bRifcorr As Boolean = dttCorpo IsNot Nothing AndAlso dttCorpo.Columns.Contains("xx_rifcorr")
+        If Not bMarca Then
+            If strState <> "D" AndAlso (Not bRifcorr OrElse dttCorpo.Select("ISNULL(xx_rifcorr, '') = ''").Length > 0) Then Return
+            Esegui("UPDATE testmag SET tm_flfatt = 'N', tm_tiporkfat = ' ', tm_annfat = 0, tm_alffat = ' ', tm_numfat = 0, tm_datfat = NULL" &
+                   " WHERE codditt = @p0 AND tm_tipork = 'C' AND tm_tiporkfat = @p1 AND tm_annfat = @p2 AND tm_alffat = @p3 AND tm_numfat = @p4",
+                   strDitta, strTipork, nAnno, strSerie, lNumdoc)
+        ElseIf bRifcorr Then
+            For Each dtrRiga As DataRow In dttCorpo.Select("ISNULL(xx_rifcorr, '') <> ''")
+                Dim aRif() As String = CLN__STD.NTSCStr(dtrRiga("xx_rifcorr")).Split("|"c)
+                Esegui("UPDATE testmag SET tm_flfatt = 'S', tm_tiporkfat = @p0, tm_annfat = @p1, tm_alffat = @p2, tm_numfat = @p3, tm_datfat = @p4" &
+                       " WHERE codditt = @p5 AND tm_tipork = @p6 AND tm_anno = @p7 AND tm_serie = @p8 AND tm_numdoc = @p9",
+                       strTipork, nAnno, strSerie, lNumdoc, CLN__STD.NTSCDate(ds.Tables("TESTA").Rows(0)("et_datdoc")), strDitta,
+                       aRif(0), CLN__STD.NTSCInt(aRif(1)), aRif(2), CLN__STD.NTSCInt(aRif(3)))
+            Next
+        End If
     End Sub
 
     ''' <summary>bModCA = company module bit 128. Checks the competence dates for contropartita nControp; bRifBoi comes back True when they apply.</summary>

@@ -141,6 +141,9 @@ Public Class AccontiTests
         Using db As New TestDb
             InserisciTabelle(db)
             db.Esegui("INSERT INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (10, 'Iva 10%', 10)")
+            ' Invoices "A" are figurative, with causale 2 that moves no stock.
+            db.Esegui("UPDATE tabnuma SET tb_fattfigur = 'S'")
+            db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (2, 'Figurativa', 'S', 0)")
             db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_datdoc, tm_conto, tm_scorpo, tm_flfatt, tm_magaz," &
                       " tm_codiva_1, tm_imponib_1, tm_imposta_1, tm_codiva_2, tm_imponib_2, tm_imposta_2, tm_totdoc, tm_pagato)" &
                       " VALUES (@p0, 'C', @p1, ' ', 3, @p2, @p3, 'N', 'N', 1, 22, 100, 22, 10, 10, 1, 133, 133)", DITTA, ANNO, New Date(ANNO, 2, 3), CONTO)
@@ -150,6 +153,7 @@ Public Class AccontiTests
             db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_datdoc, tm_conto, tm_scorpo, tm_flfatt) VALUES (@p0, 'C', @p1, ' ', 4, @p2, @p3, 'N', 'S')",
                       DITTA, ANNO, New Date(ANNO, 2, 4), CONTO)
             Dim oCleBoll As CLEVEBOLL = NuovaFattura(db, "A", 1)
+            oCleBoll.dttET.Rows(0)("et_causale") = 2
 
             Dim dttCorr As DataTable = oCleBoll.oCldBoll.OpenRecordset("SELECT * FROM testmag WHERE " & oCleBoll.GetWhereHltmFatturaFigurativa())
             Assert.Equal(1, dttCorr.Rows.Count)
@@ -161,6 +165,22 @@ Public Class AccontiTests
             Assert.Equal({100D, 10D}, aRighe.Select(Function(r) CDec(r("ec_prezzo"))).ToArray())
             ' The taking was paid at the till: the invoice is paid for its whole total.
             Assert.Equal(133D, CDec(oCleBoll.dttET.Rows(0)("et_pagato")))
+
+            ' Saved (on counterpart 40), the invoice marks the taking invoiced by it: no longer listed,
+            ' and refused by a second invoice; deleting the invoice lists it again.
+            For i As Integer = 0 To aRighe.Length - 1
+                aRighe(i)("ec_controp") = 40
+                Assert.True(oCleBoll.RecordSalva(i, False))
+            Next
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" // ", db.Messaggi))
+            Dim oSeconda As CLEVEBOLL = NuovaFattura(db, "A", 1)
+            Assert.Equal(0, oSeconda.oCldBoll.OpenRecordset("SELECT * FROM testmag WHERE " & oSeconda.GetWhereHltmFatturaFigurativa()).Rows.Count)
+            Assert.True(oSeconda.ImportaCorrispettivoInFatFigurativa(oSeconda.oCldBoll.OpenRecordset("SELECT * FROM testmag WHERE tm_tipork = 'C' AND tm_numdoc = 3")))
+            Assert.Equal(0, oSeconda.dttEC.Rows.Count)
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("risulta già fatturato"))
+            Assert.Equal("A2024 10 2024-03-01", db.Valore("SELECT tm_tiporkfat || tm_annfat || tm_alffat || tm_numfat || ' ' || date(tm_datfat) FROM testmag WHERE tm_tipork = 'C' AND tm_numdoc = 3").ToString)
+            Assert.True(oCleBoll.SalvaDocumento("D"), String.Join(" // ", db.Messaggi))
+            Assert.Equal(1, oSeconda.oCldBoll.OpenRecordset("SELECT * FROM testmag WHERE " & oSeconda.GetWhereHltmFatturaFigurativa()).Rows.Count)
         End Using
     End Sub
 
