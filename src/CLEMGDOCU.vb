@@ -491,8 +491,8 @@ Public Class CLEMGDOCU
                 nGLOBPeacTipobf = NTSCInt(!tb_tipobf)
             End With
 
-            ' Posting to accounting after a save: "S" issued documents, "P" received ones, "A"
-            ' both, "N" none.
+            ' Posting to accounting after a save (ChiamaPnfa): "S" issued and received documents,
+            ' "A" issued ones only, "P" received ones only, "N" none.
             strCallPnfa = ocldBase.GetSettingBus("OPZIONI", ".", ".", "CallPnfa", "N", " ", "N")
             bCallPnfa = (strCallPnfa <> "N")
 
