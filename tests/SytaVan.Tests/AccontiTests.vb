@@ -137,7 +137,7 @@ Public Class AccontiTests
     End Sub
 
     <Fact>
-    Public Sub ImportaCorrispettivo_UnaRigaPerAliquotaNellaFatturaFigurativa()
+    Public Sub ImportaCorrispettivo_UnaRigaPerAliquotaNellaFatturaFigurativa_SalvataLoSegnaFatturato()
         Using db As New TestDb
             InserisciTabelle(db)
             db.Esegui("INSERT INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (10, 'Iva 10%', 10)")

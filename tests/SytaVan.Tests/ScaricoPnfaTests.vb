@@ -103,7 +103,7 @@ Public Class ScaricoPnfaTests
     End Sub
 
     <Fact>
-    Public Sub CaricoDiProduzioneDaDocumentoEmesso_RigheETestataDalDocumento()
+    Public Sub CaricoDiProduzioneDaDocumentoEmesso_RigheETestataDalDocumento_SalvatoERisalvato()
         Using db As New TestDb
             InserisciAnagrafiche(db)
             InserisciDocEmesso(db)
