@@ -504,8 +504,8 @@ Public Class CLEMGDOCU
                 End With
             End If
 
-            ' Posting to accounting after a save: "S" issued documents, "P" received ones, "A"
-            ' both, "N" none.
+            ' Posting to accounting after a save (ChiamaPnfa): "S" issued and received documents,
+            ' "A" issued ones only, "P" received ones only, "N" none.
             strCallPnfa = ocldBase.GetSettingBus("OPZIONI", ".", ".", "CallPnfa", "N", " ", "N")
             bCallPnfa = (strCallPnfa <> "N")
 
