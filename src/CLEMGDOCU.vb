@@ -1453,17 +1453,20 @@ Public Class CLEMGDOCU
     End Sub
     ''' <summary>
     ''' A row added to CORPO gets its company last (codditt "." and then the company, as the
-    ''' import paths write it): it then takes the header's warehouses, causale and contropartita
-    ''' where it has none. RecordSalva gives it the document key and its row number.
+    ''' import paths write it): it then takes the header's defaults (SettaDefaultTestataRiga).
+    ''' RecordSalva gives it the document key and its row number.
     ''' </summary>
     Public Overridable Function AfterColUpdate_CORPO_codditt(ByVal sender As Object, ByVal e As DataColumnChangeEventArgs) As Boolean
-        If NTSCStr(e.Row("codditt")) = "." Then Return True
-        If NTSCInt(e.Row("ec_magaz")) = 0 Then e.Row("ec_magaz") = dttET.Rows(0)("et_magaz")
-        If NTSCInt(e.Row("ec_magaz2")) = 0 Then e.Row("ec_magaz2") = dttET.Rows(0)("et_magaz2")
-        If NTSCInt(e.Row("ec_causale")) = 0 Then e.Row("ec_causale") = dttET.Rows(0)("et_causale")
-        If NTSCInt(e.Row("ec_controp")) = 0 Then e.Row("ec_controp") = dttET.Rows(0)("et_controp")
+        If NTSCStr(e.Row("codditt")) <> "." Then SettaDefaultTestataRiga(e.Row)
         Return True
     End Function
+    ''' <summary>A row takes the header's warehouses, causale and contropartita where it has none.</summary>
+    Public Overridable Sub SettaDefaultTestataRiga(ByVal dtrRiga As DataRow)
+        If NTSCInt(dtrRiga("ec_magaz")) = 0 Then dtrRiga("ec_magaz") = dttET.Rows(0)("et_magaz")
+        If NTSCInt(dtrRiga("ec_magaz2")) = 0 Then dtrRiga("ec_magaz2") = dttET.Rows(0)("et_magaz2")
+        If NTSCInt(dtrRiga("ec_causale")) = 0 Then dtrRiga("ec_causale") = dttET.Rows(0)("et_causale")
+        If NTSCInt(dtrRiga("ec_controp")) = 0 Then dtrRiga("ec_controp") = dttET.Rows(0)("et_controp")
+    End Sub
     ''' <summary>
     ''' A row given its article takes the article's description, units, VAT code and
     ''' price-per quantity and its management flags (SettaFlagArticoloRiga), then its price and
@@ -1683,8 +1686,8 @@ Public Class CLEMGDOCU
 #Region " Rows "
     ''' <summary>
     ''' Confirms a row of CORPO, given by its index or by the DataRow itself. A new row gets the
-    ''' document's key, the next row number and the header's defaults (AfterColUpdate_CORPO_codditt,
-    ''' for a row whose company was never written), then CorpoBeforeUpdate, SettaValoriRiga and
+    ''' document's key, the next row number and the header's defaults (SettaDefaultTestataRiga,
+    ''' also for a row whose company was never written), then CorpoBeforeUpdate, SettaValoriRiga and
     ''' CorpoAfterInsert (CorpoAfterUpdate for a row already confirmed) run in this order.
     ''' With bDelete the row is deleted when CorpoTestPreCancella allows it: dtrDeleted gets a
     ''' detached copy of its values, which CorpoAfterDelete reads.
@@ -1713,7 +1716,7 @@ Public Class CLEMGDOCU
             bNuova = dtrRiga.RowState = DataRowState.Added And Not lstRigheConfermate.Contains(dtrRiga)
             If bNuova Then
                 ImpostaChiaveRiga(dtrRiga, dttET.Rows(0)("et_tipork"), dttEC)
-                AfterColUpdate_CORPO_codditt(dttEC, New DataColumnChangeEventArgs(dtrRiga, dttEC.Columns("codditt"), dtrRiga("codditt")))
+                SettaDefaultTestataRiga(dtrRiga)
             End If
 
             If Not CorpoBeforeUpdate(nRow) Then Return False
@@ -1811,7 +1814,7 @@ Public Class CLEMGDOCU
     End Function
     ''' <summary>
     ''' Appends to CORPO a row of strCodart with the document's key, the next row number, the
-    ''' header's defaults (AfterColUpdate_CORPO_codditt) and the article's data
+    ''' header's defaults (SettaDefaultTestataRiga) and the article's data
     ''' (AfterColUpdate_CORPO_ec_codart). With bApplicaCondComm the price and discounts come from
     ''' the commercial conditions; otherwise dPrezzo is the price, with no discount. The caller
     ''' confirms the row with RecordSalva.
