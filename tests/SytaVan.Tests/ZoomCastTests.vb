@@ -44,9 +44,11 @@ Public Class ZoomCastTests
     Public Sub SaldiContoLavoro_CaricoApertoConRiferimentiLottoCommessaEPrezzoNetto()
         Using db As New TestDb
             ' Load M 3 row 1: 10 of A1 worth 25,00 (job order 5, lot 3) into warehouse 1; delivery note 8 has taken 4 of it.
-            Prepara(db, New Object() {"M", 3, New Object() {"A1", 10, 25}}, New Object() {"B", 8, New Object() {"A1", 4, 0}})
+            ' Production load T 4 row 1 (no account): 8 of A1 into warehouse 1.
+            Prepara(db, New Object() {"M", 3, New Object() {"A1", 10, 25}}, New Object() {"B", 8, New Object() {"A1", 4, 0}}, New Object() {"T", 4, New Object() {"A1", 8, 0}})
             db.Esegui("UPDATE testmag SET tm_riferim = 'DDT 45', tm_numpar = 12 WHERE tm_tipork = 'M'")
-            db.Esegui("UPDATE movmag SET mm_causale = 2, mm_commeca = 5, mm_lotto = 3, mm_descr = 'Grezzo' WHERE mm_tipork = 'M'")
+            db.Esegui("UPDATE testmag SET tm_conto = 0 WHERE tm_tipork = 'T'")
+            db.Esegui("UPDATE movmag SET mm_causale = 2, mm_commeca = 5, mm_lotto = 3, mm_descr = 'Grezzo' WHERE mm_tipork IN ('M', 'T')")
             db.Esegui("UPDATE movmag SET mm_cltipo = 'M', mm_clanno = @p0, mm_clnum = 3, mm_clriga = 1 WHERE mm_tipork = 'B'", ANNO)
             db.Esegui("INSERT INTO commess (codditt, co_comme, co_descr1) VALUES (@p0, 5, 'Commessa cinque')", DITTA)
             ' Warehouse 1 holds others' goods; the note gives them back worked (causale 2, type 'E').
@@ -70,16 +72,27 @@ Public Class ZoomCastTests
             Assert.Equal({"DDT 45", "12", "Rossi Spa", "Commessa cinque", "3", "Grezzo", "2,5"},
                          {dtrSaldo("xx_riferim"), dtrSaldo("xx_numpar"), dtrSaldo("xx_desconto"), dtrSaldo("xx_commeca"), dtrSaldo("xx_lottox"), dtrSaldo("mm_descr"), dtrSaldo("xx_prznet")}.Select(Function(o) CStr(o).Trim).ToArray())
 
-            ' Production loads are listed for a row whose causale is a worked return ('E') to others' goods ('C').
-            dttMcla = Nothing
-            Assert.True(oCleBoll.CreaSalCPPerZoom(dtrEc, dttMcla, nMagaz), String.Join(" | ", db.Messaggi))
-            dtrSaldo = Assert.Single(dttMcla.Select())
-            Assert.Equal({"DDT 45", "5", "Commessa cinque", "3"}, {dtrSaldo("xx_riferim"), dtrSaldo("mm_commeca"), dtrSaldo("xx_commeca"), dtrSaldo("xx_lottox")}.Select(Function(o) CStr(o).Trim).ToArray())
-
             ' A phase-managed row in others' goods has no subcontracting balances.
             dtrEc("ec_fase") = 1
             Assert.False(oCleBoll.CreaSalClPerZoom(dtrEc, dttMcla, nMagaz))
             Assert.Contains(db.Messaggi, Function(m) m.Contains("articoli gestiti a fase, in magazzini di tipo merce altrui"))
+            dtrEc("ec_fase") = 0
+
+            ' Only production loads are listed for a row whose causale is a worked return ('E') to others' goods ('C').
+            dttMcla = Nothing
+            Assert.True(oCleBoll.CreaSalCPPerZoom(dtrEc, dttMcla, nMagaz), String.Join(" | ", db.Messaggi))
+            dtrSaldo = Assert.Single(dttMcla.Select())
+            Assert.Equal({"T", "4", "8", "5", "Commessa cinque"}, {dtrSaldo("mm_cltipo"), dtrSaldo("mm_clnum"), dtrSaldo("xx_saldo"), dtrSaldo("mm_commeca"), dtrSaldo("xx_commeca")}.Select(Function(o) CStr(o).Trim).ToArray())
+
+            ' The note gives back 3 of it worked (ec_cc*): once saved, 5 are left on the load.
+            dtrEc("ec_quant") = 3 : dtrEc("ec_commeca") = 5 : dtrEc("ec_controp") = 1
+            For Each strCol As String In {"tipo", "anno", "serie", "num", "riga"}
+                dtrEc("ec_cc" & strCol) = dtrSaldo("mm_cl" & strCol)
+            Next
+            Assert.True(oCleBoll.RecordSalva(0, False), String.Join(" | ", db.Messaggi))
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+            Assert.True(oCleBoll.CreaSalCPPerZoom(dtrEc, dttMcla, nMagaz))
+            Assert.Equal(5D, CDec(Assert.Single(dttMcla.Select())("xx_saldo")))
         End Using
     End Sub
 
