@@ -910,14 +910,12 @@ Public Class CLEMGDOCU
     ''' when they are not there yet: the descriptions of the header's codes (TESTA, TESTAC) and,
     ''' on the rows (CORPO, CORPOIMP), the data of their causali and articles. The rows already
     ''' there get them as the column handlers give them to a new row: the header's causale
-    ''' description; on each row the data of its ec_causale and ec_causale2 (TABCAUM), the type
-    ''' of its two warehouses (SettaTipoMagazziniRiga) and the management flags and size table of
-    ''' its article (SettaFlagArticoloRiga). MOVCONA gets the description and units of the
-    ''' CONAI article (xx_codart, xx_unmis) that ScriviRigaConai writes.
+    ''' description; each row the data of its causali, warehouses and article (SettaDatiRiga).
+    ''' MOVCONA gets the description and units of the CONAI article (xx_codart, xx_unmis) that
+    ''' ScriviRigaConai writes.
     ''' </summary>
     Public Overridable Sub AggiungiColonneUnbound(ByRef ds As DataSet)
         Dim bNonValidarePrec As Boolean = bNonValidare
-        Dim dttCaum As DataTable = Nothing
         Dim strDescr As String = ""
         Try
             bNonValidare = True
@@ -944,26 +942,7 @@ Public Class CLEMGDOCU
                 Next
 
                 For Each dtrRiga As DataRow In dttRighe.Rows
-                    If dtrRiga.RowState = DataRowState.Deleted Then Continue For
-                    If oCldDocu.ValCodiceDb(NTSCStr(dtrRiga("ec_causale")), strDittaCorrente, "TABCAUM", "N", strDescr, dttCaum) Then
-                        dtrRiga("xxo_causale") = strDescr
-                        dtrRiga("xxo_causec") = dttCaum.Rows(0)("tb_causec")
-                        dtrRiga("xxo_testci") = dttCaum.Rows(0)("tb_testci")
-                        dtrRiga("xxo_esist") = dttCaum.Rows(0)("tb_esist")
-                        dtrRiga("xxo_tipcaum") = dttCaum.Rows(0)("tb_tipcaum")
-                        dtrRiga("xxo_codcacadd") = dttCaum.Rows(0)("tb_codcacadd")
-                        dtrRiga("xxo_codcacalv") = dttCaum.Rows(0)("tb_codcacalv")
-                    End If
-                    If oCldDocu.ValCodiceDb(NTSCStr(dtrRiga("ec_causale2")), strDittaCorrente, "TABCAUM", "N", strDescr, dttCaum) Then
-                        dtrRiga("xxo_causale2") = strDescr
-                        dtrRiga("xxo_testci2") = dttCaum.Rows(0)("tb_testci")
-                        dtrRiga("xxo_esist2") = dttCaum.Rows(0)("tb_esist")
-                        dtrRiga("xxo_tipcaum2") = dttCaum.Rows(0)("tb_tipcaum")
-                        dtrRiga("xxo_codcacadd2") = dttCaum.Rows(0)("tb_codcacadd")
-                        dtrRiga("xxo_codcacalv2") = dttCaum.Rows(0)("tb_codcacalv")
-                    End If
-                    SettaTipoMagazziniRiga(dtrRiga)
-                    SettaFlagArticoloRiga(dtrRiga, GetMemDttArti(NTSCStr(dtrRiga("ec_codart"))))
+                    If dtrRiga.RowState <> DataRowState.Deleted Then SettaDatiRiga(dtrRiga)
                 Next
             Next
             For Each strCol As String In {"xx_codart", "xx_unmis"}
@@ -980,6 +959,34 @@ Public Class CLEMGDOCU
         Finally
             bNonValidare = bNonValidarePrec
         End Try
+    End Sub
+    ''' <summary>
+    ''' The unbound data of a row (CORPO, CORPOIMP): of its ec_causale and ec_causale2 (TABCAUM),
+    ''' the type of its two warehouses (SettaTipoMagazziniRiga) and its article's flags
+    ''' (SettaFlagArticoloRiga).
+    ''' </summary>
+    Public Overridable Sub SettaDatiRiga(ByVal dtrRiga As DataRow)
+        Dim dttCaum As DataTable = Nothing
+        Dim strDescr As String = ""
+        If oCldDocu.ValCodiceDb(NTSCStr(dtrRiga("ec_causale")), strDittaCorrente, "TABCAUM", "N", strDescr, dttCaum) Then
+            dtrRiga("xxo_causale") = strDescr
+            dtrRiga("xxo_causec") = dttCaum.Rows(0)("tb_causec")
+            dtrRiga("xxo_testci") = dttCaum.Rows(0)("tb_testci")
+            dtrRiga("xxo_esist") = dttCaum.Rows(0)("tb_esist")
+            dtrRiga("xxo_tipcaum") = dttCaum.Rows(0)("tb_tipcaum")
+            dtrRiga("xxo_codcacadd") = dttCaum.Rows(0)("tb_codcacadd")
+            dtrRiga("xxo_codcacalv") = dttCaum.Rows(0)("tb_codcacalv")
+        End If
+        If oCldDocu.ValCodiceDb(NTSCStr(dtrRiga("ec_causale2")), strDittaCorrente, "TABCAUM", "N", strDescr, dttCaum) Then
+            dtrRiga("xxo_causale2") = strDescr
+            dtrRiga("xxo_testci2") = dttCaum.Rows(0)("tb_testci")
+            dtrRiga("xxo_esist2") = dttCaum.Rows(0)("tb_esist")
+            dtrRiga("xxo_tipcaum2") = dttCaum.Rows(0)("tb_tipcaum")
+            dtrRiga("xxo_codcacadd2") = dttCaum.Rows(0)("tb_codcacadd")
+            dtrRiga("xxo_codcacalv2") = dttCaum.Rows(0)("tb_codcacalv")
+        End If
+        SettaTipoMagazziniRiga(dtrRiga)
+        SettaFlagArticoloRiga(dtrRiga, GetMemDttArti(NTSCStr(dtrRiga("ec_codart"))))
     End Sub
     ''' <summary>
     ''' Totals of the document from its rows, each valued again from its price (SettaValoriRiga):
@@ -1757,8 +1764,9 @@ Public Class CLEMGDOCU
     End Sub
     ''' <summary>
     ''' Confirms a row of CORPOIMP, the components that a production load ("T") unloads in its
-    ''' "U" document: a new row gets the "U" key and the next row number, its article is checked
-    ''' and its value computed. With bDelete the row and its serial numbers are deleted.
+    ''' "U" document: a new row gets the "U" key and the next row number, the row the data of its
+    ''' causali, warehouses and article (SettaDatiRiga), its article is checked and its value
+    ''' computed. With bDelete the row and its serial numbers are deleted.
     ''' </summary>
     Public Overridable Function CorpoImpRecordSalva(ByVal nRow As Integer, ByVal bDelete As Boolean, ByRef dtrDeleted As DataRow) As Boolean
         Dim dtrRiga As DataRow
@@ -1776,6 +1784,7 @@ Public Class CLEMGDOCU
             End If
 
             If dtrRiga.RowState = DataRowState.Added Then ImpostaChiaveRiga(dtrRiga, "U", dttECIMP)
+            SettaDatiRiga(dtrRiga)
 
             If GetMemDttArti(NTSCStr(dtrRiga("ec_codart"))).Rows.Count = 0 Then
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 0, "Codice articolo |" & NTSCStr(dtrRiga("ec_codart")) & "| inesistente.")))

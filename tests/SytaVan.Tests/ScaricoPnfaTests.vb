@@ -157,6 +157,38 @@ Public Class ScaricoPnfaTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CaricoDiProduzione_ComponenteDallaMerceAltruiSenzaCaricoInContoLavoro_RifiutatoPoiSalvato()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            ' Warehouse 3 holds the customer's goods, where load M 1 brought 5 A2; causale 21 unloads components.
+            db.Esegui("INSERT INTO tabmaga (tb_codmaga, tb_desmaga, tb_flclavo) VALUES (3, 'Merce altrui', 'C')")
+            db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (21, 'Scarico componenti', 'S', -1)")
+            db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_datdoc) VALUES (@p0, 'M', @p1, ' ', 1, 1001, @p2)", DITTA, ANNO, New Date(ANNO, 2, 1))
+            db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant) VALUES (@p0, 'M', @p1, ' ', 1, 1, 'A2', 3, 1, 5)", DITTA, ANNO)
+            Dim oCarico As CLEVEBOLL = NuovoDoc(db, "T")
+            With oCarico.dttET.Rows(0)
+                .Item("et_conto") = 1001 : .Item("et_causale") = 1 : .Item("et_magaz") = 3 : .Item("et_tipobf") = 1
+                .Item("et_magimp") = 3 : .Item("et_causcap") = 21
+            End With
+            oCarico.AggiungiRigaCorpo(False, "A1", 0, 1, 0, 0)
+            Assert.True(oCarico.RecordSalva(0, False), String.Join(" | ", db.Messaggi))
+            ' The load's component: 2 A2 unloaded from the customer's goods for row 1, with no load of theirs named.
+            Dim dtrImp As DataRow = oCarico.dttECIMP.NewRow()
+            dtrImp("ec_codart") = "A2" : dtrImp("ec_quant") = 2 : dtrImp("ec_magaz") = 3 : dtrImp("ec_causale") = 21 : dtrImp("ec_prriga") = 1
+            oCarico.dttECIMP.Rows.Add(dtrImp)
+            Assert.True(oCarico.CorpoImpRecordSalva(0, False, Nothing))
+
+            Assert.False(oCarico.SalvaDocumento("N"))
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("Mancano i riferimenti alla bolla di carico in conto lavoro per la riga 1 dello scarico di produzione"))
+
+            dtrImp("ec_cltipo") = "M" : dtrImp("ec_clanno") = ANNO : dtrImp("ec_clserie") = " " : dtrImp("ec_clnum") = 1 : dtrImp("ec_clriga") = 1
+            Assert.True(oCarico.CorpoImpRecordSalva(0, False, Nothing))
+            Assert.True(oCarico.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+            Assert.Equal("M1", CStr(db.Valore("SELECT mm_cltipo || mm_clnum FROM movmag WHERE mm_tipork = 'U' AND mm_codart = 'A2'")))
+        End Using
+    End Sub
+
     ''' <summary>Posting on (CallPnfa S), accounting year ANNO, sales VAT account 2201, counterpart 1 on revenue account 4001.</summary>
     Private Shared Sub InserisciContabilita(ByVal db As TestDb, ByVal lContoIva As Integer)
         db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_tipodoc, rg_valore) VALUES (' ', 'OPZIONI', '.', '.', 'CallPnfa', ' ', 'S')")
