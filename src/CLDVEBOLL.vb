@@ -57,10 +57,10 @@ Public Class CLDVEBOLL
 
     Public Overridable Function AggMovcla5(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal strCodart As String, ByVal nFase As Integer, ByVal lCommeca As Integer, ByVal bNew As Boolean, ByRef dttMmclz As DataTable) As Boolean
         ' Quantity of article strCodart, phase nFase, job order lCommeca already given back worked
-        ' (causale of subcontracting "C"/"X" and type "E") by the saved documents (QtaGiaResa). A
+        ' (warehouse of type "C"/"X", causale of type "E") by the saved documents (QtaGiaResa). A
         ' stored document leaves out its own rows: they are counted from memory.
-        Dim strSQL As String = "SELECT TOTAL(mm_quant) AS QtaGiaResa FROM movmag INNER JOIN tabcaum ON tb_codcaum = mm_causale" &
-                               " WHERE movmag.codditt = @p0 AND mm_codart = @p1 AND mm_fase = @p2 AND mm_commeca = @p3 AND tb_flclavo IN ('C', 'X') AND tb_tipcaum = 'E'"
+        Dim strSQL As String = "SELECT TOTAL(mm_quant) AS QtaGiaResa FROM movmag INNER JOIN tabcaum ON tb_codcaum = mm_causale INNER JOIN tabmaga ON tb_codmaga = mm_magaz" &
+                               " WHERE movmag.codditt = @p0 AND mm_codart = @p1 AND mm_fase = @p2 AND mm_commeca = @p3 AND tabmaga.tb_flclavo IN ('C', 'X') AND tb_tipcaum = 'E'"
         If Not bNew Then strSQL &= " AND NOT (mm_tipork = @p4 AND mm_anno = @p5 AND mm_serie = @p6 AND mm_numdoc = @p7)"
         dttMmclz = OpenRecordset(strSQL, strDitta, strCodart, nFase, lCommeca, strTipork, nAnno, strSerie, lNumdoc)
         Return True
@@ -78,7 +78,7 @@ Public Class CLDVEBOLL
     End Function
 
     Public Overridable Function AggMovcla7(ByVal strDitta As String, ByVal strTipork As String, ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal strCodart As String, ByVal lCommeca As Integer, ByVal strDatdoc As String, ByVal bPerCommessa As Boolean, ByVal bNew As Boolean, ByRef dttMmclFasez As DataTable, ByVal bFiltroCliente As Boolean, ByVal lConto As Integer) As Boolean
-        ' The subcontracting loads of component strCodart (causale of subcontracting "C" and type
+        ' The subcontracting loads of component strCodart (warehouse of type "C", causale of type
         ' "C") dated up to strDatdoc, of job order lCommeca when bPerCommessa and of account lConto
         ' when bFiltroCliente, oldest first, keyed as links (mc_in...), with what is still free on
         ' each (QuantCar): as AggMovcla3.
@@ -88,9 +88,9 @@ Public Class CLDVEBOLL
                                " CAST(mm_quant + (SELECT TOTAL(mc_inquant * mc_carscar) FROM movcla WHERE movcla.codditt = movmag.codditt" &
                                " AND mc_intipo = mm_tipork AND mc_inanno = mm_anno AND mc_inserie = mm_serie AND mc_innum = mm_numdoc AND mc_inriga = mm_riga" &
                                strEscludi & ") AS REAL) AS QuantCar" &
-                               " FROM movmag INNER JOIN tabcaum ON tb_codcaum = mm_causale INNER JOIN testmag ON testmag.codditt = movmag.codditt" &
+                               " FROM movmag INNER JOIN tabcaum ON tb_codcaum = mm_causale INNER JOIN tabmaga ON tb_codmaga = mm_magaz INNER JOIN testmag ON testmag.codditt = movmag.codditt" &
                                " AND tm_tipork = mm_tipork AND tm_anno = mm_anno AND tm_serie = mm_serie AND tm_numdoc = mm_numdoc" &
-                               " WHERE movmag.codditt = @p0 AND mm_codart = @p5 AND tb_flclavo = 'C' AND tb_tipcaum = 'C' AND date(tm_datdoc) <= date(@p6)"
+                               " WHERE movmag.codditt = @p0 AND mm_codart = @p5 AND tabmaga.tb_flclavo = 'C' AND tb_tipcaum = 'C' AND date(tm_datdoc) <= date(@p6)"
         If bPerCommessa Then strSQL &= " AND mm_commeca = @p7"
         If bFiltroCliente Then strSQL &= " AND tm_conto = @p8"
         dttMmclFasez = OpenRecordset(strSQL & " ORDER BY tm_datdoc, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga",

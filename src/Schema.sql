@@ -682,7 +682,6 @@ CREATE TABLE tabcaum (
     tb_causec INTEGER DEFAULT 0,
     tb_codcacadd INTEGER DEFAULT 0,
     tb_codcacalv INTEGER DEFAULT 0,
-    tb_flclavo TEXT DEFAULT ' ',
     tb_esist INTEGER DEFAULT 0,
     tb_carfor INTEGER DEFAULT 0,
     tb_carpro INTEGER DEFAULT 0,

@@ -3,7 +3,8 @@ Imports SytaVan
 ''' <summary>
 ''' A warehouse emptied into a transfer (ScaricaMagaz), the instalments opened for editing
 ''' (ApriScadenze), the production load made from an issued document (GetMovmagPerAutoCarprod,
-''' CreaCarprodDaDocEmesso) and a saved invoice posted to accounting (option CallPnfa).
+''' CreaCarprodDaDocEmesso), phase-managed returns of worked goods linked to the customer's loads
+''' (AggMovcla) and a saved invoice posted to accounting (option CallPnfa).
 ''' </summary>
 Public Class ScaricoPnfaTests
 
@@ -154,6 +155,49 @@ Public Class ScaricoPnfaTests
 
             Assert.Equal({"A2"}, dttMM.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("mm_codart"))).ToArray())
             Assert.Equal(2D, CDec(dttMM.Rows(0)("mm_quant")))
+        End Using
+    End Sub
+
+    ''' <summary>A new return B of dQuant x A1, phase 1, job order 5, to others' goods in warehouse 1 with causale 31 (type 'E'), saved.</summary>
+    Private Shared Sub SalvaResoAFase(ByVal db As TestDb, ByVal dQuant As Decimal)
+        Dim oCleBoll As CLEVEBOLL = NuovoDoc(db, "B")
+        With oCleBoll.dttET.Rows(0)
+            .Item("et_conto") = 1001 : .Item("et_causale") = 31 : .Item("et_magaz") = 1 : .Item("et_tipobf") = 1
+        End With
+        oCleBoll.AggiungiRigaCorpo(False, "A1", 1, dQuant, 0, 0)
+        oCleBoll.dttEC.Rows(0)("ec_commeca") = 5
+        Assert.True(oCleBoll.RecordSalva(0, False))
+        Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+    End Sub
+
+    <Fact>
+    Public Sub ResoAFaseInMagazzinoMerceAltrui_CollegatoAlCaricoDelCliente_IlSecondoSaQuantoGiaReso()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            ' Warehouse 1 holds others' goods; A1 is made by phases from 2 x A2 each.
+            db.Esegui("UPDATE tabmaga SET tb_flclavo = 'C' WHERE tb_codmaga = 1")
+            db.Esegui("UPDATE artico SET ar_gesfasi = 'S', ar_gescomm = 'S' WHERE ar_codart = 'A1'")
+            db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (30, 'Carico c/lavoro', 'C', 1), (31, 'Reso lavorato', 'E', -1)")
+            ' Production load T/1: 8 x A1 phase 1 of job order 5, made from 16 x A2 (U/1 row 1).
+            Movimento(db, 1, "A1", 2, 1, 8)
+            db.Esegui("UPDATE movmag SET mm_fase = 1, mm_commeca = 5")
+            db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant, mm_prriga)" &
+                      " VALUES (@p0, 'U', @p1, ' ', 1, 1, 'A2', 2, 20, 16, 1)", DITTA, ANNO)
+            ' The customer's load M/3 of 20 x A2 into warehouse 1.
+            db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_datdoc, tm_magaz, tm_causale) VALUES (@p0, 'M', @p1, ' ', 3, 1001, @p2, 1, 30)", DITTA, ANNO, New Date(ANNO, 2, 1))
+            db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant) VALUES (@p0, 'M', @p1, ' ', 3, 1, 'A2', 1, 30, 20)", DITTA, ANNO)
+
+            SalvaResoAFase(db, 3)
+
+            Assert.DoesNotContain(db.Messaggi, Function(m) m.Contains("non ci sono sufficienti carichi"))
+            ' 3 x A1 took 6 x A2 of the customer's load.
+            Assert.Equal("M3 1 A2 6 B1 1 A1 3", CStr(db.Valore("SELECT GROUP_CONCAT(mc_intipo || mc_innum || ' ' || mc_inriga || ' ' || mc_incodart || ' ' || CAST(mc_inquant AS TEXT) || ' ' ||" &
+                                                               " mc_outipo || mc_ounum || ' ' || mc_ouriga || ' ' || mc_oucodart || ' ' || CAST(mc_ouquant AS TEXT), ' | ') FROM movcla")))
+
+            ' 6 more of the 8 loaded: 3 were already given back.
+            SalvaResoAFase(db, 6)
+
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("non ci sono sufficienti carichi di produzione") AndAlso m.Contains("quantità già resa 3"))
         End Using
     End Sub
 
