@@ -3,7 +3,8 @@ Imports SytaVan
 ''' <summary>
 ''' A warehouse emptied into a transfer (ScaricaMagaz), the instalments opened for editing
 ''' (ApriScadenze), the production load made from an issued document (GetMovmagPerAutoCarprod,
-''' CreaCarprodDaDocEmesso), phase-managed returns of worked goods linked to the customer's loads
+''' CreaCarprodDaDocEmesso) and the references of its components,
+''' phase-managed returns of worked goods linked to the customer's loads
 ''' (AggMovcla) and a saved invoice posted to accounting (option CallPnfa).
 ''' </summary>
 Public Class ScaricoPnfaTests
