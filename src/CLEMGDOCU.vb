@@ -1963,7 +1963,7 @@ Public Class CLEMGDOCU
     ''' </summary>
     Public Overridable Function ApriSaldiClav(ByVal dtrTesta As DataRow, ByVal strCodart As String, ByVal nFase As Integer, ByVal nMagaz As Integer, ByRef dttSaldi As DataTable, ByVal lCommeca As Integer, ByVal bChiediNumIT As Boolean, ByVal lNumIT As Integer) As Boolean
         Try
-            dttSaldi = SaldiClav(strCodart, nFase, nMagaz, NTSCInt(dtrTesta("et_conto")), lCommeca, If(bChiediNumIT, lNumIT, 0), "", "cl")
+            dttSaldi = SaldiClav(strCodart, nFase, nMagaz, NTSCInt(dtrTesta("et_conto")), lCommeca, If(bChiediNumIT, lNumIT, 0), False)
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -1977,7 +1977,7 @@ Public Class CLEMGDOCU
     ''' </summary>
     Public Overridable Function ApriSaldiClavProd(ByVal dtrTesta As DataRow, ByVal strCodart As String, ByVal nFase As Integer, ByVal nMagaz As Integer, ByRef dttSaldi As DataTable) As Boolean
         Try
-            dttSaldi = SaldiClav(strCodart, nFase, nMagaz, 0, 0, 0, "T", "cc")
+            dttSaldi = SaldiClav(strCodart, nFase, nMagaz, 0, 0, 0, True)
             Return True
         Catch ex As Exception
             If GestErrorCallThrow() Then Throw New NTSException(GestError(ex, Me, "", oApp.InfoError, "", False))
@@ -1985,9 +1985,10 @@ Public Class CLEMGDOCU
         End Try
     End Function
 
-    ''' <summary>The balances of ApriSaldiClav (strRif "cl") and ApriSaldiClavProd (strRif "cc", strTipork "T").</summary>
-    Private Function SaldiClav(ByVal strCodart As String, ByVal nFase As Integer, ByVal nMagaz As Integer, ByVal lConto As Integer, ByVal lCommeca As Integer, ByVal lNumdoc As Integer, ByVal strTipork As String, ByVal strRif As String) As DataTable
+    ''' <summary>The balances of ApriSaldiClav, or with bProduzione of ApriSaldiClavProd.</summary>
+    Private Function SaldiClav(ByVal strCodart As String, ByVal nFase As Integer, ByVal nMagaz As Integer, ByVal lConto As Integer, ByVal lCommeca As Integer, ByVal lNumdoc As Integer, ByVal bProduzione As Boolean) As DataTable
         Dim dttSaldi As DataTable
+        Dim strRif As String = If(bProduzione, "cc", "cl")
         dttSaldi = oCldDocu.OpenRecordset( _
             "SELECT m.mm_tipork AS mm_cltipo, m.mm_anno AS mm_clanno, m.mm_serie AS mm_clserie, m.mm_numdoc AS mm_clnum, m.mm_riga AS mm_clriga, t.tm_datdoc AS Datdoc," & _
             " CAST(m.mm_quant - IFNULL((SELECT SUM(s.mm_quant) FROM movmag s WHERE s.codditt = m.codditt AND s.mm_" & strRif & "tipo = m.mm_tipork AND s.mm_" & strRif & "anno = m.mm_anno" & _
@@ -1995,9 +1996,9 @@ Public Class CLEMGDOCU
             " FROM movmag m INNER JOIN testmag t ON t.codditt = m.codditt AND t.tm_tipork = m.mm_tipork AND t.tm_anno = m.mm_anno AND t.tm_serie = m.mm_serie AND t.tm_numdoc = m.mm_numdoc" & _
             " INNER JOIN tabcaum c ON c.tb_codcaum = m.mm_causale" & _
             " WHERE m.codditt = @p0 AND m.mm_codart = @p1 AND m.mm_fase = @p2 AND m.mm_magaz = @p3 AND c.tb_esist = 1" & _
-            " AND (@p4 = 0 OR t.tm_conto = @p4) AND (@p5 = 0 OR m.mm_commeca = @p5) AND (@p6 = 0 OR m.mm_numdoc = @p6) AND (@p7 = '' OR m.mm_tipork = @p7)" & _
+            " AND (@p4 = 0 OR t.tm_conto = @p4) AND (@p5 = 0 OR m.mm_commeca = @p5) AND (@p6 = 0 OR m.mm_numdoc = @p6)" & If(bProduzione, " AND m.mm_tipork = 'T'", "") & _
             " ORDER BY t.tm_datdoc, m.mm_anno, m.mm_numdoc, m.mm_riga", _
-            strDittaCorrente, strCodart, nFase, nMagaz, lConto, lCommeca, lNumdoc, strTipork)
+            strDittaCorrente, strCodart, nFase, nMagaz, lConto, lCommeca, lNumdoc)
         For Each dtrSaldo As DataRow In dttSaldi.Select("Saldo <= 0")
             dttSaldi.Rows.Remove(dtrSaldo)
         Next
