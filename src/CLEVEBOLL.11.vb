@@ -160,6 +160,7 @@ Partial Public Class CLEVEBOLL
                         If evnt.RetValue = "YES" Then
                             For xx_TestciMa = 0 To dttEC.Rows.Count - 1
                                 If bModPM Then
+                                    strModTestciMa = ""
                                     Select Case dttEC.Rows(xx_TestciMa)("xxo_testci").ToString
                                         Case " " : strModTestciMa = " "
                                         Case "A", "B" : strModTestciMa = "A"
