@@ -90,6 +90,7 @@ Partial Public Class CLEVEBOLL
                 For Each R In dttTemp.Rows
                     ' Each line reason other than 0 is looked up and held to the same rule as the
                     ' header.
+                    Dim strCausRiga As String = R("ec_causale").ToString
                     oCldDocu.ValCodiceDb(R("ec_causale").ToString, strDittaCorrente, "TABCAUM", "N", "", dttTabucamTesta, "", "", "")
                     If dttTabucamTesta.Rows.Count > 0 Then
                         R = dttTabucamTesta.Rows(0)
@@ -102,7 +103,7 @@ Partial Public Class CLEVEBOLL
                                    NTSCInt(R("tb_vscavar")) <> 0 Or NTSCInt(R("tb_vresfor")) <> 0 Or NTSCInt(R("tb_vgiaini")) <> 0 Or R("tb_ultcos").ToString = "S" Or _
                                    R("tb_ultpre").ToString = "S" Or R("tb_dtulcar").ToString = "S" Or R("tb_dtulsca").ToString = "S" Or _
                                    NTSCInt(R("tb_causec")) <> 0 Or NTSCInt(R("tb_valoriz")) <> 0 Or R("tb_testci").ToString <> " " Or NTSCInt(R("tb_vvaloriz")) <> 0 Then
-                            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128665619270156250, "Nelle fatture proforma la causale di magazzino deve essere 'NULLA', ovvero non deve aver impostato nessun flag. " & vbCrLf & "La causale '|" & dttET.Rows(0)("et_causale").ToString & "|' non soddisfa questi requisiti.")))
+                            ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128665619270156250, "Nelle fatture proforma la causale di magazzino deve essere 'NULLA', ovvero non deve aver impostato nessun flag. " & vbCrLf & "La causale '|" & strCausRiga & "|' non soddisfa questi requisiti.")))
                             Return False
                         End If
                         R = Nothing
