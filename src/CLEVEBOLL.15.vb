@@ -881,6 +881,7 @@ Partial Public Class CLEVEBOLL
 								dTot = stdut.NTSCDec(rRow.Item("tm_totdoc"))
 							End If
 
+							nSegnumOrig = 1
 							Select Case stdut.NTSCStr(rRow.Item("tm_tipork"))
 								Case "A" ' ordine clienti
 									nSegnumOrig = 1
@@ -936,6 +937,7 @@ Partial Public Class CLEVEBOLL
 						If bInseritoDaSelf = False Then
 							dTot = stdut.NTSCDec(Me.dttET.Rows(0).Item("et_totdoc"))
 
+							nSegnumOrig = 1
 							Select Case stdut.NTSCStr(Me.dttET.Rows(0).Item("et_tipork"))
 								Case "A" ' ordine clienti
 									nSegnumOrig = 1
