@@ -377,13 +377,19 @@ Partial Public Class CLEVEBOLL
 
                     ' ImportRow matches columns by name, so ec_magaz2 is renamed to ec_magaz
                     ' first; without it the second-warehouse quantities would be imported with an
-                    ' empty warehouse. The imported rows are not regrouped, so the same article,
-                    ' lot and warehouse can appear twice and each row is checked on its own.
+                    ' empty warehouse. The combined rows are then grouped again, so the same article,
+                    ' lot and warehouse is checked against its stock as a single total.
                     dtScarichiProduzione.Columns("ec_magaz2").ColumnName = "ec_magaz"
                     For iCount = 0 To dtScarichiProduzione.Rows.Count - 1
                         dtCarichiProduzione.ImportRow(dtScarichiProduzione.Rows(iCount))
                     Next
                     dtCarichiProduzione.AcceptChanges()
+
+                    Dim dtLottiUnificati As New DataTable
+                    If Not oGroup.NTSGroupBy(dtCarichiProduzione, dtLottiUnificati, "ec_codart, ec_fase, ec_magaz, xxo_lottox, ec_lotto, Sum(xx_quant) as xx_quant, Min(xx_riga) as xx_riga, Min(xx_rigascar) as xx_rigascar", "ec_lotto <> 0", "ec_codart, ec_fase, ec_magaz, xxo_lottox, ec_lotto") Then
+                        Return False
+                    End If
+                    dtCarichiProduzione = dtLottiUnificati
 
                 Else
 
