@@ -146,7 +146,7 @@ Partial Public Class CLEVEBOLL
                                 strFDarave = "D"
                             End If
                             If NTSCInt(e.Row("ec_pmtaskid")) <> 0 Then
-                                If strOldC <> NTSCStr(e.Row("xxo_darave")) Then
+                                If strFDarave <> NTSCStr(e.Row("xxo_darave")) Then
                                     '''''''''''''''''''''''''''''''''''''''''''''''''' 
                                     'mette il vecchio valore  e esce
                                     '''''''''''''''''''''''''''''''''''''''''''''''''' 
@@ -344,7 +344,7 @@ Partial Public Class CLEVEBOLL
     Public Overridable Function BeforeColUpdate_CORPO_ec_clanno(ByVal sender As Object, ByVal e As System.Data.DataColumnChangeEventArgs) As Boolean
         Try
             'Controllo anno
-            If NTSCInt(e.ProposedValue) <> 0 And NTSCInt(e.ProposedValue) < 1900 Then
+            If NTSCInt(e.ProposedValue) <> 0 And (NTSCInt(e.ProposedValue) < 1900 Or NTSCInt(e.ProposedValue) > 2099) Then
                 e.ProposedValue = 0
                 ThrowRemoteEvent(New NTSEventArgs(, Tr("Inserire un numero compreso tra 1900 e 2099 (oppure 0).")))
                 Return False
