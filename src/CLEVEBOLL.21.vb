@@ -68,7 +68,7 @@ Partial Public Class CLEVEBOLL
                 ' when the row just before it has the same order key. Only a 'C' row that opens
                 ' its group is reported, which means that order line has no 'S' row linked to this
                 ' load line.
-                aResultLavAss = dttECIMP.Select("ec_ornum > 0 AND ec_prriga = " & NTSCInt(rowRig("ec_riga")).ToString, "ec_oranno, ec_orserie, ec_ornum, ec_orriga, ec_salcon DESC")
+                aResultLavAss = dttECIMP.Select("ec_ornum > 0 AND ec_prriga = " & NTSCInt(rowRig("ec_riga")).ToString, "ec_ortipo, ec_oranno, ec_orserie, ec_ornum, ec_orriga, ec_salcon DESC")
                 If aResultLavAss.Length > 0 Then
                     For i = 0 To aResultLavAss.Length - 1
                         If aResultLavAss(i)("ec_salcon").ToString = "C" Then
