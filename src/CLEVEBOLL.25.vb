@@ -359,7 +359,7 @@ Partial Public Class CLEVEBOLL
         Finally
             ' Empties the cached account rows once the check ends.
             dtblAnagca.Clear()
-            dtblAnagca.Clear()
+            dtblAnagca_g.Clear()
         End Try
     End Function
 
