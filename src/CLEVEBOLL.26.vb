@@ -242,14 +242,14 @@ Inherits CLEMGDOCU
 
                     '''''''''PER IL MOMENTO BLOCCO SOLO SE IL CLIENTE LEGATO ALLA RIGA
                     'Richiedi cliente        N,S
-                    If (dttAnagca.Rows(0)("ac_richcli").ToString.ToUpper = "S" Or dttAnagca.Rows(0)("ac_richcli").ToString.ToUpper = "S") _
+                    If (dttAnagca.Rows(0)("ac_richcli").ToString.ToUpper = "S" Or dttCa.Rows(0)("ac_richcli").ToString.ToUpper = "S") _
                     And NTSCInt(dttET.Rows(0).Item("et_codcli")) = 0 Then
                         Me.ThrowRemoteEvent(New SOLNONEXEventArgs("", oApp.Tr(Me, 129271271822451172, "ATTENZIONE. la gestione della 'contabilità analitica duplice contabile' richiede l'indicazione del cliente di CA in testata documento (il dato è richiesto dalla contropartita di CA indicata sulla riga |" & RowsCa1(lngNrec).Item("lce_riga").ToString & "|.")))
                         Return False
                     End If
 
                     'Richiedi stabilimento	    N,S
-                    If (dttAnagca.Rows(0)("ac_richstab").ToString.ToUpper = "S" Or dttAnagca.Rows(0)("ac_richstab").ToString.ToUpper = "S") Then
+                    If (dttAnagca.Rows(0)("ac_richstab").ToString.ToUpper = "S" Or dttCa.Rows(0)("ac_richstab").ToString.ToUpper = "S") Then
                         ' The warehouse of the load row must exist in TABMAGA. A tb_codstab of "0"
                         ' means no plant is set for it.
                         If dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & NTSCInt(dttComm(0).Item("ec_magaz")).ToString)(0).Item("tb_codstab").ToString = "0" Then
