@@ -124,6 +124,7 @@ Partial Public Class CLEVEBOLL
                         sMsg = oApp.Tr(Me, 129276530294372344, "è indicato un incasso/pagamento")
                         nValore = NTSCDec(dttET.Rows(0).Item("et_pagato"))
                         Call oCldBoll.ValCodiceDb(NTSCInt(dttET.Rows(0).Item("et_codpaga")).ToString, strDittaCorrente, "TABPAGA", "N", "", dttTModPag, "", "", "")
+                        nCodCont = 0
                         ' The payment method's own account takes precedence. The company-wide cash
                         ' offset is used only when that account resolves to 0.
                         If dttTModPag.Rows.Count > 0 Then
@@ -162,6 +163,7 @@ Partial Public Class CLEVEBOLL
                         sMsg = oApp.Tr(Me, 129717926942540762, "è indicato un incasso/pagamento")
                         nValore = NTSCDec(dttET.Rows(0).Item("et_pagato2"))
                         Call oCldBoll.ValCodiceDb(NTSCInt(dttET.Rows(0).Item("et_codpaga2")).ToString, strDittaCorrente, "TABPAGA", "N", "", dttTModPag, "", "", "")
+                        nCodCont = 0
                         If dttTModPag.Rows.Count > 0 Then
                             nCodCont = CoveAggControp(NTSCInt(dttTModPag.Rows(0).Item("tb_concassp")))
                         End If
@@ -250,6 +252,7 @@ Partial Public Class CLEVEBOLL
                                                     "|, non è stato indicato il conto di 'giro' da utilizzare")))
                                             Return False
                                         Else
+                                            dttTabcauc = New DataTable
                                             Call oCldBoll.ValCodiceDb(nConove.ToString, strDittaCorrente, "ANAGCA", "N", "", dttTabcauc, "", "", "")
 
                                         End If
@@ -376,7 +379,7 @@ Partial Public Class CLEVEBOLL
                                          dttTabcauc.Rows(0).Item("ac_richcfam").ToString.ToUpper <> "N")) Or _
                                        (NTSCInt(dttET.Rows(0).Item("et_coddivi")) <> 0 And (dtTabCO.Rows(0).Item("ac_richdivi").ToString.ToUpper <> "N" Or _
                                          dttTabcauc.Rows(0).Item("ac_richdivi").ToString.ToUpper <> "N")) Or _
-                                       (NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & NTSCInt(dttET.Rows(0).Item("et_magaz")).ToString)(0).Item("tb_codstab")) <> 0 And (dtTabCO.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N" Or _
+                                       (NTSCInt(dttET.Rows(0).Item("et_magaz")) <> 0 AndAlso NTSCInt(dsTabmaga.Tables("TABMAGA").Select("tb_codmaga = " & NTSCInt(dttET.Rows(0).Item("et_magaz")).ToString)(0).Item("tb_codstab")) <> 0 And (dtTabCO.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N" Or _
                                          dttTabcauc.Rows(0).Item("ac_richstab").ToString.ToUpper <> "N")) Or _
                                        (NTSCInt(dttET.Rows(0).Item("et_codcli")) <> 0 And (dtTabCO.Rows(0).Item("ac_richcli").ToString.ToUpper <> "N" Or _
                                          dttTabcauc.Rows(0).Item("ac_richcli").ToString.ToUpper <> "N")) Then
