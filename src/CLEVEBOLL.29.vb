@@ -129,7 +129,7 @@ Partial Public Class CLEVEBOLL
             ' Note lines are skipped when strTipork is "W".
             If strTipork <> "W" Then
                 'Aggiorno le quantità e le colli ancora da evadere e non ancora impegnate
-                aryRow = dttIn.Select("ec_npsalcon = 'C' AND ec_npnum > 0 AND ec_npqtadis > 0")
+                aryRow = dttIn.Select("ec_npsalcon = 'C' AND ec_npnum > 0 AND (ec_npqtadis > 0 or ec_quant > 0)")
                 For intREC = 0 To aryRow.Length - 1
 
                     If NTSCDec(aryRow(intREC)("ec_npqtadis")) <> 0 Then
