@@ -139,6 +139,7 @@ Partial Public Class CLEVEBOLL
 
                 ' Seleziona i movimenti di produzione per il documento a riferimento
                 '
+                dttMOVCLAFASE_.Clear()
                 If Not oCldBoll.AggMovcla1(strDittaCorrente, _
                                           drwX.Item("TipoT").ToString, _
                                           NTSCInt(drwX.Item("AnnoT")), _
@@ -347,7 +348,7 @@ Partial Public Class CLEVEBOLL
 
                             ' A receipt with nothing left is skipped, and the loop moves on to the
                             ' next one.
-                            If dblQtaTotMagaz <= 0 Then
+                            If dblQtaTotMagaz <= 0 Or dbl_QuantNoBoll <= 0 Then
                             Else
 
                                 ' Availability can never exceed what is still free on the receipt
