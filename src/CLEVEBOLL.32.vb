@@ -107,7 +107,7 @@ Partial Public Class CLEVEBOLL
 
             '...... verifica su opzioni generali registro ("OPZIONI", ".", ".", "GestPVR", "0", " ", "0")
             Dim bNoRick As Boolean
-            ' When this option is set, the document is refused before it is opened.
+            ' When this option is set, a document whose type is not exempt is refused before it is opened.
             bNoRick = oCldBoll.GetSettingBus("OPZIONI", ".", ".", "GestPVR", "0", " ", "0")
 
             '...... provo a pescare la data di inizio esercizio
@@ -144,7 +144,7 @@ Partial Public Class CLEVEBOLL
                     k = False
             End Select
 
-            If bNoRick Then
+            If bNoRick And Not k Then
                 strMsgVeri = oApp.Tr(Me, 129381092887850363, _
                          "E' stata indicata l'opzione globale di registro 'GestPVR'." & vbCrLf & _
                          "    Non è possibile effettuare il ricalcolo del documento di tipo '|" & sFlagMG & "|'" & vbCrLf & _
