@@ -261,11 +261,11 @@ Partial Public Class CLEVEBOLL
                         "|' numero |" & drTestaChecked.Item("tm_numdoc").ToString & "|, differiscono dal documento corrente:" & vbNewLine & vbNewLine)
                     sMsg = ""
                     'Confronto le testate!
-                    If CLN__STD.NTSCInt(drTestaChecked.Item("tm_scont1")) <> CLN__STD.NTSCInt(Me.dttET.Rows(0).Item("et_scont1")) Then
-                        sMsg &= Me.oApp.Tr(Me, 128734889140257839, "- Sconto 1 di testata |" & CLN__STD.NTSCInt(drTestaChecked.Item("tm_scont1")).ToString(oApp.FormatSconti) & "%|" & vbNewLine)
+                    If CLN__STD.NTSCDec(drTestaChecked.Item("tm_scont1")) <> CLN__STD.NTSCDec(Me.dttET.Rows(0).Item("et_scont1")) Then
+                        sMsg &= Me.oApp.Tr(Me, 128734889140257839, "- Sconto 1 di testata |" & CLN__STD.NTSCDec(drTestaChecked.Item("tm_scont1")).ToString(oApp.FormatSconti) & "%|" & vbNewLine)
                     End If
-                    If CLN__STD.NTSCInt(drTestaChecked.Item("tm_scont2")) <> CLN__STD.NTSCInt(Me.dttET.Rows(0).Item("et_scont2")) Then
-                        sMsg &= Me.oApp.Tr(Me, 128734889207025839, "- Sconto 2 di testata |" & CLN__STD.NTSCInt(drTestaChecked.Item("tm_scont2")).ToString((oApp.FormatSconti)) & "%|" & vbNewLine)
+                    If CLN__STD.NTSCDec(drTestaChecked.Item("tm_scont2")) <> CLN__STD.NTSCDec(Me.dttET.Rows(0).Item("et_scont2")) Then
+                        sMsg &= Me.oApp.Tr(Me, 128734889207025839, "- Sconto 2 di testata |" & CLN__STD.NTSCDec(drTestaChecked.Item("tm_scont2")).ToString((oApp.FormatSconti)) & "%|" & vbNewLine)
                     End If
                     ' A document with no payment code silently takes the note's code. A note with
                     ' no code never raises a warning.
