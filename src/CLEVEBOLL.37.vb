@@ -190,10 +190,10 @@ Partial Public Class CLEVEBOLL
             dtrCorpo.Item("ec_prov1percdiff") = dtrMovprb("mm_prov1percdiff")
             dtrCorpo.Item("ec_prov2percdiff") = dtrMovprb("mm_prov2percdiff")
 
-            ' Commissions are copied only when recalculation is on, the header type is not T, and
-            ' the row already has a nonzero ec_provv or ec_provv2. In every other case the
-            ' existing values stay.
-            If nRicalcProvvNota = 0 OrElse dttET.Rows(0).Item("et_tipork").ToString = "T" OrElse (NTSCDec(dtrCorpo.Item("ec_provv")) = 0 AndAlso NTSCDec(dtrCorpo.Item("ec_provv2")) = 0) Then
+            ' Commissions are copied unless recalculation is on, the header type is not T, and
+            ' the row already has a nonzero ec_provv or ec_provv2. In that case the existing
+            ' values stay.
+            If nRicalcProvvNota <> 0 AndAlso dttET.Rows(0).Item("et_tipork").ToString <> "T" AndAlso (NTSCDec(dtrCorpo.Item("ec_provv")) <> 0 OrElse NTSCDec(dtrCorpo.Item("ec_provv2")) <> 0) Then
 
             Else
 
