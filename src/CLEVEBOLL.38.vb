@@ -112,7 +112,7 @@ ProssimaMatricola:
 		Try
 
 			If bModTCO And Not bDocumentoU Then
-				If dtrMovprbTc.Length > 0 Then
+				If dtrMovprbTc Is Nothing OrElse dtrMovprbTc.Length > 0 Then
 					bAddedTc = True
 					With dttECTC.Rows(dttECTC.Rows.Count - 1)
 
