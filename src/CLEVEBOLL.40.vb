@@ -16,7 +16,7 @@ Partial Public Class CLEVEBOLL
         Dim bRigaAggiunta As Boolean = False
         Dim bScaricoLavFasi As Boolean = False
         Dim bQtaInEccesso As Boolean = False
-        Dim bConsMultiEvasRigheOrdNoteOld As Boolean = False
+        Dim bConsMultiEvasRigheOrdNoteOld As Boolean = bConsMultiEvasRigheOrdNote
         Dim bScaricoCLavAttivo As Boolean = False
         Dim bScaricoCLavRiga As Boolean = False
         Dim bStessoOrdine As Boolean = False
@@ -539,7 +539,7 @@ Partial Public Class CLEVEBOLL
                                     strMsg = strMsg & oApp.Tr(Me, 128700021577500000, "- Codice commessa |" & NTSCInt(!td_commeca).ToString & "|" & vbCrLf)
                                 End If
                                 If NTSCStr(!td_subcommeca) <> NTSCStr(dttET.Rows(0)!et_subcommeca) Then
-                                    strMsg = strMsg & oApp.Tr(Me, 128700021911875000, "- Codice sub-commessa |" & NTSCInt(!td_subcommeca).ToString & "|" & vbCrLf)
+                                    strMsg = strMsg & oApp.Tr(Me, 128700021911875000, "- Codice sub-commessa |" & NTSCStr(!td_subcommeca) & "|" & vbCrLf)
                                 End If
                             End If
                             ' With -1 or 1 the destination is not compared, because it is
