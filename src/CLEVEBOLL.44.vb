@@ -44,6 +44,7 @@ Partial Public Class CLEVEBOLL
         Dim sFlevas As String = "C"
 
         Dim sErrore As String = "", dQuanTemp As Decimal
+        Dim nRigheIniz As Integer = 0
         NoInsRigaTempEvas = False
 
         Try
@@ -51,6 +52,7 @@ Partial Public Class CLEVEBOLL
             ' This working copy is used up as lavorato rows are settled. Whatever is left goes on
             ' the order-phase row below.
             dQuaDaEvaApp = dQuaDaEva
+            nRigheIniz = dttLAVCENT.Rows.Count
 
             dtrHT = dtrCorpT
             ' Only non-subcontractor phases settle existing lavorato rows first. Subcontractor
@@ -141,12 +143,12 @@ Partial Public Class CLEVEBOLL
                                     "' AND lce_ornum = " & dtrAt("at_numord").ToString & _
                                     " AND lce_orriga = " & dtrAt("at_riga").ToString & _
                                     " AND lce_orfase = " & dtrAt("at_fase").ToString & _
-                                    " AND lce_gtipork = '" & .Item("lce_tipork").ToString & _
+                                    " AND lce_gtipork = 'G" & _
                                     "' AND lce_ganno = " & .Item("lce_anno").ToString & _
                                     " AND lce_gserie = '" & .Item("lce_serie").ToString & _
                                     "' AND lce_gnumdoc = " & .Item("lce_numdoc").ToString & _
                                     " AND lce_griga = " & .Item("lce_riga").ToString & _
-                                    " AND lce_grigaa = " & .Item("lce_grigaa").ToString).Length > 0) Then
+                                    " AND lce_grigaa = " & .Item("lce_rigaa").ToString).Length > 0) Then
                             Return False
 
                         End If
@@ -416,9 +418,13 @@ Partial Public Class CLEVEBOLL
             NoInsRigaTempEvas = False
             Return True
         Catch ex As Exception
-            ' A row still in the Added state is removed outright by Delete. The AcceptChanges in
+            ' Rows still in the Added state are removed outright by Delete. The AcceptChanges in
             ' Finally then commits what remains.
-            If NoInsRigaTempEvas Then dttLAVCENT.Rows(dttLAVCENT.Rows.Count - 1).Delete()
+            If NoInsRigaTempEvas Then
+                For i As Integer = dttLAVCENT.Rows.Count - 1 To nRigheIniz Step -1
+                    dttLAVCENT.Rows(i).Delete()
+                Next
+            End If
             If GestErrorCallThrow() Then
                 Throw (New NTSException(GestError(ex, Me, , oApp.InfoError)))
             Else
