@@ -88,7 +88,7 @@ Partial Public Class CLEVEBOLL
             rows(0)("ec_scont5") = nScont5
             rows(0)("ec_scont6") = nScont6
           End If
-          If Not IntegraPrz Then
+          If Not RicalcolaProvv Then
             rows(0)("ec_provv") = nProvv
             rows(0)("ec_provv2") = nProvv2
           End If
