@@ -185,6 +185,7 @@ Partial Public Class CLEVEBOLL
                             ' difference and the line is not added.
                             If strCampiDiversi <> "" Then
                                 Me.ThrowRemoteEvent(New NTSEventArgs("", strErr & strCampiDiversi & vbNewLine & oApp.Tr(Me, 130471243884036946, "La riga non verra acquisita")))
+                                strCampiDiversi = ""
                                 GoTo SaltaRiga
                             End If
                             strCampiDiversi = ""
