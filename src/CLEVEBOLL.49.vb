@@ -336,7 +336,7 @@ Partial Public Class CLEVEBOLL
                 Me.ThrowRemoteEvent(New NTSEventArgs("", GestError(ex, Me, , oApp.InfoError)))
             End If
         Finally
-            dttStampa.Clear()
+            If dttStampa IsNot Nothing Then dttStampa.Clear()
         End Try
 
     End Function
