@@ -146,8 +146,8 @@ Partial Public Class CLEVEBOLL
                                                 " AND mm_cvriga = " & CLN__STD.NTSCInt(RowBCO.Item("ec_cvriga")))
 
                             ' For example, 10 still on approval minus 4 already in the document
-                            ' leaves 6. A line of 10 leaves 0 and the row is dropped. Only an
-                            ' exact 0 drops the row, so a negative remainder stays.
+                            ' leaves 6. A line of 10 leaves 0 and the row is dropped. A
+                            ' negative remainder drops the row too.
                             If RowSaldoCVSel.Length > 0 Then
                                 RowSaldoCVSel(0).Item("mm_qtares") = CLN__STD.NTSCDec(RowSaldoCVSel(0).Item("mm_qtares")) - _
                                                                      CLN__STD.NTSCDec(RowBCO.Item("ec_quant"))
@@ -170,7 +170,7 @@ Partial Public Class CLEVEBOLL
                                 '--------------------------------------------------
                                 '--- Cancella righe dove non c'è più nulla da scaricare
                                 '--------------------------------------------------
-                                If CLN__STD.NTSCDec(RowSaldoCVSel(0).Item("mm_qtares")) = 0 Then
+                                If CLN__STD.NTSCDec(RowSaldoCVSel(0).Item("mm_qtares")) <= 0 Then
                                     RowSaldoCVSel(0).Delete()
                                 End If
                             End If
