@@ -315,13 +315,16 @@ Partial Public Class CLEVEBOLL
                                 ' document is locked.
                                 If ArrayPick(0).ToUpper = (CType(oCleComm, CLELBMENU).GetPikDir().TrimEnd("\"c) & "\PIK" & NTSCInt(.Item("et_idpick")).ToString("000000000") & ".PIK").ToUpper Then
                                     strFileScadenze = New System.IO.StreamReader(ArrayPick(0))
-                                    Do Until strFileScadenze.EndOfStream
-                                        strRigheProc = strFileScadenze.ReadLine()
-                                        If strRigheProc.Substring(0, 1) = "1" Then
-                                            nNotePick += 1
-                                        End If
-                                    Loop
-                                    strFileScadenze.Close()
+                                    Try
+                                        Do Until strFileScadenze.EndOfStream
+                                            strRigheProc = strFileScadenze.ReadLine()
+                                            If strRigheProc.StartsWith("1", StringComparison.Ordinal) Then
+                                                nNotePick += 1
+                                            End If
+                                        Loop
+                                    Finally
+                                        strFileScadenze.Close()
+                                    End Try
                                     ' Lines starting with "1" are counted. Zero or one such line
                                     ' leaves the document editable, two or more lock it.
                                     If nNotePick > 1 Then
