@@ -170,7 +170,7 @@ Partial Public Class CLEVEBOLL
 
                         For Each drCorpoTC In Me.dttECTC.Select("ec_riga = " & CLN__STD.NTSCInt(drCorpo("ec_riga")))
                             Me.dsNewDocArt62.Tables("CORPOTC").Rows.Add(drCorpoTC.ItemArray)
-                            Me.dttECTC.AcceptChanges()
+                            drCorpoTC.Delete()
                         Next
 
                     End If
@@ -361,7 +361,7 @@ Partial Public Class CLEVEBOLL
             Me.CambiaFormaDiPagamento(True)
 
 
-            Me.lDeteriorNumDoc = CLN__STD.NTSCInt(dttET.Rows(0)("et_numdoc"))
+            Me.lDeteriorNumDoc = nNumDoc
 
             Return Me.SalvaDocumento("N")
 
