@@ -52,7 +52,8 @@ Partial Public Class CLEVEBOLL
                     ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128523167576927500, "Un documento in esenzione non può essere di tipo IVA inclusa (scorporo). Il flag 'scorporo' verrà deselezionato.")))
                 End If
                 dttET.Rows(0).Item("et_scorpo") = "N"
-            ElseIf NTSCInt(dttET.Rows(0).Item("et_valuta")) <> 0 And NTSCDec(dttET.Rows(0).Item("et_cambio")) = 0 Then
+            End If
+            If NTSCInt(dttET.Rows(0).Item("et_valuta")) <> 0 And NTSCDec(dttET.Rows(0).Item("et_cambio")) = 0 Then
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 128523168912287500, "Il cambio deve essere diverso da 0 quando è indicata la valuta")))
                 OkTestata = False
                 Exit Try
