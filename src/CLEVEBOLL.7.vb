@@ -55,7 +55,7 @@ Partial Public Class CLEVEBOLL
             ' uscendo dalla conversione valuta va buttato via.
             If dttETC.Rows.Count > 1 Then
                 For I = 0 To dttETC.Rows.Count - 2
-                    dttETC.Rows(0).Delete()
+                    dttETC.Rows(I).Delete()
                 Next
                 ' Commits the deletions, so the discarded rows are not left as pending deletes.
                 dsShared.Tables("TESTAC").AcceptChanges()
