@@ -225,7 +225,7 @@ Partial Public Class CLEVEBOLL
             ' The pro-forma balance pass is skipped for type "W".
             If strTipoDoc <> "W" Then
 
-                mRowR = cDoc.Select("ec_ornum <> 0 AND ec_npsalcon = 'S'")
+                mRowR = cDoc.Select("ec_npnum <> 0 AND ec_npsalcon = 'S'")
                 For r As Integer = 0 To mRowR.Length - 1
                     mRowW = cDoc.Select("ec_nptipo = " & CLN__STD.CStrSQL(mRowR(r).Item("ec_nptipo")) & " AND " & _
                             "ec_npanno = " & mRowR(r).Item("ec_npanno").ToString() & " AND " & _
@@ -262,7 +262,7 @@ Partial Public Class CLEVEBOLL
                             "lce_ornum = " & mRowT(r).Item("lce_ornum").ToString() & " AND " & _
                             "lce_orriga = " & mRowT(r).Item("lce_orriga").ToString() & " AND " & _
                             "lce_orfase = " & mRowT(r).Item("lce_orfase").ToString() & " AND " & _
-                            "lce_flevas = 'S'", "lce_orriga DESC, lce_orfase")
+                            "lce_flevas = 'S'", "lce_riga DESC, lce_rigaa DESC")
                     ' Staccheremo di qui a breve seguendo il loop lavoro per lavoro in modo tale che se ci sono 
                     ' fasi o lavori successivi in stato S venga staccato anche quello per la fattura successiva.
                     For i As Integer = 1 To mRowW.Length - 1
