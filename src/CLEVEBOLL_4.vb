@@ -46,7 +46,9 @@ Partial Public Class CLEVEBOLL
       ' Set only while the component lines are written.
       bInImportConai = True
       For nContaRdm = 0 To dttTmp.Rows.Count - 1
-        ScriviRigaConai(dttTmp.Rows(nContaRdm), dtrEC)
+        If ScriviRigaConai(dttTmp.Rows(nContaRdm), dtrEC) = False Then
+          Return False
+        End If
       Next
       ' The component list is emptied before returning.
       dttTmp.Clear()
@@ -80,6 +82,7 @@ Partial Public Class CLEVEBOLL
     Dim dttAna1, dttAna2 As New DataTable
 
     Dim dPercForfScon As Decimal = 0
+    Dim dtrNuova As DataRow = Nothing
 
     Try
 
@@ -139,7 +142,8 @@ Partial Public Class CLEVEBOLL
       End If
 
       ' The row is added first and then filled through the last index.
-      dttMOVCONA.Rows.Add(dttMOVCONA.NewRow)
+      dtrNuova = dttMOVCONA.NewRow
+      dttMOVCONA.Rows.Add(dtrNuova)
       With dttMOVCONA.Rows(dttMOVCONA.Rows.Count - 1)
         .Item("codditt") = strDittaCorrente
         'riferimento al documento
@@ -172,7 +176,7 @@ Partial Public Class CLEVEBOLL
       dttAna1.Clear()
       Return True
     Catch ex As Exception
-      dttEC.Rows(dttEC.Rows.Count - 1).Delete()
+      If Not dtrNuova Is Nothing Then dtrNuova.Delete()
       If GestErrorCallThrow() Then
         Throw New NTSException(GestError(ex, Me))
       Else
@@ -388,11 +392,13 @@ Partial Public Class CLEVEBOLL
         oCldBoll.ClavGetTmDatdoc(strDittaCorrente, drRigaTmp("mm_cltipo").ToString, NTSCInt(drRigaTmp("mm_clanno")), drRigaTmp("mm_clserie").ToString, NTSCInt(drRigaTmp("mm_clnum")), dttTmp)
 
 
-        drRigaTmp("xx_riferim") = dttTmp.Rows(0)("tm_riferim")
-        drRigaTmp("xx_annpar") = dttTmp.Rows(0)("tm_annpar")
-        drRigaTmp("xx_alfpar") = dttTmp.Rows(0)("tm_alfpar")
-        drRigaTmp("xx_numpar") = dttTmp.Rows(0)("tm_numpar")
-        drRigaTmp("xx_datpar") = dttTmp.Rows(0)("tm_datpar")
+        If dttTmp.Rows.Count > 0 Then
+          drRigaTmp("xx_riferim") = dttTmp.Rows(0)("tm_riferim")
+          drRigaTmp("xx_annpar") = dttTmp.Rows(0)("tm_annpar")
+          drRigaTmp("xx_alfpar") = dttTmp.Rows(0)("tm_alfpar")
+          drRigaTmp("xx_numpar") = dttTmp.Rows(0)("tm_numpar")
+          drRigaTmp("xx_datpar") = dttTmp.Rows(0)("tm_datpar")
+        End If
 
         dttTmp.Clear()
 
