@@ -52,6 +52,7 @@ Partial Public Class CLEVEBOLL
                 If bRendiBloccantiAlertCLavoro Then
                     strMsgExtra = strMsgExtra & vbCrLf & vbCrLf & oApp.Tr(Me, 128734888552827839, "Impossibile procedere alla cancellazione.")
                     ThrowRemoteEvent(New NTSEventArgs("", strMsgExtra))
+                    Return False
                 Else
                     strMsgExtra = strMsgExtra & vbCrLf & vbCrLf & oApp.Tr(Me, 128661151011718750, "Procedere ugualmente alla cancellazione?")
                     objSegn = New NTSEventArgs("MSG_NOYES", strMsgExtra)
@@ -70,6 +71,7 @@ Partial Public Class CLEVEBOLL
                 If bRendiBloccantiAlertCLavoro Then
                     strMsgExtra = strMsgExtra & vbCrLf & vbCrLf & oApp.Tr(Me, 128734888616631839, "Impossibile procedere alla cancellazione.")
                     ThrowRemoteEvent(New NTSEventArgs("", strMsgExtra))
+                    Return False
                 Else
                     strMsgExtra = strMsgExtra & vbCrLf & vbCrLf & oApp.Tr(Me, 128734888694943839, "Procedere ugualmente alla cancellazione?")
                     objSegn = New NTSEventArgs("MSG_NOYES", strMsgExtra)
@@ -88,6 +90,7 @@ Partial Public Class CLEVEBOLL
                     If bRendiBloccantiAlertCLavoro Then
                         strMsgExtra = strMsgExtra & vbCrLf & vbCrLf & oApp.Tr(Me, 128661150871562500, "Impossibile procedere alla cancellazione.")
                         ThrowRemoteEvent(New NTSEventArgs("", strMsgExtra))
+                        Return False
                     Else
                         strMsgExtra = strMsgExtra & vbCrLf & vbCrLf & oApp.Tr(Me, 128734888713663839, "Procedere ugualmente alla cancellazione?")
                         objSegn = New NTSEventArgs("MSG_NOYES", strMsgExtra)
