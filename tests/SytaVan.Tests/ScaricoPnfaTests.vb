@@ -203,22 +203,27 @@ Public Class ScaricoPnfaTests
         Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
     End Sub
 
+    ''' <summary>Warehouse 1 holds others' goods; production load T/1 of 8 x A1 phase 1 of job order 5 (from 16 x A2); the customer's load M/3 of 20 x A2 into warehouse 1.</summary>
+    Private Shared Sub InserisciCaricoDelCliente(ByVal db As TestDb)
+        InserisciAnagrafiche(db)
+        ' A1 is made by phases from 2 x A2 each.
+        db.Esegui("UPDATE tabmaga SET tb_flclavo = 'C' WHERE tb_codmaga = 1")
+        db.Esegui("UPDATE artico SET ar_gesfasi = 'S', ar_gescomm = 'S' WHERE ar_codart = 'A1'")
+        db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (30, 'Carico c/lavoro', 'C', 1), (31, 'Reso lavorato', 'E', -1)")
+        ' Production load T/1: 8 x A1 phase 1 of job order 5, made from 16 x A2 (U/1 row 1).
+        Movimento(db, 1, "A1", 2, 1, 8)
+        db.Esegui("UPDATE movmag SET mm_fase = 1, mm_commeca = 5")
+        db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant, mm_prriga)" &
+                  " VALUES (@p0, 'U', @p1, ' ', 1, 1, 'A2', 2, 20, 16, 1)", DITTA, ANNO)
+        ' The customer's load M/3 of 20 x A2 into warehouse 1.
+        db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_datdoc, tm_magaz, tm_causale) VALUES (@p0, 'M', @p1, ' ', 3, 1001, @p2, 1, 30)", DITTA, ANNO, New Date(ANNO, 2, 1))
+        db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant) VALUES (@p0, 'M', @p1, ' ', 3, 1, 'A2', 1, 30, 20)", DITTA, ANNO)
+    End Sub
+
     <Fact>
     Public Sub ResoAFaseInMagazzinoMerceAltrui_CollegatoAlCaricoDelCliente_IlSecondoSaQuantoGiaReso()
         Using db As New TestDb
-            InserisciAnagrafiche(db)
-            ' Warehouse 1 holds others' goods; A1 is made by phases from 2 x A2 each.
-            db.Esegui("UPDATE tabmaga SET tb_flclavo = 'C' WHERE tb_codmaga = 1")
-            db.Esegui("UPDATE artico SET ar_gesfasi = 'S', ar_gescomm = 'S' WHERE ar_codart = 'A1'")
-            db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_tipcaum, tb_esist) VALUES (30, 'Carico c/lavoro', 'C', 1), (31, 'Reso lavorato', 'E', -1)")
-            ' Production load T/1: 8 x A1 phase 1 of job order 5, made from 16 x A2 (U/1 row 1).
-            Movimento(db, 1, "A1", 2, 1, 8)
-            db.Esegui("UPDATE movmag SET mm_fase = 1, mm_commeca = 5")
-            db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant, mm_prriga)" &
-                      " VALUES (@p0, 'U', @p1, ' ', 1, 1, 'A2', 2, 20, 16, 1)", DITTA, ANNO)
-            ' The customer's load M/3 of 20 x A2 into warehouse 1.
-            db.Esegui("INSERT INTO testmag (codditt, tm_tipork, tm_anno, tm_serie, tm_numdoc, tm_conto, tm_datdoc, tm_magaz, tm_causale) VALUES (@p0, 'M', @p1, ' ', 3, 1001, @p2, 1, 30)", DITTA, ANNO, New Date(ANNO, 2, 1))
-            db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_quant) VALUES (@p0, 'M', @p1, ' ', 3, 1, 'A2', 1, 30, 20)", DITTA, ANNO)
+            InserisciCaricoDelCliente(db)
 
             SalvaResoAFase(db, 3)
 
@@ -231,6 +236,23 @@ Public Class ScaricoPnfaTests
             SalvaResoAFase(db, 6)
 
             Assert.Contains(db.Messaggi, Function(m) m.Contains("non ci sono sufficienti carichi di produzione") AndAlso m.Contains("quantità già resa 3"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CaricoDelClienteUsatoDaUnReso_ConAlertBloccanti_CancellazioneRifiutata()
+        Using db As New TestDb
+            InserisciCaricoDelCliente(db)
+            SalvaResoAFase(db, 3)
+            db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_tipodoc, rg_valore) VALUES (@p0, 'Bsveboll', 'Opzioni', '.', 'RendiBloccantiAlertCLavoro', ' ', '-1')", DITTA)
+            db.oApp.Ditta = DITTA
+            Dim oCleBoll As CLEVEBOLL = db.Entita()
+            Assert.True(oCleBoll.ApriDoc(DITTA, False, "M", ANNO, " ", 3, New DataSet))
+
+            Assert.False(oCleBoll.SalvaDocumento("D"))
+
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("Impossibile procedere alla cancellazione."))
+            Assert.Equal(1, CInt(db.Valore("SELECT COUNT(*) FROM testmag WHERE tm_tipork = 'M' AND tm_numdoc = 3")))
         End Using
     End Sub
 
