@@ -137,6 +137,10 @@ Public Class AccontiTests
             InserisciDocumento(db, "F", 5, New Date(ANNO, 1, 15), 1, 50)
             ' A receipt for services does not go into an invoice for goods.
             InserisciDocumento(db, "F", 6, New Date(ANNO, 1, 16), 3, 70)
+            ' Behind the first, a receipt with another CUP is refused; the one after it still enters.
+            InserisciDocumento(db, "F", 7, New Date(ANNO, 1, 17), 1, 60)
+            db.Esegui("UPDATE testmag SET tm_cup = 'CUP2' WHERE tm_numdoc = 7")
+            InserisciDocumento(db, "F", 8, New Date(ANNO, 1, 18), 1, 80)
             Dim oCleBoll As CLEVEBOLL = NuovaFattura(db, "I", 1)
 
             ' The host's search: a row per receipt row, with its amount, VAT and counterpart.
@@ -145,9 +149,11 @@ Public Class AccontiTests
                 " 0.0 AS xx_valdainc, movmag.mm_codiva AS xx_codiva, movmag.mm_controp AS xx_ccontr_1" &
                 " FROM testmag INNER JOIN movmag ON movmag.codditt = testmag.codditt AND movmag.mm_tipork = testmag.tm_tipork" &
                 " AND movmag.mm_anno = testmag.tm_anno AND movmag.mm_serie = testmag.tm_serie AND movmag.mm_numdoc = testmag.tm_numdoc" &
-                " WHERE " & oCleBoll.GetWhereHlri())
-            Assert.Equal(1, dttRi.Rows.Count)
+                " WHERE " & oCleBoll.GetWhereHlri() & " ORDER BY testmag.tm_numdoc")
+            Assert.Equal(3, dttRi.Rows.Count)
             Assert.True(oCleBoll.ImportaRicevuteFiscali(dttRi))
+            Assert.Equal({"5", "8"}, oCleBoll.dttEC.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ec_prnum"))).ToArray())
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("CUP2"))
 
             Dim dtrRiga As DataRow = oCleBoll.dttEC.Rows(0)
             Assert.Equal("Riem. Ric. fisc. 5 del 15/01/2024", CStr(dtrRiga("ec_descr")))
