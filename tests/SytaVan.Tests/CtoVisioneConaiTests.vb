@@ -68,6 +68,11 @@ Public Class CtoVisioneConaiTests
             Assert.Equal("A1 4 5 1", $"{dtrRiga("ec_codart")} {CDec(dtrRiga("ec_quant")):0.##} {dtrRiga("ec_cvnum")} {dtrRiga("ec_cvriga")}")
             Assert.Equal({dPrezzo, dSconto}, {CDec(dtrRiga("ec_prezzo")), CDec(dtrRiga("ec_scont1"))})
             Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+            ' A line taking more than the 7 still on approval leaves no balance to list.
+            oCleBoll.dttEC.Rows(0)("ec_quant") = 8D
+            Dim dsAncora As New DataSet
+            Assert.True(oCleBoll.CreaSaldiCtoVisione(dsAncora))
+            Assert.Empty(dsAncora.Tables("SALDI").Rows)
         End Using
     End Sub
 
@@ -107,6 +112,7 @@ Public Class CtoVisioneConaiTests
             Assert.True(oCleBoll.SalvaDocumento("N"))
 
             Assert.Contains(db.Messaggi, Function(m) m.Contains("Spezzare il documento?"))
+            Assert.Equal(2, oCleBoll.lDeteriorNumDoc)
             Assert.Equal("1 A1 5|2 P1 6", CStr(db.Valore("SELECT group_concat(tm_numdoc || ' ' || mm_codart || ' ' || tm_codpaga, '|') FROM (SELECT tm_numdoc, mm_codart, tm_codpaga" &
                                                          " FROM testmag JOIN movmag ON mm_tipork = tm_tipork AND mm_numdoc = tm_numdoc ORDER BY tm_numdoc)")))
         End Using
