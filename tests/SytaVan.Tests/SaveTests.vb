@@ -22,10 +22,9 @@ Public Class SaveTests
         db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'A2', 'Articolo due', 'PZ', 22)", DITTA)
     End Sub
 
-    ''' <summary>A new note (strTipork) of 1 March for lConto with 2 x A1 at 10,00 and 3 x A2 at 5,00, saved; its number.</summary>
-    Private Shared Function SalvaNuovaNota(ByVal db As TestDb, ByVal oCleBoll As CLEVEBOLL, Optional ByVal strTipork As String = "B", Optional ByVal lConto As Integer = 1001) As Integer
-        Dim ds As New DataSet
-        Assert.True(oCleBoll.ApriDoc(DITTA, True, strTipork, ANNO, " ", 0, ds))
+    ''' <summary>A new note (strTipork) of 1 March for lConto, causale 1, warehouse 1, still without rows; its number.</summary>
+    Private Shared Function NuovaNota(ByVal oCleBoll As CLEVEBOLL, Optional ByVal strTipork As String = "B", Optional ByVal lConto As Integer = 1001) As Integer
+        Assert.True(oCleBoll.ApriDoc(DITTA, True, strTipork, ANNO, " ", 0, New DataSet))
         Dim lNumdoc As Integer = oCleBoll.LegNuma(strTipork, " ", ANNO)
         Assert.True(oCleBoll.NuovoDocumento(DITTA, strTipork, ANNO, " ", lNumdoc))
         oCleBoll.dttET.Rows(0)("et_datdoc") = New Date(ANNO, 3, 1)
@@ -33,6 +32,12 @@ Public Class SaveTests
         oCleBoll.dttET.Rows(0)("et_causale") = 1
         oCleBoll.dttET.Rows(0)("et_magaz") = 1
         oCleBoll.dttET.Rows(0)("et_tipobf") = 1
+        Return lNumdoc
+    End Function
+
+    ''' <summary>A new note (strTipork) of 1 March for lConto with 2 x A1 at 10,00 and 3 x A2 at 5,00, saved; its number.</summary>
+    Private Shared Function SalvaNuovaNota(ByVal db As TestDb, ByVal oCleBoll As CLEVEBOLL, Optional ByVal strTipork As String = "B", Optional ByVal lConto As Integer = 1001) As Integer
+        Dim lNumdoc As Integer = NuovaNota(oCleBoll, strTipork, lConto)
         oCleBoll.AggiungiRigaCorpo(False, "A1", 0, 2, 0, 10)
         oCleBoll.dttEC.Rows(oCleBoll.dttEC.Rows.Count - 1)("ec_controp") = 1
         Assert.True(oCleBoll.RecordSalva(oCleBoll.dttEC.Rows.Count - 1, False))
@@ -176,6 +181,55 @@ Public Class SaveTests
             Assert.Equal(New Object() {42.7D, 22, 35D, 7.7D, 2}, Nota(db, lNumdoc))
             Assert.Equal(New Object() {6.1D, 22, 5D, 1.1D, 1}, Nota(db, lNumdoc + 1))
             Assert.Equal(lNumdoc + 2, oPrima.LegNuma("B", " ", ANNO))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NuovaNotaEsenteIvaInclusaInValutaSenzaCambio_SalvataggioRifiutato()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            Dim oCleBoll As CLEVEBOLL = db.Entita()
+            NuovaNota(oCleBoll)
+            oCleBoll.dttET.Rows(0)("et_codese") = 8
+            oCleBoll.dttET.Rows(0)("et_scorpo") = "S"
+            oCleBoll.dttET.Rows(0)("et_valuta") = 2
+            oCleBoll.dttET.Rows(0)("et_cambio") = 0D
+
+            Assert.False(oCleBoll.SalvaDocumento("N"))
+
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("Il cambio deve essere diverso da 0 quando è indicata la valuta"))
+            Assert.Equal(0, CInt(db.Valore("SELECT COUNT(*) FROM testmag")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LottoScaricatoDaDueRigheSulloStessoMagazzino_OltreLaGiacenza_SalvataggioRifiutato()
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_valore) VALUES (@p0, 'Bsveboll', 'Opzioni', '.', 'CheckLottiInScarico', '-1')", DITTA)
+            db.Esegui("INSERT INTO tabcaum (tb_codcaum, tb_descaum, tb_esist, tb_causec) VALUES (2, 'Carico', 1, 0), (11, 'Scarico', -1, 0), (10, 'Trasferimento', 1, 11)")
+            db.Esegui("INSERT INTO tabmaga (tb_codmaga, tb_desmaga) VALUES (2, 'Filiale')")
+            ' Lot 7 of A1: 5 pieces in warehouse 1.
+            db.Esegui("INSERT INTO movmag (codditt, mm_tipork, mm_anno, mm_serie, mm_numdoc, mm_riga, mm_codart, mm_magaz, mm_causale, mm_lotto, mm_quant)" &
+                      " VALUES (@p0, 'T', @p1, ' ', 1, 1, 'A1', 1, 2, 7, 5)", DITTA, ANNO)
+            Dim oCleBoll As CLEVEBOLL = db.Entita()
+            NuovaNota(oCleBoll)
+            ' 3 sold from warehouse 1, 3 moved from warehouse 1 (the second one) to 2: 6 in all.
+            For Each nCausale As Integer In {1, 10}
+                oCleBoll.AggiungiRigaCorpo(False, "A1", 0, 3, 0, 10)
+                Dim dtrRiga As DataRow = oCleBoll.dttEC.Rows(oCleBoll.dttEC.Rows.Count - 1)
+                dtrRiga("ec_controp") = 1
+                dtrRiga("ec_causale") = nCausale
+                If nCausale = 10 Then dtrRiga("ec_magaz") = 2 : dtrRiga("ec_magaz2") = 1
+                dtrRiga("ec_lotto") = 7
+                dtrRiga("xxo_geslotti") = "S"
+                Assert.True(oCleBoll.RecordSalva(oCleBoll.dttEC.Rows.Count - 1, False))
+            Next
+
+            Assert.False(oCleBoll.SalvaDocumento("N"))
+
+            Assert.Contains(db.Messaggi, Function(m) m.Contains("è inferiore alla quantità che sta per essere scaricata"))
+            Assert.Equal(0, CInt(db.Valore("SELECT COUNT(*) FROM testmag")))
         End Using
     End Sub
 
