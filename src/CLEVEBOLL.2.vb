@@ -110,7 +110,6 @@ Partial Public Class CLEVEBOLL
 
         Dim dttDati As New DataTable
         Dim strTestCi As String = ""
-        Dim strOldC As String = ""
         Dim strOldDR As String = ""
 
         Try
