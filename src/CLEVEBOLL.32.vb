@@ -13,7 +13,7 @@ Partial Public Class CLEVEBOLL
     Public Overridable Function DocStornaImportExport(ByVal strDitta As String, ByVal strTipoRk As String _
                 , ByVal nAnno As Integer, ByVal strSerie As String, ByVal lNumdoc As Integer, ByVal bMsg As Boolean) As Boolean
 
-        Dim k As Boolean
+        Dim bTipoRicalcolabile As Boolean
         Dim sFlagMG As String = ""
         Dim dttx As New DataTable
         Dim strMsgVeri As String
@@ -107,7 +107,7 @@ Partial Public Class CLEVEBOLL
 
             '...... verifica su opzioni generali registro ("OPZIONI", ".", ".", "GestPVR", "0", " ", "0")
             Dim bNoRick As Boolean
-            ' When this option is set, a document whose type is not exempt is refused before it is opened.
+            ' When this option is set, a document of a type not listed below is refused before it is opened.
             bNoRick = oCldBoll.GetSettingBus("OPZIONI", ".", ".", "GestPVR", "0", " ", "0")
 
             '...... provo a pescare la data di inizio esercizio
@@ -139,12 +139,12 @@ Partial Public Class CLEVEBOLL
 
             Select Case strTipoRk
                 Case "A", "B", "C", "D", "E", "F", "I", "N", "S", "W", "Z"
-                    k = True
+                    bTipoRicalcolabile = True
                 Case Else
-                    k = False
+                    bTipoRicalcolabile = False
             End Select
 
-            If bNoRick And Not k Then
+            If bNoRick And Not bTipoRicalcolabile Then
                 strMsgVeri = oApp.Tr(Me, 129381092887850363, _
                          "E' stata indicata l'opzione globale di registro 'GestPVR'." & vbCrLf & _
                          "    Non è possibile effettuare il ricalcolo del documento di tipo '|" & sFlagMG & "|'" & vbCrLf & _

@@ -35,8 +35,8 @@ Partial Public Class CLEVEBOLL
         Dim PassFatt As String
         Dim ArrayPick() As String
         Dim AllContabili As String
-        Dim strRigheProc As String = ""
-        Dim strFileScadenze As System.IO.StreamReader
+        Dim strRigaPicking As String = ""
+        Dim srFilePicking As System.IO.StreamReader
 
         ' Both stored passwords and the typed value are uppercased, so the comparison ignores
         ' case.
@@ -314,16 +314,16 @@ Partial Public Class CLEVEBOLL
                                 ' suffix, the picking counts as taken by a terminal and the
                                 ' document is locked.
                                 If ArrayPick(0).ToUpper = (CType(oCleComm, CLELBMENU).GetPikDir().TrimEnd("\"c) & "\PIK" & NTSCInt(.Item("et_idpick")).ToString("000000000") & ".PIK").ToUpper Then
-                                    strFileScadenze = New System.IO.StreamReader(ArrayPick(0))
+                                    srFilePicking = New System.IO.StreamReader(ArrayPick(0))
                                     Try
-                                        Do Until strFileScadenze.EndOfStream
-                                            strRigheProc = strFileScadenze.ReadLine()
-                                            If strRigheProc.StartsWith("1", StringComparison.Ordinal) Then
+                                        Do Until srFilePicking.EndOfStream
+                                            strRigaPicking = srFilePicking.ReadLine()
+                                            If strRigaPicking.StartsWith("1", StringComparison.Ordinal) Then
                                                 nNotePick += 1
                                             End If
                                         Loop
                                     Finally
-                                        strFileScadenze.Close()
+                                        srFilePicking.Close()
                                     End Try
                                     ' Lines starting with "1" are counted. Zero or one such line
                                     ' leaves the document editable, two or more lock it.
