@@ -41,7 +41,7 @@ Partial Public Class CLEVEBOLL
 		strTipoFiscale = ""
 		Try
 			'LETTURA TABELLA ACCOUNT CONFIG
-			CType(Me.oCleComm, CLELBMENU).AccconfGetBlocchi(strDittaCorrente, strNewTipork, dttAccconf)
+			Me.oCleComm.AccconfGetBlocchi(strDittaCorrente, strNewTipork, dttAccconf)
 
 			'Verifica se il tipo documento di origine è tra quelli ammessi per la duplicazione
 			If BORDINI Then

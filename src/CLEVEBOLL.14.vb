@@ -228,7 +228,7 @@ Partial Public Class CLEVEBOLL
                 If (bCancellaRegCG Or ChiamaPnfa()) And NTSCStr(dttET.Rows(0)("et_datregef")).Trim <> "" Then
                     If NTSCInt(dttET.Rows(0)("et_numregom")) <> 0 Then
                         dtsTemp.Clear()
-                        If Not CType(oCleComm, CLELBMENU).TestPreCancellaRegistrazioneEx(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, NTSCInt(dttET.Rows(0)("et_numregom")), "N", False, strRet, dtsTemp) Then
+                        If Not oCleComm.TestPreCancellaRegistrazioneEx(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, NTSCInt(dttET.Rows(0)("et_numregom")), "N", False, strRet, dtsTemp) Then
                             If strRet <> "" Then
                                 ThrowRemoteEvent(New NTSEventArgs("", strRet))
                             End If
@@ -237,7 +237,7 @@ Partial Public Class CLEVEBOLL
                     End If
                     If NTSCInt(dttET.Rows(0)("et_numrgin")) <> 0 Then
                         dtsTemp.Clear()
-                        If Not CType(oCleComm, CLELBMENU).TestPreCancellaRegistrazioneEx(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, NTSCInt(dttET.Rows(0)("et_numrgin")), "N", False, strRet, dtsTemp) Then
+                        If Not oCleComm.TestPreCancellaRegistrazioneEx(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, NTSCInt(dttET.Rows(0)("et_numrgin")), "N", False, strRet, dtsTemp) Then
                             If strRet <> "" Then
                                 ThrowRemoteEvent(New NTSEventArgs("", strRet))
                             End If
@@ -251,7 +251,7 @@ Partial Public Class CLEVEBOLL
                         ' own registration, are dropped, because those registrations are cancelled
                         ' here anyway. Any row left with sc_codincdiff > 0 or sc_tippaga > 2 stops
                         ' the deletion.
-                        If Not CType(oCleComm, CLELBMENU).TestPreCancellaRegistrazioneEx(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, NTSCInt(dttET.Rows(0)("et_numregef")), "N", False, strRet, dtsTemp) Then
+                        If Not oCleComm.TestPreCancellaRegistrazioneEx(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, NTSCInt(dttET.Rows(0)("et_numregef")), "N", False, strRet, dtsTemp) Then
                             If NTSCInt(dttET.Rows(0)("et_numregom")) <> 0 Then
                                 Dim drowCancel() As DataRow = dtsTemp.Select("sc_flsaldato = 'S' AND sc_dtsaldato = " & _
                                                          CDataSQL(NTSCDate(dttET.Rows(0)("et_datregef"))) & " AND sc_rgsaldato = " & _
@@ -336,7 +336,7 @@ Partial Public Class CLEVEBOLL
                                             End If
                                         End If
                                         If NTSCInt(drowSave("sc_rgsaldato")) <> 0 Then
-                                            If Not CType(oCleComm, CLELBMENU).TestPreCancellaRegistrazione(strDittaCorrente, NTSCDate(drowSave("sc_dtsaldato")).ToShortDateString, _
+                                            If Not oCleComm.TestPreCancellaRegistrazione(strDittaCorrente, NTSCDate(drowSave("sc_dtsaldato")).ToShortDateString, _
                                                                                                            NTSCInt(drowSave("sc_rgsaldato")), "N", False, "") Then
                                                 If strRet <> "" Then
                                                     ThrowRemoteEvent(New NTSEventArgs("", strRet))
@@ -355,21 +355,21 @@ Partial Public Class CLEVEBOLL
                     ' with an empty sc_dtsaldato are skipped.
                     For Each row As DataRow In dtsTemp.Rows
                         If NTSCStr(row("sc_dtsaldato")) <> "" Then
-                            If Not CType(oCleComm, CLELBMENU).CancellaRegistrazione(strDittaCorrente, NTSCDate(row("sc_dtsaldato")).ToShortDateString, _
+                            If Not oCleComm.CancellaRegistrazione(strDittaCorrente, NTSCDate(row("sc_dtsaldato")).ToShortDateString, _
                                                                                     NTSCInt(row("sc_rgsaldato")), "N") Then
                                 Return False
                             End If
                         End If
                     Next
-                    If Not CType(oCleComm, CLELBMENU).CancellaRegistrazione(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, _
+                    If Not oCleComm.CancellaRegistrazione(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, _
                                                                             NTSCInt(dttET.Rows(0)("et_numregom")), "N") Then
                         Return False
                     End If
-                    If Not CType(oCleComm, CLELBMENU).CancellaRegistrazione(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, _
+                    If Not oCleComm.CancellaRegistrazione(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, _
                                                                             NTSCInt(dttET.Rows(0)("et_numrgin")), "N") Then
                         Return False
                     End If
-                    If Not CType(oCleComm, CLELBMENU).CancellaRegistrazione(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, _
+                    If Not oCleComm.CancellaRegistrazione(strDittaCorrente, NTSCDate(dttET.Rows(0)("et_datregef")).ToShortDateString, _
                                                                             NTSCInt(dttET.Rows(0)("et_numregef")), "N") Then
                         Return False
                     End If

@@ -157,7 +157,7 @@ Partial Public Class CLEVEBOLL
                     Me.oCondCommerciali.Input.nListino = Me.nTestCostoCaricoListino1
                     ' If oCleComm is not a CLELBMENU the cast throws and the error handler below
                     ' takes over.
-                    CType(Me.oCleComm, CLELBMENU).CercaCondCommerciali(Me.oCondCommerciali)
+                    Me.oCleComm.CercaCondCommerciali(Me.oCondCommerciali)
                     idPrzPred1 = Me.oCondCommerciali.OutputPrezzo.dPrezzo
                 End If
 
@@ -165,7 +165,7 @@ Partial Public Class CLEVEBOLL
                 '--------------------------------------------------------------------------------
                 If Not Me.nTestCostoCaricoListino2 = 0 Then
                     Me.oCondCommerciali.Input.nListino = Me.nTestCostoCaricoListino2
-                    CType(Me.oCleComm, CLELBMENU).CercaCondCommerciali(Me.oCondCommerciali)
+                    Me.oCleComm.CercaCondCommerciali(Me.oCondCommerciali)
                     idPrzPred2 = Me.oCondCommerciali.OutputPrezzo.dPrezzo
                 End If
 
@@ -175,12 +175,12 @@ Partial Public Class CLEVEBOLL
                     ' Unit load cost is value per pack times ec_perqta, rounded to the unit-price
                     ' decimals. Example: value 250, 5 packs, perqta 1 gives 50. The zero-packs
                     ' skip above keeps this division from being by zero.
-                    idPrzUnCarico = CLN__STD.ArrDbl((CLN__STD.NTSCDec(irbc(iRow)("ec_valore")) / CLN__STD.NTSCDec(irbc(iRow)("ec_colli"))) * CLN__STD.NTSCDec(irbc(iRow)("ec_perqta")), CType(Me.oCldBoll, CLD__BASE).TrovaNdecSuPrzUn(0))
+                    idPrzUnCarico = CLN__STD.ArrDbl((CLN__STD.NTSCDec(irbc(iRow)("ec_valore")) / CLN__STD.NTSCDec(irbc(iRow)("ec_colli"))) * CLN__STD.NTSCDec(irbc(iRow)("ec_perqta")), Me.oCldBoll.TrovaNdecSuPrzUn(0))
                 Else
                     ' Example: value 250, quantity 100, perqta 1 gives 2.50; with perqta 10 it
                     ' gives 25. The zero-quantity skip above keeps this division from being by
                     ' zero.
-                    idPrzUnCarico = CLN__STD.ArrDbl((CLN__STD.NTSCDec(irbc(iRow)("ec_valore")) / CLN__STD.NTSCDec(irbc(iRow)("ec_quant"))) * CLN__STD.NTSCDec(irbc(iRow)("ec_perqta")), CType(Me.oCldBoll, CLD__BASE).TrovaNdecSuPrzUn(0))
+                    idPrzUnCarico = CLN__STD.ArrDbl((CLN__STD.NTSCDec(irbc(iRow)("ec_valore")) / CLN__STD.NTSCDec(irbc(iRow)("ec_quant"))) * CLN__STD.NTSCDec(irbc(iRow)("ec_perqta")), Me.oCldBoll.TrovaNdecSuPrzUn(0))
                 End If
 
                 '****INFERIORE
@@ -191,7 +191,7 @@ Partial Public Class CLEVEBOLL
                     ' Verifico se il Costo di carico è inferiore al prezzo di listino,
                     ' piu' la percentuale di inferiorità
                     '--------------------------------------------------------------------------------
-                    If Me.dTestCostoCaricoPercDiff <> 0 Then idDiffInferiorita = CLN__STD.ArrDbl((idPrzUnCarico * Me.dTestCostoCaricoPercDiff) / 100, CType(Me.oCldBoll, CLD__BASE).TrovaNdecSuPrzUn(0))
+                    If Me.dTestCostoCaricoPercDiff <> 0 Then idDiffInferiorita = CLN__STD.ArrDbl((idPrzUnCarico * Me.dTestCostoCaricoPercDiff) / 100, Me.oCldBoll.TrovaNdecSuPrzUn(0))
 
                     ' Only lists with a number greater than 0 take part; either list alone is
                     ' enough to flag the row.
@@ -416,7 +416,7 @@ Partial Public Class CLEVEBOLL
                     isMsg = oApp.Tr(Me, 129078750199042495, "(riga |" & CLN__STD.NTSCInt(rv("xx_rigascar")).ToString & "| dello SCARICO DI PRODUZIONE)")
 
                     ' idDisponib is filled by this call and is used only for type "W".
-                    idTotEsist = CType(Me.oCleComm, CLELBMENU).TrovaEsistDaXpro(Me.strDittaCorrente, rv("ec_codart").ToString, CLN__STD.NTSCInt(rv("ec_magaz")), 0, CLN__STD.NTSCInt(rv("ec_lotto")), CLN__STD.NTSCInt(rv("ec_fase")), "", 0, 0, idDisponib)
+                    idTotEsist = Me.oCleComm.TrovaEsistDaXpro(Me.strDittaCorrente, rv("ec_codart").ToString, CLN__STD.NTSCInt(rv("ec_magaz")), 0, CLN__STD.NTSCInt(rv("ec_lotto")), CLN__STD.NTSCInt(rv("ec_fase")), "", 0, 0, idDisponib)
 
                     ' For document type "W" the idDisponib value returned by TrovaEsistDaXpro is
                     ' taken off the existing quantity; for other types the existing quantity alone

@@ -115,7 +115,7 @@ Partial Public Class CLEVEBOLL
                     ' This text appears in the message only for type T documents.
                     Dim sDescrInsSc$ = oApp.Tr(Me, 129078751165954623, "(riga |" & CLN__STD.NTSCInt(oRow("xx_rigascar")).ToString & "| dello SCARICO DI PRODUZIONE)")
 
-                    nEsistente = CType(oCleComm, CLELBMENU).TrovaEsistDaXpro(strDittaCorrente, oRow("ec_codart").ToString, CLN__STD.NTSCInt(oRow("ec_magaz")), 0, 0, NTSCInt(oRow("ec_fase")), oRow("ec_ubicaz").ToString, 0.0, 0.0, nEsistente3)
+                    nEsistente = oCleComm.TrovaEsistDaXpro(strDittaCorrente, oRow("ec_codart").ToString, CLN__STD.NTSCInt(oRow("ec_magaz")), 0, 0, NTSCInt(oRow("ec_fase")), oRow("ec_ubicaz").ToString, 0.0, 0.0, nEsistente3)
                     ' Type W documents compare against the net availability, which is the existing
                     ' quantity less nEsistente3. Example: existing 10 and nEsistente3 4 gives 6.
                     ' Other types keep 10. The result is rounded to 3 decimals.

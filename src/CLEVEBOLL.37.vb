@@ -229,11 +229,11 @@ Partial Public Class CLEVEBOLL
                                         * (100 - NTSCDec(dtrCorpo.Item("ec_scont6"))) / 100 _
                                         * (100 - NTSCDec(dtrCorpo.Item("ec_scontp"))) / 100 _
                                         - NTSCDec(dtrCorpo.Item("ec_scontv")), _
-                                        CType(oCldBoll, CLD__BASE).TrovaNdec(0)) _
+                                        oCldBoll.TrovaNdec(0)) _
                                  * (100 - NTSCDec(dttET.Rows(0).Item("et_scont1"))) / 100 _
                                  * (100 - NTSCDec(dttET.Rows(0).Item("et_scont2"))) / 100 _
                                  * (100 - NTSCDec(dttET.Rows(0).Item("et_scopag"))) / 100, _
-                                 CType(oCldBoll, CLD__BASE).TrovaNdec(0))
+                                 oCldBoll.TrovaNdec(0))
             Else
                 ' With price unit S the value is based on packages (dColli) instead of quantity.
                 ' The formula is otherwise the same.
@@ -246,11 +246,11 @@ Partial Public Class CLEVEBOLL
                                         * (100 - NTSCDec(dtrCorpo.Item("ec_scont6"))) / 100 _
                                         * (100 - NTSCDec(dtrCorpo.Item("ec_scontp"))) / 100 _
                                         - NTSCDec(dtrCorpo.Item("ec_scontv")), _
-                                        CType(oCldBoll, CLD__BASE).TrovaNdec(0)) _
+                                        oCldBoll.TrovaNdec(0)) _
                                  * (100 - NTSCDec(dttET.Rows(0).Item("et_scont1"))) / 100 _
                                  * (100 - NTSCDec(dttET.Rows(0).Item("et_scont2"))) / 100 _
                                  * (100 - NTSCDec(dttET.Rows(0).Item("et_scopag"))) / 100, _
-                                 CType(oCldBoll, CLD__BASE).TrovaNdec(0))
+                                 oCldBoll.TrovaNdec(0))
 
             End If
             dtrCorpo.Item("ec_valdisimp") = dValDis
@@ -321,11 +321,11 @@ Partial Public Class CLEVEBOLL
                               * (100 - NTSCDec(dtrCorpo.Item("ec_scont6"))) / 100 _
                               * (100 - NTSCDec(dtrCorpo.Item("ec_scontp"))) / 100 _
                               - NTSCDec(dtrCorpo.Item("ec_scontv")), _
-                              CType(oCldBoll, CLD__BASE).TrovaNdec(0)) _
+                              oCldBoll.TrovaNdec(0)) _
                        * (100 - NTSCDec(dttET.Rows(0).Item("et_scont1"))) / 100 _
                        * (100 - NTSCDec(dttET.Rows(0).Item("et_scont2"))) / 100 _
                        * (100 - NTSCDec(dttET.Rows(0).Item("et_scopag"))) / 100, _
-                       CType(oCldBoll, CLD__BASE).TrovaNdec(0))
+                       oCldBoll.TrovaNdec(0))
 
             dtrCorpo.Item("ec_npsalcon") = strFlevasVersoNote
 

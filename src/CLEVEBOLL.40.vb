@@ -423,7 +423,7 @@ Partial Public Class CLEVEBOLL
                             ' bTerzista is set here, after the prompt at 256 has already been
                             ' checked for this order, so the new value only affects the orders
                             ' that follow.
-                            If dttET.Rows(0)!et_tipork.ToString = "T" Then bTerzista = CType(CObj(oCleComm), CLELBMENU).IsTerzista(strDittaCorrente, NTSCInt(dttET.Rows(0)!et_magimp.ToString))
+                            If dttET.Rows(0)!et_tipork.ToString = "T" Then bTerzista = oCleComm.IsTerzista(strDittaCorrente, NTSCInt(dttET.Rows(0)!et_magimp.ToString))
 
                             dttET.Rows(0)!et_speaccv = !td_speaccv
                             ' The local-currency amount is copied only when the document has

@@ -278,7 +278,7 @@ Partial Public Class CLEVEBOLL
                         If NTSCDec(dtrMovord.Item("mo_colli")) = 0 And dtrMovord.Item("mo_ump").ToString = dtrMovord.Item("mo_unmis").ToString Then
                             nQuantrigheck = 0
                         Else
-                            If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente _
+                            If Not oCleComm.ConvQuantUM(strDittaCorrente _
                                             , dtrMovord.Item("mo_codart").ToString() _
                                             , dtrMovord.Item("mo_ump").ToString() _
                                             , nQuantrighe _
@@ -307,7 +307,7 @@ Partial Public Class CLEVEBOLL
                         If NTSCDec(dtrMovord.Item("mo_colli")) = 0 And dtrMovord.Item("mo_ump").ToString = dtrMovord.Item("mo_unmis").ToString Then
                             nQuantrigheck = 0
                         Else
-                            If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente _
+                            If Not oCleComm.ConvQuantUM(strDittaCorrente _
                                             , dtrMovord.Item("mo_codart").ToString() _
                                             , dtrMovord.Item("mo_ump").ToString() _
                                             , nQuantrighe _
@@ -341,7 +341,7 @@ Partial Public Class CLEVEBOLL
                 ' skip the conversion.
                 If bModifColliSuQuant Then
                     If dtrMovord.Item("mo_ump").ToString <> dtrMovord.Item("mo_unmis").ToString And dtrMovord.Item("mo_unmis").ToString <> " " Then
-                        If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente _
+                        If Not oCleComm.ConvQuantUM(strDittaCorrente _
                                               , dtrMovord.Item("mo_codart").ToString() _
                                               , dtrMovord.Item("mo_ump").ToString() _
                                               , nQuantrighe _
@@ -490,7 +490,7 @@ Partial Public Class CLEVEBOLL
                             'prendo dal CL quello che c'è e prendo dal mag il resto
                             nQuantrighe = ArrDbl(NTSCDec(dttMagCLM.Rows(nCont).Item("Saldo")), 3)
                             nResiduo = ArrDbl(nResiduo - nQuantrighe, 3)
-                            If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente _
+                            If Not oCleComm.ConvQuantUM(strDittaCorrente _
                                              , .Item("mo_codart").ToString() _
                                              , .Item("mo_ump").ToString() _
                                              , nQuantrighe _
@@ -503,7 +503,7 @@ Partial Public Class CLEVEBOLL
                                 If strMsgErr <> "" Then ThrowRemoteEvent(New NTSEventArgs("", strMsgErr))
                                 Return False
                             End If
-                            If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente _
+                            If Not oCleComm.ConvQuantUM(strDittaCorrente _
                                              , .Item("mo_codart").ToString() _
                                              , .Item("mo_ump").ToString() _
                                              , nResiduo _

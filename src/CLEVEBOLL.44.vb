@@ -247,7 +247,7 @@ Partial Public Class CLEVEBOLL
                     If dtrCorpT("ec_umprz").ToString = "S" Then
                         'se c'è il check devo convertire la quantità
                         '-------------------------------------------
-                        If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente, dtrCorpT("ec_codart").ToString, dtrCorpT("ec_ump").ToString, dQuaEvaIn, 0, 0, 0, dtrCorpT("ec_unmis").ToString, dQuanTemp, sErrore, 3, ".", ".", -1D, ".", -1D, ".", ".") Then
+                        If Not oCleComm.ConvQuantUM(strDittaCorrente, dtrCorpT("ec_codart").ToString, dtrCorpT("ec_ump").ToString, dQuaEvaIn, 0, 0, 0, dtrCorpT("ec_unmis").ToString, dQuanTemp, sErrore, 3, ".", ".", -1D, ".", -1D, ".", ".") Then
 
                             If sErrore <> "" Then
                                 ThrowRemoteEvent(New NTSEventArgs("", sErrore))
@@ -287,7 +287,7 @@ Partial Public Class CLEVEBOLL
                     If dtrCorpT("ec_umprz").ToString = "S" Then
                         'devo convertire quasempre la quantità
                         '-------------------------------------
-                        If Not CType(oCleComm, CLELBMENU).ConvQuantUM(strDittaCorrente, dtrCorpT("ec_codart").ToString, dtrCorpT("ec_ump").ToString, dQuaEvaIn, 0, 0, 0, dtrCorpT("ec_unmis").ToString, dQuanTemp, sErrore, 3, ".", ".", -1D, ".", -1D, ".", ".") Then
+                        If Not oCleComm.ConvQuantUM(strDittaCorrente, dtrCorpT("ec_codart").ToString, dtrCorpT("ec_ump").ToString, dQuaEvaIn, 0, 0, 0, dtrCorpT("ec_unmis").ToString, dQuanTemp, sErrore, 3, ".", ".", -1D, ".", -1D, ".", ".") Then
 
                             If sErrore <> "" Then
                                 ThrowRemoteEvent(New NTSEventArgs("", sErrore))

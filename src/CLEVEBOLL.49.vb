@@ -310,7 +310,7 @@ Partial Public Class CLEVEBOLL
 
             ' The alert table comes from oCleComm, so oCleComm must be a CLELBMENU. Any other type
             ' throws here and is handled by the catch below.
-            dttStampa = CType(oCleComm, CLELBMENU).CreaDynasetAlert
+            dttStampa = oCleComm.CreaDynasetAlert
             ' The table holds a single row with the company code and the message built from the
             ' document header.
             dttStampa.Rows.Add(dttStampa.NewRow)
@@ -324,7 +324,7 @@ Partial Public Class CLEVEBOLL
                                                 & "|.Si consiglia pertanto di ricontabilizzarlo.")
             dttStampa.AcceptChanges()
 
-            Call CType(oCleComm, CLELBMENU).Verifica_Genera_Alert(2, strDittaCorrente, "BSVEBOLL", 2, 0, dttStampa)
+            Call oCleComm.Verifica_Genera_Alert(2, strDittaCorrente, "BSVEBOLL", 2, 0, dttStampa)
 
             ' True only when the alert was passed on; a reported error returns False.
             AlertContabilizzato = True

@@ -26,7 +26,7 @@ Partial Public Class CLEVEBOLL
 
             ' This sits above both early returns so dttAccconf is refreshed on every call, even
             ' when the type is unchanged or option reading is off.
-            CType(oCleComm, CLELBMENU).AccconfGetBlocchi(strDittaCorrente, strTipodoc, dttAccconf)
+            oCleComm.AccconfGetBlocchi(strDittaCorrente, strTipodoc, dttAccconf)
 
             ' When option reading is off, the last type is left unchanged, so a later call with
             ' reading on still reads the options.

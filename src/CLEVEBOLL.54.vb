@@ -303,17 +303,17 @@ Partial Public Class CLEVEBOLL
                     If .Item("et_tipork").ToString = "W" And NTSCInt(.Item("et_idpick")) <> 0 Then
                         ' The picking file is looked up only when GetAscServDir returns a
                         ' non-empty path.
-                        If CType(oCleComm, CLELBMENU).GetAscServDir() <> "" Then
+                        If oCleComm.GetAscServDir() <> "" Then
                             ' Files are looked up by the picking id padded to nine digits. For
                             ' example, id 42 matches "PIK000000042*.PIK".
-                            ArrayPick = System.IO.Directory.GetFiles(CType(oCleComm, CLELBMENU).GetPikDir(), "PIK" & NTSCInt(.Item("et_idpick")).ToString("000000000") & "*.PIK")
+                            ArrayPick = System.IO.Directory.GetFiles(oCleComm.GetPikDir(), "PIK" & NTSCInt(.Item("et_idpick")).ToString("000000000") & "*.PIK")
                             ' If no file matches, nothing is locked.
                             If ArrayPick.Length > 0 Then
                                 ' Only the first match is compared with the exact name without
                                 ' suffix, ignoring case. If that first file carries any extra
                                 ' suffix, the picking counts as taken by a terminal and the
                                 ' document is locked.
-                                If ArrayPick(0).ToUpper = (CType(oCleComm, CLELBMENU).GetPikDir().TrimEnd("\"c) & "\PIK" & NTSCInt(.Item("et_idpick")).ToString("000000000") & ".PIK").ToUpper Then
+                                If ArrayPick(0).ToUpper = (oCleComm.GetPikDir().TrimEnd("\"c) & "\PIK" & NTSCInt(.Item("et_idpick")).ToString("000000000") & ".PIK").ToUpper Then
                                     srFilePicking = New System.IO.StreamReader(ArrayPick(0))
                                     Try
                                         Do Until srFilePicking.EndOfStream

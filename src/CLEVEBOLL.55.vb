@@ -148,7 +148,7 @@ Partial Public Class CLEVEBOLL
             End If
 
             dtpDocRic = New DataTable
-            dtpDocRic = CType(oCleComm, CLELBMENU).CreaDynasetAlert
+            dtpDocRic = oCleComm.CreaDynasetAlert
 
             ' The alert table holds exactly one row, carrying the company code and the message
             ' text.
@@ -203,7 +203,7 @@ Partial Public Class CLEVEBOLL
             ' Verifica_Genera_Alert with no pending changes.
             dtpDocRic.AcceptChanges()
 
-            CType(oCleComm, CLELBMENU).Verifica_Genera_Alert(2, strDittaCorrente, "BSVEBOLL", 3, 0, dtpDocRic)
+            oCleComm.Verifica_Genera_Alert(2, strDittaCorrente, "BSVEBOLL", 3, 0, dtpDocRic)
             dtpDocRic.Clear()
             dtpDocRic.Dispose()
 

@@ -21,7 +21,7 @@ Partial Public Class CLEVEBOLL
         Dim strTipoDocInRegistro_LeggeNumra As String
 
         Try
-            If Not CType(oCleComm, CLELBMENU).GPVDiscCheckSerieAbilitata(strDitta, strSerie) Then
+            If Not oCleComm.GPVDiscCheckSerieAbilitata(strDitta, strSerie) Then
                 ThrowRemoteEvent(New NTSEventArgs("", oApp.Tr(Me, 129957197706875667, "La serie '|" & strSerie & "|' non può essere usata in base ai vincoli di Gestione Punti Vendita in Modalità Disconnessa.")))
                 Return False
             End If
