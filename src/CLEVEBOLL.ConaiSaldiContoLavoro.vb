@@ -389,8 +389,6 @@ Partial Public Class CLEVEBOLL
       For Each drRigaTmp As DataRow In dttMcla.Rows
         oCldBoll.ClavGetTmDatdoc(strDittaCorrente, drRigaTmp("mm_cltipo").ToString, NTSCInt(drRigaTmp("mm_clanno")), drRigaTmp("mm_clserie").ToString, NTSCInt(drRigaTmp("mm_clnum")), dttTmp)
 
-        oCldBoll.ClavGetTmDatdoc(strDittaCorrente, drRigaTmp("mm_cltipo").ToString, NTSCInt(drRigaTmp("mm_clanno")), drRigaTmp("mm_clserie").ToString, NTSCInt(drRigaTmp("mm_clnum")), dttTmp)
-
 
         If dttTmp.Rows.Count > 0 Then
           drRigaTmp("xx_riferim") = dttTmp.Rows(0)("tm_riferim")
