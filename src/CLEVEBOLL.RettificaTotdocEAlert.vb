@@ -308,8 +308,6 @@ Partial Public Class CLEVEBOLL
 
         Try
 
-            ' The alert table comes from oCleComm, so oCleComm must be a CLELBMENU. Any other type
-            ' throws here and is handled by the catch below.
             dttStampa = oCleComm.CreaDynasetAlert
             ' The table holds a single row with the company code and the message built from the
             ' document header.

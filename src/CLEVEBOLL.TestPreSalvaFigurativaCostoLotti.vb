@@ -155,8 +155,6 @@ Partial Public Class CLEVEBOLL
                     ' The same conditions object is reused for both lists, and only the list
                     ' number changes between the two lookups.
                     Me.oCondCommerciali.Input.nListino = Me.nTestCostoCaricoListino1
-                    ' If oCleComm is not a CLELBMENU the cast throws and the error handler below
-                    ' takes over.
                     Me.oCleComm.CercaCondCommerciali(Me.oCondCommerciali)
                     idPrzPred1 = Me.oCondCommerciali.OutputPrezzo.dPrezzo
                 End If
