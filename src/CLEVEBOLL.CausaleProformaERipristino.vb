@@ -91,7 +91,7 @@ Partial Public Class CLEVEBOLL
                     ' Each line reason other than 0 is looked up and held to the same rule as the
                     ' header.
                     Dim strCausRiga As String = R("ec_causale").ToString
-                    oCldDocu.ValCodiceDb(R("ec_causale").ToString, strDittaCorrente, "TABCAUM", "N", "", dttTabucamTesta, "", "", "")
+                    oCldDocu.ValCodiceDb(strCausRiga, strDittaCorrente, "TABCAUM", "N", "", dttTabucamTesta, "", "", "")
                     If dttTabucamTesta.Rows.Count > 0 Then
                         R = dttTabucamTesta.Rows(0)
                         'se la causale di magazzino porta con se qualche tipo di evidenziazione non va bene. Vale il discorso
