@@ -139,7 +139,6 @@ Partial Public Class CLEVEBOLL
 
                 ' Seleziona i movimenti di produzione per il documento a riferimento
                 '
-                dttMOVCLAFASE_.Clear()
                 If Not oCldBoll.AggMovcla1(strDittaCorrente, _
                                           drwX.Item("TipoT").ToString, _
                                           NTSCInt(drwX.Item("AnnoT")), _
