@@ -270,11 +270,10 @@ Partial Public Class CLEVEBOLL
             dPart = dPartedecimale * 10
             dPart = dPart - NTSCDec(Fix(dPart))
             If dPart > 0 And dPart <= NTSCDec(0.2) Then
-                ' For 0.12, dPart 0.2 becomes -0.02, and dPrezzoarr is set to the integer part of
-                ' et_totdoc.
+                ' For 0.12, dPart 0.2 becomes -0.02, so et_totdoc is lowered by 0.02.
                 dPart = -dPart / 10
 
-                dPrezzoarr = Fix(NTSCDec(dttET.Rows(0)("et_totdoc")))
+                dPrezzoarr = NTSCDec(dttET.Rows(0)("et_totdoc")) + dPart
                 dArrotondamento = dPart
                 Return True
             ElseIf dPart > NTSCDec(0.2) And dPart <= NTSCDec(0.7) Then
@@ -285,11 +284,10 @@ Partial Public Class CLEVEBOLL
                 dArrotondamento = dPart
                 Return True
             ElseIf dPart > NTSCDec(0.7) Then
-                ' For 0.18, dPart 0.8 gives (1 - 0.8) / 10 = 0.02, and dPrezzoarr becomes the
-                ' integer part of et_totdoc plus one.
+                ' For 0.18, dPart 0.8 gives (1 - 0.8) / 10 = 0.02, so et_totdoc is raised by 0.02.
                 dPart = (1 - dPart) / 10
 
-                dPrezzoarr = NTSCDec(Fix(NTSCDec(dttET.Rows(0)("et_totdoc"))) + 1)
+                dPrezzoarr = NTSCDec(dttET.Rows(0)("et_totdoc")) + dPart
                 dArrotondamento = dPart
                 Return True
             ElseIf dPart = 0 Then

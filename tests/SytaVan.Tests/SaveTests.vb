@@ -253,4 +253,31 @@ Public Class SaveTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData(10.72, 0.08, 13.1, 0.02)>
+    <InlineData(10.02, 0.22, 12.2, -0.02)>
+    Public Sub NotaConArrotondamentoA5Centesimi_TotaleSalvatoAi5CentesimiPiuVicini(ByVal dPrezzo As Decimal, ByVal dPartedecimale As Decimal, ByVal dTotale As Decimal, ByVal dRiga As Decimal)
+        Using db As New TestDb
+            InserisciAnagrafiche(db)
+            db.Esegui("INSERT INTO registro (codditt, rg_programma, rg_sezione, rg_sottosez, rg_nome, rg_valore) VALUES (@p0, 'Bsveboll', 'Opzioni', '.', 'Arrotonda5Cent', '-1')", DITTA)
+            db.Esegui("INSERT INTO tabciva (tb_codciva, tb_desciva, tb_aliq) VALUES (999, 'Arrotondamento', 0)")
+            db.Esegui("INSERT INTO artico (codditt, ar_codart, ar_descr, ar_unmis, ar_codiva) VALUES (@p0, 'D', 'Diversi', 'PZ', 999)", DITTA)
+            Dim oCleBoll As CLEVEBOLL = db.Entita()
+            Dim lNumdoc As Integer = NuovaNota(oCleBoll)
+            ' 1 x 10,72 + 2,36 of VAT = 13,08 rounds up by 0,02; 1 x 10,02 + 2,20 = 12,22 rounds down.
+            oCleBoll.AggiungiRigaCorpo(False, "A1", 0, 1, 0, dPrezzo)
+            oCleBoll.dttEC.Rows(oCleBoll.dttEC.Rows.Count - 1)("ec_controp") = 1
+            Assert.True(oCleBoll.RecordSalva(oCleBoll.dttEC.Rows.Count - 1, False))
+            Assert.True(oCleBoll.CalcolaTotali())
+            Dim dPrezzoarr, dArrotondamento As Decimal
+            Assert.True(oCleBoll.CalcolaArrotondamento(dPartedecimale, dPrezzoarr, dArrotondamento))
+            Assert.Equal({dTotale, dRiga}, {dPrezzoarr, dArrotondamento})
+
+            Assert.True(oCleBoll.SalvaDocumento("N"), String.Join(" | ", db.Messaggi))
+
+            Assert.Equal(dTotale, CDec(db.Valore("SELECT tm_totdoc FROM testmag WHERE tm_numdoc = @p0", lNumdoc)))
+            Assert.Equal(dRiga, CDec(db.Valore("SELECT mm_valore FROM movmag WHERE mm_numdoc = @p0 AND mm_riga = 2", lNumdoc)))
+        End Using
+    End Sub
+
 End Class
